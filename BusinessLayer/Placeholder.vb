@@ -1,0 +1,2 @@
+Namespace Spatial
+End Namespace

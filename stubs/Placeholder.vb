@@ -1,0 +1,2 @@
+Namespace ESRI.ArcGIS
+End Namespace
