@@ -1,2 +1,0 @@
-Namespace Spatial
-End Namespace
