@@ -167,7 +167,7 @@ Namespace Layers
             Dim enumTinnames As IEnumDatasetName = Nothing
             Dim workspace As IWorkspace = GetDirectoryWorkspace(sourceDirectory, wsFactory)
             If workspace IsNot Nothing Then
-                enumTinnames = Geodatabase.GetDatasets(workspace)
+                enumTinnames = Dataset.Geodatabase.GetDatasets(workspace)
             End If
             Return enumTinnames
         End Function

@@ -1,7 +1,7 @@
 Option Explicit On
 Option Strict On
 
-Imports Galrono.Compass.Map.ArcCommon.CoordinateSystems
+Imports CoordinateSystems = Galrono.Compass.Map.Arccommon.SpatialReference
 
 Namespace SpatialReference
 

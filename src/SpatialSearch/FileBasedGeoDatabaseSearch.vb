@@ -237,7 +237,7 @@ Namespace SpatialSearch
 
         Private FeatureWorkspaceValue As IFeatureWorkspace
 
-        Public ReadOnly Property Featureworkspace() As IFeatureWorkspace
+        Public ReadOnly Property Featureworkspace() As IFeatureWorkspace Implements IGeoDatabaseSearch.Featureworkspace
             Get
                 Return Me.FeatureWorkspaceValue
             End Get

@@ -9,6 +9,7 @@ Namespace SpatialSearch
     ''' as a table name, and both searches report their result as a Boolean.
     ''' </summary>
     Public Interface IGeoDatabaseSearch
+        ReadOnly Property Featureworkspace() As IFeatureWorkspace
         Function SpatialReference(ByVal layername As String) As String
         Function DatasetExists(ByVal datasetName As String, ByVal datasetType As esriDatasetType) As Boolean
         Function FTableNameAndGeometryType(ByVal layername As String) As TableNameAndGeometry

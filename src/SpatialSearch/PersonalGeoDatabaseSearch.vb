@@ -43,7 +43,7 @@ Namespace SpatialSearch
             objfactory = Nothing
         End Sub
 
-        Public ReadOnly Property Featureworkspace() As IFeatureWorkspace
+        Public ReadOnly Property Featureworkspace() As IFeatureWorkspace Implements IGeoDatabaseSearch.Featureworkspace
             Get
                 Return FeatureWorkspaceValue
             End Get

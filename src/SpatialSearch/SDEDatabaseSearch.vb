@@ -213,7 +213,7 @@ Namespace SpatialSearch
         End Function
 
 
-        Public ReadOnly Property Featureworkspace() As IFeatureWorkspace
+        Public ReadOnly Property Featureworkspace() As IFeatureWorkspace Implements IGeoDatabaseSearch.Featureworkspace
             Get
                 Return FeatureWorkspaceValue
             End Get

@@ -31,10 +31,9 @@ Namespace Workspace
 
         Public ReadOnly Property ArcInfoWorkspaceFactory() As IWorkspaceFactory Implements IArcObjectsFactory.ArcInfoWorkspaceFactory
             Get
-                ' GetTypeFromProgID returns Nothing for an unregistered ProgID, and CreateInstance
-                ' then throws. The same holds for every ProgID lookup below.
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesFile.ArcInfoWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                ' CreateObject throws for an unregistered ProgID. The same holds for every ProgID
+                ' lookup below.
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesFile.ArcInfoWorkspaceFactory")
                 ' Returned as Object and converted implicitly to the interface, which needs Option
                 ' Strict Off.
                 Return factoryInstance
@@ -51,16 +50,14 @@ Namespace Workspace
 
         Public ReadOnly Property RasterWorkspaceFactory() As IWorkspaceFactory Implements IArcObjectsFactory.RasterWorkspaceFactory
             Get
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesRaster.RasterWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesRaster.RasterWorkspaceFactory")
                 Return factoryInstance
             End Get
         End Property
 
         Public ReadOnly Property TinWorkspaceFactory() As IWorkspaceFactory Implements IArcObjectsFactory.TinWorkspaceFactory
             Get
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesFile.TinWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesFile.TinWorkspaceFactory")
                 Return factoryInstance
 
             End Get
@@ -80,24 +77,21 @@ Namespace Workspace
 
         Public ReadOnly Property ShapefileFactory() As IWorkspaceFactory Implements IArcObjectsFactory.ShapefileFactory
             Get
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesFile.ShapefileWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesFile.ShapefileWorkspaceFactory")
                 Return factoryInstance
             End Get
         End Property
 
         Public ReadOnly Property CADFactory() As IWorkspaceFactory Implements IArcObjectsFactory.CADFactory
             Get
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesFile.CadWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesFile.CadWorkspaceFactory")
                 Return factoryInstance
             End Get
         End Property
 
         Public ReadOnly Property AccessFactory() As IWorkspaceFactory Implements IArcObjectsFactory.AccessFactory
             Get
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesGDB.AccessWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesGDB.AccessWorkspaceFactory")
                 Return factoryInstance
             End Get
         End Property
@@ -105,25 +99,22 @@ Namespace Workspace
         Public ReadOnly Property FileFactory() As IWorkspaceFactory Implements IArcObjectsFactory.FileFactory
 
             Get
-                ' ProgID lookup through the Windows registry ignores case.
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesgDB.FileGDBWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                ' ProgID lookup ignores case.
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesgDB.FileGDBWorkspaceFactory")
                 Return factoryInstance
             End Get
         End Property
 
         Public ReadOnly Property SDEFactory() As IWorkspaceFactory Implements IArcObjectsFactory.SDEFactory
             Get
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesGDB.SdeWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesGDB.SdeWorkspaceFactory")
                 Return factoryInstance
             End Get
         End Property
 
         Public ReadOnly Property VPFFactory() As IWorkspaceFactory Implements IArcObjectsFactory.VPFFactory
             Get
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesFile.VPFWorkspaceFactory")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesFile.VPFWorkspaceFactory")
                 Return factoryInstance
             End Get
         End Property
@@ -131,8 +122,7 @@ Namespace Workspace
         Public ReadOnly Property SDCFactory() As IWorkspaceFactory Implements IArcObjectsFactory.SDCFactory
             Get
                 ' Unlike the other factory ProgIDs, this one names a specific version, ".1".
-                Dim factoryType As System.Type = System.Type.GetTypeFromProgID("esriDataSourcesFile.SDCWorkspaceFactory.1")
-                Dim factoryInstance As Object = Activator.CreateInstance(factoryType)
+                Dim factoryInstance As Object = CreateObject("esriDataSourcesFile.SDCWorkspaceFactory.1")
                 Return factoryInstance
             End Get
         End Property
@@ -147,7 +137,7 @@ Namespace Workspace
         Public ReadOnly Property GdbRasterCatalogLayer() As IGdbRasterCatalogLayer Implements IArcObjectsFactory.GdbRasterCatalogLayer
             Get
                 ' Created by ProgID rather than with New, unlike the other layer types above.
-                Dim factoryInstance As Object = Activator.CreateInstance(System.Type.GetTypeFromProgID("esriCarto.GdbRasterCatalogLayer"))
+                Dim factoryInstance As Object = CreateObject("esriCarto.GdbRasterCatalogLayer")
 
                 Return factoryInstance
             End Get

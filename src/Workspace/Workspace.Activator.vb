@@ -15,12 +15,10 @@ Public Class Activator
 
         Dim result As T
         Dim obj As Object
-        Dim MyType As Type
         Dim bOK As Boolean = False
         Try
 
-            MyType = Type.GetTypeFromProgID(prog_id)
-            obj = System.Activator.CreateInstance(MyType)
+            obj = CreateObject(prog_id)
             If Not obj Is Nothing Then
                 result = CType(obj, T)
             End If

@@ -1,0 +1,107 @@
+' Stand-in for ESRI.ArcGIS.esriSystem: a plain replacement for the ArcObjects types the library calls, not the real library.
+Namespace ESRI.ArcGIS.esriSystem
+
+Public Class AoInitializeClass
+    Implements IAoInitialize
+    Public Property Initialize As Object Implements IAoInitialize.Initialize
+    Public Property IsProductCodeAvailable As Object Implements IAoInitialize.IsProductCodeAvailable
+    Public Function Shutdown(ParamArray args() As Object) As Object Implements IAoInitialize.Shutdown
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+Public Interface IAoInitialize
+    Property Initialize As Object
+    Property IsProductCodeAvailable As Object
+    Function Shutdown(ParamArray args() As Object) As Object
+End Interface
+
+Public Interface IClone
+    Property Clone As Object
+End Interface
+
+Public Interface IEnumName
+End Interface
+
+Public Interface IEnumNameEdit
+    Function Add(ParamArray args() As Object) As Object
+End Interface
+
+Public Interface IName
+    Function Open(ParamArray args() As Object) As Object
+End Interface
+
+Public Interface IPropertySet
+    Property Count As Object
+    Function GetAllProperties(ParamArray args() As Object) As Object
+    Property GetProperty As Object
+    Function SetProperty(ParamArray args() As Object) As Object
+End Interface
+
+Public Interface ISet
+    Property Count As Object
+    Property [Next] As Object
+    Function Reset(ParamArray args() As Object) As Object
+End Interface
+
+Public Interface IUID
+End Interface
+
+Public Interface IUnitConverter
+    Property ConvertUnits As Object
+End Interface
+
+Public Class NamesEnumerator
+    Implements IEnumName
+    Implements IEnumNameEdit
+    Public Function Add(ParamArray args() As Object) As Object Implements IEnumNameEdit.Add
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+Public Class PropertySet
+    Inherits PropertySetClass
+End Class
+
+Public Class PropertySetClass
+    Implements IPropertySet
+    Public Property Count As Object Implements IPropertySet.Count
+    Public Function GetAllProperties(ParamArray args() As Object) As Object Implements IPropertySet.GetAllProperties
+        Throw New NotImplementedException()
+    End Function
+    Public Property GetProperty As Object Implements IPropertySet.GetProperty
+    Public Function SetProperty(ParamArray args() As Object) As Object Implements IPropertySet.SetProperty
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+Public Class UnitConverter
+End Class
+
+Public Enum esriLicenseProductCode
+    esriLicenseProductCodeAdvanced = 0
+    esriLicenseProductCodeArcServer = 1
+    esriLicenseProductCodeBasic = 2
+    esriLicenseProductCodeEngine = 3
+    esriLicenseProductCodeEngineGeoDB = 4
+    esriLicenseProductCodeStandard = 5
+End Enum
+
+Public Enum esriLicenseStatus
+    esriLicenseAvailable = 0
+    esriLicenseCheckedOut = 1
+End Enum
+
+Public Enum esriUnits
+    esriInches = 0
+    esriMeters = 1
+End Enum
+
+Public Class tagRECT
+    Public Property bottom As Object
+    Public Property left As Object
+    Public Property right As Object
+    Public Property top As Object
+End Class
+
+End Namespace
