@@ -1,12 +1,17 @@
-' Stand-in for ESRI.ArcGIS: a plain replacement for the ArcObjects types the library calls, not the real library.
+' Stand-in for ESRI.ArcGIS (RuntimeManager): no ArcGIS runtime is installed here, so binding to a product fails. Not the real library.
 Namespace ESRI.ArcGIS
 
 Public Enum ProductCode
     Engine = 0
+    Desktop = 1
+    Server = 2
 End Enum
 
 Public Class RuntimeManager
-    Public Shared Property Bind As Object
+    ' Binds to an installed runtime of the product; none is installed, so nothing is bound.
+    Public Shared Function Bind(productCode As ProductCode) As Boolean
+        Return False
+    End Function
 End Class
 
 End Namespace

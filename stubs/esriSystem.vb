@@ -1,21 +1,6 @@
 ' Stand-in for ESRI.ArcGIS.esriSystem: a plain replacement for the ArcObjects types the library calls, not the real library.
 Namespace ESRI.ArcGIS.esriSystem
 
-Public Class AoInitializeClass
-    Implements IAoInitialize
-    Public Property Initialize As Object Implements IAoInitialize.Initialize
-    Public Property IsProductCodeAvailable As Object Implements IAoInitialize.IsProductCodeAvailable
-    Public Function Shutdown(ParamArray args() As Object) As Object Implements IAoInitialize.Shutdown
-        Throw New NotImplementedException()
-    End Function
-End Class
-
-Public Interface IAoInitialize
-    Property Initialize As Object
-    Property IsProductCodeAvailable As Object
-    Function Shutdown(ParamArray args() As Object) As Object
-End Interface
-
 Public Interface IClone
     Function Clone() As IClone
 End Interface
@@ -161,20 +146,6 @@ End Class
 Public Class UnitConverter
     Inherits UnitConverterClass
 End Class
-
-Public Enum esriLicenseProductCode
-    esriLicenseProductCodeAdvanced = 0
-    esriLicenseProductCodeArcServer = 1
-    esriLicenseProductCodeBasic = 2
-    esriLicenseProductCodeEngine = 3
-    esriLicenseProductCodeEngineGeoDB = 4
-    esriLicenseProductCodeStandard = 5
-End Enum
-
-Public Enum esriLicenseStatus
-    esriLicenseAvailable = 0
-    esriLicenseCheckedOut = 1
-End Enum
 
 Public Enum esriUnits
     esriUnknownUnits = 0

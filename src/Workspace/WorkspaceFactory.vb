@@ -78,7 +78,7 @@ Namespace Workspace
 
 
         Public Shared Function IsSDCWorkspaceFactory(ByVal directory As DirectoryInfo) As Boolean
-            Return IsWorkspaceFactory(directory.FullName, "esriDataSourcesGDB.SdeWorkspaceFactory")
+            Return IsWorkspaceFactory(directory.FullName, "esriDataSourcesFile.SDCWorkspaceFactory.1")
         End Function
 
 
@@ -139,7 +139,7 @@ Namespace Workspace
 
 
         Public Shared Function IsSDCWorkspaceFactory(ByVal file As FileInfo) As Boolean
-            Return IsWorkspaceFactory(file.DirectoryName, "esriDataSourcesGDB.SdeWorkspaceFactory")
+            Return IsWorkspaceFactory(file.DirectoryName, "esriDataSourcesFile.SDCWorkspaceFactory.1")
         End Function
 
 

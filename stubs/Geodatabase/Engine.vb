@@ -15,7 +15,7 @@ Imports ESRI.ArcGIS.Geometry
 Namespace ESRI.ArcGIS.Geodatabase
 
 Public Class GdbWorkspace
-    Implements IWorkspace, IFeatureWorkspace, IDataset, IWorkspaceDomains
+    Implements IWorkspace, IFeatureWorkspace, IDataset, IWorkspaceDomains, IRasterWorkspaceEx
     Private Shared ReadOnly Stores As New Dictionary(Of String, GdbWorkspace)(StringComparer.OrdinalIgnoreCase)
     Friend All As New List(Of IDataset)
     Friend DomainList As New List(Of IDomain)
@@ -202,6 +202,22 @@ Public Class GdbWorkspace
         End Get
     End Property
 
+    ' Raster catalogs are feature classes with a raster field; raster datasets are whatever IRasterDataset a factory adds to All.
+    Public Function CreateRasterCatalog(Name As String, Fields As IFields, ShapeFieldName As String, RasterFieldName As String, ConfigKeyword As String) As IRasterCatalog Implements IRasterWorkspaceEx.CreateRasterCatalog
+        Dim t As GdbTable = AddClass(Name, Fields, ShapeFieldName)
+        If t.FindField(RasterFieldName) < 0 Then t.FieldList.List.Add(New Field With {.Name = RasterFieldName, .Type = esriFieldType.esriFieldTypeRaster})
+        t.RasterField = RasterFieldName
+        Return t
+    End Function
+    Public Function OpenRasterCatalog(Name As String) As IRasterCatalog Implements IRasterWorkspaceEx.OpenRasterCatalog
+        Dim t As GdbTable = TryCast(Item(Name), GdbTable)
+        If t Is Nothing OrElse t.RasterField Is Nothing Then Throw Fail("The raster catalog " & Name & " was not found.")
+        Return t
+    End Function
+    Public Function OpenRasterDataset(Name As String) As IRasterDataset Implements IRasterWorkspaceEx.OpenRasterDataset
+        Return Typed(Of IRasterDataset)(Name, "raster dataset")
+    End Function
+
     Public Sub AddDomain(Domain As IDomain) Implements IWorkspaceDomains.AddDomain
         If DomainByName(Domain.Name) IsNot Nothing Then Throw Fail("The domain " & Domain.Name & " already exists.")
         DomainList.Add(Domain)
@@ -353,7 +369,8 @@ End Class
 ' A table, or a feature class when it has a geometry field.
 Public Class GdbTable
     Inherits GdbDataset
-    Implements ITable, IFeatureClass, IGeoDataset, ISubtypes
+    Implements ITable, IFeatureClass, IGeoDataset, ISubtypes, IRasterCatalog
+    Friend RasterField As String
     Friend FieldList As FieldsClass
     Friend ShapeIndex As Integer = -1
     Friend OidIndex As Integer = -1
@@ -363,7 +380,7 @@ Public Class GdbTable
 
     Friend Overrides ReadOnly Property Kind As esriDatasetType
         Get
-            Return If(ShapeIndex >= 0, esriDatasetType.esriDTFeatureClass, esriDatasetType.esriDTTable)
+            Return If(RasterField IsNot Nothing, esriDatasetType.esriDTRasterCatalog, If(ShapeIndex >= 0, esriDatasetType.esriDTFeatureClass, esriDatasetType.esriDTTable))
         End Get
     End Property
 
@@ -466,6 +483,16 @@ Public Class GdbTable
             Return If(ShapeIndex >= 0, FieldList.Field(ShapeIndex).GeometryDef.GeometryType, CType(0, esriGeometryType))
         End Get
     End Property
+    Public ReadOnly Property RasterFieldName As String Implements IRasterCatalog.RasterFieldName
+        Get
+            Return RasterField
+        End Get
+    End Property
+    Public ReadOnly Property RasterFieldIndex As Integer Implements IRasterCatalog.RasterFieldIndex
+        Get
+            Return FindField(RasterField)
+        End Get
+    End Property
     Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
         Get
             Return Union(Rows.Where(Function(r) r.Shape IsNot Nothing).Select(Function(r) r.Shape.Envelope), SpatialReference)
@@ -539,7 +566,7 @@ Public Class GdbTable
 
     Friend Overrides Sub CopyInto(target As GdbWorkspace, name As String, fd As GdbFeatureDataset)
         Dim copy As GdbTable = target.AddClass(name, FieldList, ShapeFieldName, fd)
-        copy.FType = FType
+        copy.FType = FType : copy.RasterField = RasterField
         For Each r As GdbRow In Rows
             copy.Save(r)
         Next
@@ -695,26 +722,21 @@ Friend Class GdbFilter
         End Select
     End Function
 
-    ' The query geometry q against the row's shape s: Contains means q contains s, Within means q lies within s.
+    ' The query geometry q against the row's shape s (NetTopologySuite through the geometry stand-in):
+    ' Contains means q contains s, Within means q lies within s.
     Friend Shared Function Relate(q As IGeometry, s As IGeometry, rel As esriSpatialRelEnum) As Boolean
-        If s Is Nothing Then Return False
+        If s Is Nothing OrElse s.IsEmpty OrElse q.IsEmpty Then Return False
         Dim a As IEnvelope = q.Envelope, b As IEnvelope = s.Envelope
-        Dim boxes As Boolean = Not (a.XMax < b.XMin OrElse b.XMax < a.XMin OrElse a.YMax < b.YMin OrElse b.YMax < a.YMin)
+        If a.XMax < b.XMin OrElse b.XMax < a.XMin OrElse a.YMax < b.YMin OrElse b.YMax < a.YMin Then Return False
+        Dim qn = CType(q, GeometryBase).ToNts(), sn = CType(s, GeometryBase).ToNts()
         Select Case rel
-            Case esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects : Return boxes
-            Case esriSpatialRelEnum.esriSpatialRelIntersects : Return boxes AndAlso Not Op(q, "Disjoint", s)
-            Case esriSpatialRelEnum.esriSpatialRelContains : Return boxes AndAlso Op(q, "Contains", s)
-            Case esriSpatialRelEnum.esriSpatialRelWithin : Return boxes AndAlso Op(q, "Within", s)
-            Case esriSpatialRelEnum.esriSpatialRelTouches : Return boxes AndAlso Op(q, "Touches", s)
+            Case esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects : Return True
+            Case esriSpatialRelEnum.esriSpatialRelIntersects : Return qn.Intersects(sn)
+            Case esriSpatialRelEnum.esriSpatialRelContains : Return qn.Contains(sn)
+            Case esriSpatialRelEnum.esriSpatialRelWithin : Return qn.Within(sn)
+            Case esriSpatialRelEnum.esriSpatialRelTouches : Return qn.Touches(sn)
             Case Else : Throw GdbWorkspace.Fail("The spatial relation " & rel.ToString() & " is not supported.")
         End Select
-    End Function
-
-    ' Calls IRelationalOperator's method of that name (the geometry stand-in does the work).
-    Private Shared Function Op(a As IGeometry, name As String, b As IGeometry) As Boolean
-        Dim m = GetType(IRelationalOperator).GetMethod(name)
-        If m Is Nothing Then m = GetType(IRelationalOperator).GetProperty(name).GetGetMethod()
-        Return CBool(m.Invoke(a, New Object() {b}))
     End Function
 End Class
 

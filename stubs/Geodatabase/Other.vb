@@ -54,8 +54,8 @@ Public Interface IRaster
 End Interface
 
 Public Interface IRasterCatalog
-    Property RasterFieldIndex As Object
-    Property RasterFieldName As Object
+    ReadOnly Property RasterFieldIndex As Integer
+    ReadOnly Property RasterFieldName As String
 End Interface
 
 Public Interface IRasterCatalogItem
@@ -84,9 +84,9 @@ Public Interface IRasterValue
 End Interface
 
 Public Interface IRasterWorkspaceEx
-    Property CreateRasterCatalog As Object
-    Property OpenRasterCatalog As Object
-    Property OpenRasterDataset As Object
+    Function CreateRasterCatalog(Name As String, Fields As IFields, ShapeFieldName As String, RasterFieldName As String, ConfigKeyword As String) As IRasterCatalog
+    Function OpenRasterCatalog(Name As String) As IRasterCatalog
+    Function OpenRasterDataset(Name As String) As IRasterDataset
 End Interface
 
 Public Interface IRelationshipClassContainer
