@@ -25,4 +25,20 @@ Public Class OfflineFileSystemTests
         Assert.Equal({"roads.dbf", "roads.shp", "roads.shp.xml", "roads.shx"}, Directory.GetFiles(target).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub CadDatasetCopiesOnlyTheDrawingToTheRerootedFolder()
+        Dim source As DirectoryInfo = NewFolder().CreateSubdirectory("cad")
+        File.WriteAllText(Path.Combine(source.FullName, "site.dwg"), "drawing")
+        File.WriteAllText(Path.Combine(source.FullName, "site.dwg.xml"), "metadata")
+        Dim offline As DirectoryInfo = NewFolder()
+        Dim offlinePath As String = Nothing
+
+        Assert.True(New FileSystem(offline).CadDataset(New FileInfo(Path.Combine(source.FullName, "site.dwg")), offlinePath))
+
+        Dim target As String = Galrono.Compass.BusinessLayer.Common.IO.FileSystem.RepathTargetDirectory(source.FullName, offline.FullName)
+        Assert.Equal(Path.Combine(target, "site.dwg"), offlinePath)
+        Assert.Equal("drawing", File.ReadAllText(offlinePath))
+        Assert.Equal({"site.dwg"}, Directory.GetFiles(target).Select(Function(f) Path.GetFileName(f)).ToArray())
+    End Sub
+
 End Class
