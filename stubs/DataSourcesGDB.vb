@@ -125,7 +125,12 @@ End Class
 
 <ProgId("esriDataSourcesGDB.SdeWorkspaceFactory")>
 Public Class SdeWorkspaceFactoryClass
-    Implements IWorkspaceFactory, IWorkspaceFactory2, IWorkspaceFactoryStatus
+    Implements IWorkspaceFactory, IWorkspaceFactory2, IWorkspaceFactoryStatus, ISetDefaultConnectionInfo
+    ' The default connection parameters a login dialog offers next time (kept for the process, as the one real factory does).
+    Friend Shared DefaultParameters As String()
+    Public Sub SetParameters(Server As String, Instance As String, User As String, Password As String, Version As String) Implements ISetDefaultConnectionInfo.SetParameters
+        DefaultParameters = {Server, Instance, User, Password, Version}
+    End Sub
     Public ReadOnly Property WorkspaceDescription(plural As Boolean) As String Implements IWorkspaceFactory.WorkspaceDescription
         Get
             Return "Spatial Database Connection" & If(plural, "s", "")

@@ -98,7 +98,7 @@ Public Interface ISaveAs
 End Interface
 
 Public Interface ISetDefaultConnectionInfo
-    Function SetParameters(ParamArray args() As Object) As Object
+    Sub SetParameters(Server As String, Instance As String, User As String, Password As String, Version As String)
 End Interface
 
 Public Interface ITin

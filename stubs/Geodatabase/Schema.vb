@@ -231,7 +231,21 @@ Public Class WorkspaceNameClass
     Implements IWorkspaceName, IName
     Public Property BrowseName As String Implements IWorkspaceName.BrowseName
     Public Property Category As String Implements IWorkspaceName.Category
+    Private W_Props As IPropertySet
+    ' A name given only its path names its DATABASE by that path.
     Public Property ConnectionProperties As IPropertySet Implements IWorkspaceName.ConnectionProperties
+        Get
+            If W_Props Is Nothing AndAlso Not String.IsNullOrEmpty(PathName) Then
+                Dim p As IPropertySet = New PropertySetClass
+                p.SetProperty("DATABASE", PathName)
+                Return p
+            End If
+            Return W_Props
+        End Get
+        Set(value As IPropertySet)
+            W_Props = value
+        End Set
+    End Property
     Public Property PathName As String Implements IWorkspaceName.PathName
     Public Property WorkspaceFactoryProgID As String Implements IWorkspaceName.WorkspaceFactoryProgID
     Public ReadOnly Property WorkspaceFactory As IWorkspaceFactory Implements IWorkspaceName.WorkspaceFactory
