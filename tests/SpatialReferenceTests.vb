@@ -1,0 +1,213 @@
+Imports ESRI.ArcGIS.Geometry
+Imports Galrono.Compass.Map.Arccommon
+Imports Galrono.Compass.Map.Arccommon.SpatialReference
+Imports Biz = Galrono.Compass.BusinessLayer.Spatial
+Imports ProjNet.CoordinateSystems
+Imports ProjNet.CoordinateSystems.Transformations
+
+Public Class SpatialReferenceTests
+
+    Friend Shared ReadOnly Factory As ISpatialReferenceFactory2 = New SpatialReferenceEnvironment()
+
+    ' British National Grid with the OSGB36 to WGS 84 shift of EPSG 1314 (the "Petroleum" transformation).
+    Friend Const BngWithShift As String = "PROJCS[""BNG"",GEOGCS[""OSGB 1936"",DATUM[""OSGB_1936"",SPHEROID[""Airy 1830"",6377563.396,299.3249646],TOWGS84[446.448,-125.157,542.06,0.15,0.247,0.842,-20.489]],PRIMEM[""Greenwich"",0],UNIT[""degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""latitude_of_origin"",49],PARAMETER[""central_meridian"",-2],PARAMETER[""scale_factor"",0.9996012717],PARAMETER[""false_easting"",400000],PARAMETER[""false_northing"",-100000],UNIT[""metre"",1]]"
+
+    Friend Shared Function BngToWgs84(x As Double, y As Double) As Double()
+        Dim bng = New CoordinateSystemFactory().CreateFromWkt(BngWithShift)
+        Return New CoordinateTransformationFactory().CreateFromCoordinateSystems(bng, GeographicCoordinateSystem.WGS84).MathTransform.Transform(New Double() {x, y})
+    End Function
+
+    Friend Shared Function Geom(type As Biz.SpatialReferenceType, ParamArray xy As Double()) As Biz.Geometry
+        Dim result As New Biz.Geometry(type)
+        For i = 0 To xy.Length - 1 Step 2
+            result.CoordinateCollection.Add(New Biz.Coordinate(xy(i), xy(i + 1)))
+        Next
+        Return result
+    End Function
+
+    Friend Shared Function Square(x As Double, y As Double, side As Double) As Biz.Geometry
+        Return Geom(Biz.SpatialReferenceType.Polygon, x, y, x, y + side, x + side, y + side, x + side, y)
+    End Function
+
+    Private Shared Function Area(polygon As IGeometry) As Double
+        Dim rings = CType(polygon, IGeometryCollection)
+        Dim total As Double
+        For r = 0 To rings.GeometryCount - 1
+            Dim pts = CType(rings.Geometry(r), IPointCollection)
+            For i = 0 To pts.PointCount - 2
+                total += pts.Point(i).X * pts.Point(i + 1).Y - pts.Point(i + 1).X * pts.Point(i).Y
+            Next
+        Next
+        Return Math.Abs(total) / 2
+    End Function
+
+    <Fact>
+    Public Sub BusinessGeometriesBecomeArcObjectsGeometriesInWgs84ByDefault()
+        Dim input As New Biz.GeometryCollection From {Geom(Biz.SpatialReferenceType.Point, 1, 2, 3, 4), Square(0, 0, 1), Geom(Biz.SpatialReferenceType.Linestring, 5, 5, 6, 7), Geom(Biz.SpatialReferenceType.Line, 8, 8, 9, 9)}
+
+        Dim result As AOGeometryCollection = New SpatialReferenceToAOGeometries(input).GeometryCollection
+
+        Assert.Equal({esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryPolygon, esriGeometryType.esriGeometryPolyline},
+                     Enumerable.Range(0, result.Count).Select(Function(i) result(i).GeometryType).ToArray())
+        Assert.Equal({3.0, 4.0}, {CType(result(1), IPoint).X, CType(result(1), IPoint).Y})
+        Dim ring = CType(result(2), IPointCollection)
+        Assert.Equal(5, ring.PointCount)
+        Assert.Equal({0.0, 0.0}, {ring.Point(4).X, ring.Point(4).Y})
+        Assert.Equal(7.0, CType(result(3), IPointCollection).Point(1).Y)
+        For i = 0 To result.Count - 1
+            Assert.Equal(4326, result(i).SpatialReference.FactoryCode)
+            Assert.IsAssignableFrom(Of IGeographicCoordinateSystem)(result(i).SpatialReference)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub BusinessGeometriesTakeTheGivenReference()
+        Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
+        Dim result = New SpatialReferenceToAOGeometries(New Biz.GeometryCollection From {Square(0, 0, 1)}, bng).GeometryCollection
+        Assert.Same(bng, result(0).SpatialReference)
+    End Sub
+
+    <Fact>
+    Public Sub ProjectedEnvelopeComesBackAsAClosedRingInWgs84()
+        ' Web Mercator x = R * lon and y = R * ln(tan(45° + lat / 2)) with R = 6378137: 10° gives these.
+        Dim envelope As IEnvelope = New EnvelopeClass()
+        envelope.PutCoords(0, 0, 1113194.9079327357, 1118889.9748579594)
+        envelope.SpatialReference = Factory.CreateProjectedCoordinateSystem(3857)
+
+        Dim result = New AOGeometriesToSpatialReference(envelope, Nothing).ComapssGeometries
+
+        Dim ring = Assert.Single(result).CoordinateCollection
+        Assert.Equal(Biz.SpatialReferenceType.Polygon, result(0).Type)
+        Assert.Equal(5, ring.Count)
+        Assert.Equal({ring(0).X, ring(0).Y}, {ring(4).X, ring(4).Y})
+        Assert.Equal({"0,0", "0,10", "10,0", "10,10"}, ring.Take(4).Select(Function(c) Math.Round(c.X, 7) & "," & Math.Round(c.Y, 7)).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EnvelopeWithATransformationIsShiftedToWgs84()
+        Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
+        Dim envelope As IEnvelope = New EnvelopeClass()
+        envelope.PutCoords(530000, 180000, 531000, 181000)
+        envelope.SpatialReference = bng
+        Dim transformation = New ESRITransformations(bng).DefaultTransformation
+
+        Dim ring = New AOGeometriesToSpatialReference(envelope, transformation).ComapssGeometries(0).CoordinateCollection
+
+        Dim expected = {BngToWgs84(530000, 180000), BngToWgs84(530000, 181000), BngToWgs84(531000, 181000), BngToWgs84(531000, 180000)}
+        For Each e In expected
+            Assert.Contains(ring, Function(c) Math.Abs(c.X - e(0)) < 0.000000001 AndAlso Math.Abs(c.Y - e(1)) < 0.000000001)
+        Next
+        ' Near Trafalgar Square, about 51.51 N 0.12 W.
+        Assert.InRange(ring(0).Y, 51.5, 51.52)
+        Assert.InRange(ring(0).X, -0.14, -0.1)
+    End Sub
+
+    <Fact>
+    Public Sub UnionOfPolygonsReplacesTheFirstAndIgnoresOtherTypes()
+        Dim collection = New SpatialReferenceToAOGeometries(New Biz.GeometryCollection From {Square(0, 0, 2), Geom(Biz.SpatialReferenceType.Point, 9, 9), Square(1, 1, 2)}).GeometryCollection
+        Dim first = collection(0)
+
+        Dim union = collection.Polygons()
+
+        Assert.Same(first, union)
+        Assert.Equal(7.0, Area(union), 9)
+        Assert.Equal(1, CType(union, IGeometryCollection).GeometryCount)
+    End Sub
+
+    <Fact>
+    Public Sub UnionIsNothingWithoutPolygons()
+        Dim collection = New SpatialReferenceToAOGeometries(New Biz.GeometryCollection From {Geom(Biz.SpatialReferenceType.Point, 1, 1)}).GeometryCollection
+        Assert.Null(collection.Polygons())
+    End Sub
+
+    <Fact>
+    Public Sub ReferenceToGeometryJoinsDisjointPolygons()
+        Dim reference As New Biz.Reference()
+        reference.GeometryCollection.Add(Square(0, 0, 1))
+        reference.GeometryCollection.Add(Square(5, 5, 2))
+
+        Dim result = Conversion.Extents.ToGeometry(reference)
+
+        Assert.Equal(2, CType(result, IGeometryCollection).GeometryCount)
+        Assert.Equal(5.0, Area(result), 9)
+    End Sub
+
+    <Fact>
+    Public Sub HighPrecisionCopyLeavesTheGivenReferenceAlone()
+        Dim original = Factory.CreateProjectedCoordinateSystem(27700)
+        Dim before = CType(original, ISpatialReferenceResolution).XYResolution(True)
+
+        Dim result = Conversion.Extents.HighPrecisionSpatialReference(original)
+
+        Assert.NotSame(original, result)
+        Assert.Equal(27700, result.FactoryCode)
+        Assert.True(CType(result, IControlPrecision2).IsHighPrecision)
+        Assert.False(CType(original, IControlPrecision2).IsHighPrecision)
+        Assert.Equal(before, CType(original, ISpatialReferenceResolution).XYResolution(True))
+        Dim resolution = CType(result, ISpatialReferenceResolution).XYResolution(True)
+        Assert.True(resolution < before)
+        Assert.True(CType(result, ISpatialReferenceTolerance).XYTolerance >= resolution)
+        Assert.Null(Conversion.Extents.HighPrecisionSpatialReference(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub ReferencePairFallsBackAndClearsInPlace()
+        Dim geographic As New Biz.Reference(), projected As New Biz.Reference()
+        Assert.False(New ArcMapSpatialReferences(geographic, projected).OK)
+        geographic.GeometryCollection.Add(Square(0, 0, 1))
+        projected.GeometryCollection.Add(Square(0, 0, 1))
+
+        Dim pair As New ArcMapSpatialReferences(geographic)
+        Assert.True(pair.OK)
+        Assert.Same(geographic, pair.ProjectedSpatialReference)
+        pair = New ArcMapSpatialReferences(geographic, projected)
+        Assert.Same(projected, pair.ProjectedSpatialReference)
+        pair.Clear()
+        Assert.Empty(geographic.GeometryCollection)
+        Assert.Empty(projected.GeometryCollection)
+        Assert.False(pair.OK)
+    End Sub
+
+    <Fact>
+    Public Sub SpatialFilterHoldsTheSearchAreaProjectedIntoTheTarget()
+        Dim area = New SpatialReferenceToAOGeometries(New Biz.GeometryCollection From {Square(530000, 180000, 1000)}, Factory.CreateProjectedCoordinateSystem(27700)).GeometryCollection(0)
+
+        Dim filter = SpatialReferenceClass.GetSpatialFilter(area, SpatialReferenceClass.WGS84SpatialReference())
+
+        Dim shape = CType(filter.Geometry, IPointCollection)
+        Dim expected = BngToWgs84(530000, 180000)
+        Assert.Equal(expected(0), shape.Point(0).X, 9)
+        Assert.Equal(expected(1), shape.Point(0).Y, 9)
+        Assert.Equal(4326, CType(filter.Geometry, IGeometry).SpatialReference.FactoryCode)
+        Assert.Equal("SHAPE", filter.GeometryField)
+        Assert.Equal(ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects, CType(filter.SpatialRel, ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum))
+        Assert.Null(SpatialReferenceClass.GetSpatialFilter(Nothing, SpatialReferenceClass.WGS84SpatialReference()))
+    End Sub
+
+    <Fact>
+    Public Sub SearchAreaIsTheFirstGeometryOfAGeographicReferenceOnly()
+        Dim reference As New Biz.Reference()
+        reference.GeometryCollection.Add(Square(1, 2, 3))
+        reference.GeometryCollection.Add(Geom(Biz.SpatialReferenceType.Point, 0, 0))
+
+        Dim area = Search.GetSearchArea(reference)
+
+        Assert.Equal(esriGeometryType.esriGeometryPolygon, area.GeometryType)
+        Assert.Equal(4326, area.SpatialReference.FactoryCode)
+        Assert.Equal(4.0, area.Envelope.XMax)
+        reference.CoordinateSystem = Biz.CoordinateSystemType.Projected
+        Assert.Null(Search.GetSearchArea(reference))
+    End Sub
+
+    <Fact>
+    Public Sub DatasetSearchGeometryKeepsAnAreaInItsOwnReference()
+        Dim area = Search.GetSearchArea(New Biz.Reference With {.GeometryCollection = New Biz.GeometryCollection From {Square(1, 2, 3)}})
+
+        Dim result = Search.DatasetSearchGeometry(Nothing, area)
+
+        Assert.Same(area, result)
+        Assert.Equal({1.0, 2.0, 4.0, 5.0}, {result.Envelope.XMin, result.Envelope.YMin, result.Envelope.XMax, result.Envelope.YMax})
+        Assert.Null(Search.DatasetSearchGeometry(Nothing, Nothing))
+    End Sub
+
+End Class
