@@ -30,13 +30,13 @@ Public MustInherit Class LocalGdbWorkspaceFactory
     Friend MustOverride Sub Make(path As String)
 
     Private Function Full(path As String) As String
-        Return System.IO.Path.GetFullPath(path).TrimEnd(System.IO.Path.DirectorySeparatorChar)
+        Return GdbWorkspace.Normal(path)
     End Function
 
     Public Function Create(WorkspaceDirectory As String, Name As String, ConnectionProperties As IPropertySet, hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
         If Not Name.EndsWith(Extension, StringComparison.OrdinalIgnoreCase) Then Name &= Extension
         Dim p As String = Full(Path.Combine(WorkspaceDirectory, Name))
-        If Not Directory.Exists(WorkspaceDirectory) Then Throw GdbWorkspace.Fail("The folder " & WorkspaceDirectory & " does not exist.")
+        If Not Directory.Exists(Full(WorkspaceDirectory)) Then Throw GdbWorkspace.Fail("The folder " & WorkspaceDirectory & " does not exist.")
         If OnDisk(p) Then Throw GdbWorkspace.Fail("The workspace " & p & " already exists.")
         Make(p)
         Return GdbName.OfWorkspace(GdbWorkspace.ForPath(p, esriWorkspaceType.esriLocalDatabaseWorkspace, Me))
@@ -151,7 +151,7 @@ Public Class SdeWorkspaceFactoryClass
         For i As Integer = 0 To CType(names, Object()).Length - 1
             lines.Add(CStr(names(i)) & "=" & CStr(values(i)))
         Next
-        Dim p As String = Path.Combine(WorkspaceDirectory, Name)
+        Dim p As String = GdbWorkspace.Normal(Path.Combine(WorkspaceDirectory, Name))
         File.WriteAllLines(p, lines)
         Return New WorkspaceNameClass With {.PathName = p, .BrowseName = Path.GetFileNameWithoutExtension(Name), .ConnectionProperties = ConnectionProperties, .WorkspaceFactoryProgID = "esriDataSourcesGDB.SdeWorkspaceFactory"}
     End Function
@@ -162,10 +162,7 @@ Public Class SdeWorkspaceFactoryClass
     End Function
     Public Function Open(ConnectionProperties As IPropertySet, hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.Open
         Dim g As SdeGeodatabase = SdeServer.Connect(ConnectionProperties)
-        Dim ws As Sde3Workspace = Nothing
-        ws = CType(GdbWorkspace.ForPath(g.Key & "|" & Guid.NewGuid().ToString(), esriWorkspaceType.esriRemoteDatabaseWorkspace, Me, Function() New Sde3Workspace), Sde3Workspace)
-        ws.Path = ""
-        ws.Geodatabase = g
+        Dim ws As New Sde3Workspace With {.Path = "", .Kind = esriWorkspaceType.esriRemoteDatabaseWorkspace, .Factory = Me, .Geodatabase = g}
         ws.All = g.Store.All : ws.DomainList = g.Store.DomainList
         ws.Props = ConnectionProperties
         g.Connections.Add(ws)

@@ -1,7 +1,8 @@
 ' Stand-in for ESRI.ArcGIS.Geodatabase: the in-memory geodatabase engine (workspaces, datasets, tables, feature classes, rows, cursors), not the real library.
 '
 ' Internal API for other stand-in factories (Friend):
-'   GdbWorkspace.ForPath(path, type, factory)  the one store of that full path (made on first call, kept for the process)
+'   GdbWorkspace.ForPath(path, type, factory)  the one store of that full path (made on first call, kept for the process;
+'                                              GdbWorkspace.Normal(path) is its key and PathName)
 '   GdbWorkspace.Find(path)                    the store of that path or Nothing
 '   ws.AddClass(name, fields, shapeFieldName, featureDataset)   a new GdbTable (feature class when fields hold a geometry field)
 '   ws.AddFeatureDataset(name, spatialReference), ws.Item(name)  datasets by name (case ignored), ws.All
@@ -24,19 +25,25 @@ Public Class GdbWorkspace
     Friend Factory As IWorkspaceFactory
     Friend Props As IPropertySet
 
+    ' The full path, "\" read as the folder separator, without a trailing separator: the key of a store.
+    Friend Shared Function Normal(path As String) As String
+        Return System.IO.Path.GetFullPath(path.Replace("\"c, System.IO.Path.DirectorySeparatorChar)).TrimEnd(System.IO.Path.DirectorySeparatorChar)
+    End Function
+
     Friend Shared Function Find(path As String) As GdbWorkspace
         Dim ws As GdbWorkspace = Nothing
         SyncLock Stores
-            Stores.TryGetValue(path, ws)
+            Stores.TryGetValue(Normal(path), ws)
         End SyncLock
         Return ws
     End Function
 
-    Friend Shared Function ForPath(path As String, kind As esriWorkspaceType, factory As IWorkspaceFactory, Optional make As Func(Of GdbWorkspace) = Nothing) As GdbWorkspace
+    Friend Shared Function ForPath(path As String, kind As esriWorkspaceType, factory As IWorkspaceFactory) As GdbWorkspace
+        path = Normal(path)
         SyncLock Stores
             Dim ws As GdbWorkspace = Nothing
             If Not Stores.TryGetValue(path, ws) Then
-                ws = If(make Is Nothing, New GdbWorkspace, make())
+                ws = New GdbWorkspace
                 ws.Path = path : ws.Kind = kind : ws.Factory = factory
                 Stores(path) = ws
             End If
