@@ -245,17 +245,19 @@ Public Class SDEConnectionTests
     Public Sub CacheByPropertySetKeepsOnlyASuccessfulConnection()
         Dim server As String = Nothing
         Dim g As SdeGeodatabase = NewGeodatabase(server)
+        Dim osa As IPropertySet = New SDEWorkspace().SetPropertySet(server, Instance, "parcels", "SDE.DEFAULT", True, "", "")
         Dim cache As SDEConnectionCollection = SDEConnectionCollection.Connections
         Dim refused As IWorkspace = Nothing
 
-        Dim shown As List(Of String) = Dialogs(Sub() refused = cache.GetWorkspace(Account(server, "wrong")))
-        Dim opened As IWorkspace = cache.GetWorkspace(Account(server))
+        Dim shown As List(Of String) = Dialogs(Sub() refused = cache.GetWorkspace(osa))
+        g.AllowsOSA = True
+        Dim opened As IWorkspace = cache.GetWorkspace(osa)
         g.Running = False
 
         Assert.Null(refused)
-        Assert.Single(shown)
+        Assert.Equal(2, shown.Count)
         Assert.NotNull(opened)
-        Assert.Same(opened, cache.GetWorkspace(Account(server)))
+        Assert.Same(opened, cache.GetWorkspace(osa))
     End Sub
 
     <Fact>
@@ -275,17 +277,24 @@ Public Class SDEConnectionTests
     End Sub
 
     <Fact>
-    Public Sub GetConnectionGivesAKeyWithoutThePassword()
+    Public Sub GetConnectionGivesAKeyOfTheOpenedWorkspaceWithoutThePassword()
         Dim server As String = Nothing
         NewGeodatabase(server)
         Dim cache As SDEConnectionCollection = SDEConnectionCollection.Connections
+        Dim key As EsriGeodatabaseConnection = Nothing
 
-        Dim key As EsriGeodatabaseConnection = cache.GetConnection(Account(server))
+        ' The dialog never takes the password from the property set, so it asks for it.
+        Dialogs(Sub() key = cache.GetConnection(Account(server)),
+                Sub(login)
+                    Field(Of TextBox)(login, "TextBoxPassword").Text = "secret"
+                    Field(Of Button)(login, "ButtonOK").PerformClick()
+                End Sub)
 
-        Assert.Equal({server, Instance, "parcels", "SDE.DEFAULT", "DBMS", "gis", ""}, {key.ServerName, key.InstanceName, key.DatabaseName, key.Version, key.Mode, key.UserName, key.Password})
-        Assert.False(key.OSA)
+        Assert.Equal({server, Instance, "parcels", "SDE.DEFAULT", "gis", ""}, {key.ServerName, key.InstanceName, key.DatabaseName, key.Version, key.UserName, key.Password})
+        ' Cached under the property set's key, which has the same ID.
         Assert.True(cache.Contains(key))
-        Assert.Equal(key, cache.GetWorkspaceKey(cache(key)))
+        Assert.False(cache.ContainsKey(key))
+        Assert.Equal(key, cache.GetWorkspaceKey(cache.GetWorkspace(Account(server))))
     End Sub
 
     <Fact>
