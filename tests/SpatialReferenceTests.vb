@@ -1,4 +1,5 @@
 Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.Geodatabase
 Imports Galrono.Compass.Map.Arccommon
 Imports Galrono.Compass.Map.Arccommon.SpatialReference
 Imports Biz = Galrono.Compass.BusinessLayer.Spatial
@@ -40,6 +41,97 @@ Public Class SpatialReferenceTests
         Next
         Return Math.Abs(total) / 2
     End Function
+
+    ''' <summary>A new file geodatabase feature class with SHAPE of the given type and reference, holding the shapes.</summary>
+    Friend Shared Function NewFeatureClass(shapeType As esriGeometryType, reference As ISpatialReference, ParamArray shapes As IGeometry()) As IFeatureClass
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "gc-" & Guid.NewGuid().ToString("N")))
+        Dim workspace = CType(CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass().Create(folder.FullName, "data", Nothing, 0), ESRI.ArcGIS.esriSystem.IName).Open(), IFeatureWorkspace)
+        Dim fields As IFields = New FieldsClass()
+        Dim oid As IFieldEdit = New Field() With {.Name = "OBJECTID", .Type = esriFieldType.esriFieldTypeOID}
+        Dim definition As IGeometryDefEdit = New GeometryDefClass() With {.GeometryType = shapeType, .SpatialReference = reference}
+        Dim shape As IFieldEdit = New Field() With {.Name = "SHAPE", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = CType(definition, IGeometryDef)}
+        CType(fields, IFieldsEdit).AddField(CType(oid, IField))
+        CType(fields, IFieldsEdit).AddField(CType(shape, IField))
+        Dim result = workspace.CreateFeatureClass("features", fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
+        For Each g In shapes
+            Dim feature = result.CreateFeature()
+            g.SpatialReference = reference
+            feature.Shape = g
+            feature.Store()
+        Next
+        Return result
+    End Function
+
+    ''' <summary>A path, ring or multipoint through the given x, y pairs.</summary>
+    Friend Shared Function Part(Of T As {IGeometry, New})(ParamArray xy As Double()) As T
+        Dim result As New T()
+        For i = 0 To xy.Length - 1 Step 2
+            Dim p As IPoint = New PointClass()
+            p.PutCoords(xy(i), xy(i + 1))
+            CType(result, IPointCollection).AddPoint(p)
+        Next
+        Return result
+    End Function
+
+    Friend Shared Function Multipart(Of T As {IGeometry, New})(ParamArray parts As IGeometry()) As T
+        Dim result As New T()
+        For Each g In parts
+            CType(result, IGeometryCollection).AddGeometry(g)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>A feature class in British National Grid: a two-path polyline, a polygon of two outer rings and a point.</summary>
+    Private Shared Function MixedFeatures() As IFeatureClass
+        Dim line = Multipart(Of PolylineClass)(Part(Of PathClass)(530000, 180000, 530500, 180500), Part(Of PathClass)(531000, 181000, 531500, 181000, 531500, 181500))
+        Dim polygon = Multipart(Of PolygonClass)(Part(Of RingClass)(520000, 170000, 520000, 171000, 521000, 171000, 521000, 170000, 520000, 170000),
+                                                 Part(Of RingClass)(525000, 175000, 525000, 176000, 526000, 176000, 526000, 175000, 525000, 175000))
+        Dim point As IPoint = New PointClass()
+        point.PutCoords(540000, 190000)
+        Return NewFeatureClass(esriGeometryType.esriGeometryPolyline, Factory.CreateProjectedCoordinateSystem(27700), line, polygon, point)
+    End Function
+
+    <Fact>
+    Public Sub FeaturesGiveOneGeometryPerPartShiftedToWgs84()
+        Dim features = MixedFeatures()
+        Dim transformation = New ESRITransformations(features).DefaultTransformation
+
+        Dim result = New AOGeometriesToSpatialReference(features, transformation).ComapssGeometries
+
+        Assert.Equal({Biz.SpatialReferenceType.Line, Biz.SpatialReferenceType.Line, Biz.SpatialReferenceType.Polygon, Biz.SpatialReferenceType.Polygon, Biz.SpatialReferenceType.Point}, result.Select(Function(g) g.Type).ToArray())
+        Dim path = result(1).CoordinateCollection
+        Assert.Equal(3, path.Count)
+        Dim expected = BngToWgs84(531500, 181500)
+        Assert.Equal(expected(0), path(2).X, 9)
+        Assert.Equal(expected(1), path(2).Y, 9)
+        Dim ring = result(3).CoordinateCollection
+        Assert.Equal(5, ring.Count)
+        Assert.Equal({ring(0).X, ring(0).Y}, {ring(4).X, ring(4).Y})
+        expected = BngToWgs84(526000, 176000)
+        Assert.Contains(ring, Function(c) Math.Abs(c.X - expected(0)) < 0.000000001 AndAlso Math.Abs(c.Y - expected(1)) < 0.000000001)
+        expected = BngToWgs84(540000, 190000)
+        Assert.Equal(expected(0), result(4).CoordinateCollection(0).X, 9)
+    End Sub
+
+    <Fact>
+    Public Sub FeaturesNotInWgs84KeepTheirStoredCoordinates()
+        Dim features = MixedFeatures()
+
+        Dim result = New AOGeometriesToSpatialReference(features, New ESRITransformations(features).DefaultTransformation, False).ComapssGeometries
+
+        Assert.Equal(5, result.Count)
+        Assert.Equal({530500.0, 180500.0}, {result(0).CoordinateCollection(1).X, result(0).CoordinateCollection(1).Y})
+        Assert.Equal({540000.0, 190000.0}, {result(4).CoordinateCollection(0).X, result(4).CoordinateCollection(0).Y})
+        Assert.Equal(4, result(2).CoordinateCollection.Select(Function(c) c.X & "," & c.Y).Distinct().Count())
+        Assert.Contains(result(2).CoordinateCollection, Function(c) c.X = 521000 AndAlso c.Y = 171000)
+    End Sub
+
+    <Fact>
+    Public Sub DatasetThatIsNotAGeodatasetThrowsToTheCaller()
+        Dim workspace = CType(CType(MixedFeatures(), IDataset).Workspace, IDataset)
+        Dim area = Search.GetSearchArea(New Biz.Reference With {.GeometryCollection = New Biz.GeometryCollection From {Square(1, 2, 3)}})
+        Assert.Throws(Of InvalidCastException)(Function() Search.DatasetSearchGeometry(workspace, area))
+    End Sub
 
     <Fact>
     Public Sub BusinessGeometriesBecomeArcObjectsGeometriesInWgs84ByDefault()

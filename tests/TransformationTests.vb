@@ -86,10 +86,17 @@ Public Class TransformationTests
     End Sub
 
     <Fact>
-    Public Sub FeatureClassThatIsNothingGivesNoTransformation()
-        Dim transformations As New ESRITransformations(CType(Nothing, ESRI.ArcGIS.Geodatabase.IFeatureClass))
-        Assert.True(transformations.OK)
-        Assert.Null(transformations.DefaultTransformation)
+    Public Sub FeatureClassGivesTheTransformationOfItsReference()
+        Dim features = SpatialReferenceTests.NewFeatureClass(esriGeometryType.esriGeometryPoint, Factory.CreateGeographicCoordinateSystem(4269))
+        Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
+
+        Assert.Same(TransformationsSingleton.Transformations("42694326"), New ESRITransformations(features).DefaultTransformation.GeoTransformation)
+        Dim towardsBng As New ESRITransformations(features, bng)
+        Assert.True(towardsBng.OK)
+        Assert.Null(towardsBng.DefaultTransformation)
+        Dim none As New ESRITransformations(CType(Nothing, ESRI.ArcGIS.Geodatabase.IFeatureClass))
+        Assert.True(none.OK)
+        Assert.Null(none.DefaultTransformation)
     End Sub
 
     <Fact>

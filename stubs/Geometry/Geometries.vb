@@ -267,11 +267,41 @@ Public Class EnvelopeClass
     Inherits GeometryBase
     Implements IEnvelope
     Private Empty As Boolean = True
+    ''' <summary>XMin, YMin, XMax, YMax; setting any of them makes the envelope non-empty.</summary>
+    Private Bounds(3) As Double
 
     Public Property XMin As Double Implements IEnvelope.XMin
+        Get
+            Return Bounds(0)
+        End Get
+        Set(value As Double)
+            Bounds(0) = value : Empty = False
+        End Set
+    End Property
     Public Property YMin As Double Implements IEnvelope.YMin
+        Get
+            Return Bounds(1)
+        End Get
+        Set(value As Double)
+            Bounds(1) = value : Empty = False
+        End Set
+    End Property
     Public Property XMax As Double Implements IEnvelope.XMax
+        Get
+            Return Bounds(2)
+        End Get
+        Set(value As Double)
+            Bounds(2) = value : Empty = False
+        End Set
+    End Property
     Public Property YMax As Double Implements IEnvelope.YMax
+        Get
+            Return Bounds(3)
+        End Get
+        Set(value As Double)
+            Bounds(3) = value : Empty = False
+        End Set
+    End Property
 
     Public Sub PutCoords(xMin As Double, yMin As Double, xMax As Double, yMax As Double) Implements IEnvelope.PutCoords
         Me.XMin = Math.Min(xMin, xMax) : Me.XMax = Math.Max(xMin, xMax)
@@ -367,7 +397,9 @@ Public Class EnvelopeClass
         Return If(Empty, NtsOf.Factory.CreatePolygon(), NtsOf.Factory.ToGeometry(New Nts.Envelope(XMin, XMax, YMin, YMax)))
     End Function
     Friend Overrides Function Copy() As GeometryBase
-        Return CType(MemberwiseClone(), GeometryBase)
+        Dim result = CType(MemberwiseClone(), EnvelopeClass)
+        result.Bounds = CType(Bounds.Clone(), Double())
+        Return result
     End Function
 End Class
 
