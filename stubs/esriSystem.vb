@@ -48,7 +48,7 @@ Public Interface IUID
 End Interface
 
 Public Interface IUnitConverter
-    Property ConvertUnits As Object
+    Function ConvertUnits(value As Double, inUnits As esriUnits, outUnits As esriUnits) As Double
 End Interface
 
 Public Class NamesEnumerator
@@ -75,7 +75,15 @@ Public Class PropertySetClass
     End Function
 End Class
 
+' Converts lengths through metres per unit.
 Public Class UnitConverter
+    Implements IUnitConverter
+    Private Shared ReadOnly Metres As New Dictionary(Of esriUnits, Double) From {
+        {esriUnits.esriInches, 0.0254}, {esriUnits.esriPoints, 0.0254 / 72}, {esriUnits.esriFeet, 0.3048},
+        {esriUnits.esriMillimeters, 0.001}, {esriUnits.esriCentimeters, 0.01}, {esriUnits.esriMeters, 1}, {esriUnits.esriKilometers, 1000}}
+    Public Function ConvertUnits(value As Double, inUnits As esriUnits, outUnits As esriUnits) As Double Implements IUnitConverter.ConvertUnits
+        Return value * Metres(inUnits) / Metres(outUnits)
+    End Function
 End Class
 
 Public Enum esriLicenseProductCode
@@ -93,15 +101,21 @@ Public Enum esriLicenseStatus
 End Enum
 
 Public Enum esriUnits
-    esriInches = 0
-    esriMeters = 1
+    esriUnknownUnits = 0
+    esriInches = 1
+    esriPoints = 2
+    esriFeet = 3
+    esriMillimeters = 7
+    esriCentimeters = 8
+    esriMeters = 9
+    esriKilometers = 10
 End Enum
 
-Public Class tagRECT
-    Public Property bottom As Object
-    Public Property left As Object
-    Public Property right As Object
-    Public Property top As Object
-End Class
+Public Structure tagRECT
+    Public left As Integer
+    Public top As Integer
+    Public right As Integer
+    Public bottom As Integer
+End Structure
 
 End Namespace

@@ -1,12 +1,15 @@
-' Stand-in for stdole: a plain replacement for the ArcObjects types the library calls, not the real library.
+' Stand-in for stdole (OLE's font object), which needs ole32 and cannot run here; not the real library.
 Namespace stdole
 
 Public Interface IFontDisp
-    Property Name As Object
-    Property Size As Object
+    Property Name As String
+    Property Size As Decimal
 End Interface
 
 Public Class StdFont
+    Implements IFontDisp
+    Public Property Name As String = "MS Sans Serif" Implements IFontDisp.Name
+    Public Property Size As Decimal = 8 Implements IFontDisp.Size
 End Class
 
 End Namespace

@@ -19,7 +19,7 @@ Namespace Dialogs
         ''' <remarks></remarks>
         Public Shared Sub AddLayerDialog(ByVal mapControl As ESRI.ArcGIS.Controls.IMapControl2)
             Dim oDlg As New OpenFileDialog
-
+            If oDlg.ShowDialog() = Windows.Forms.DialogResult.OK Then Call New Layers.Preview(mapControl).File(New FileInfo(oDlg.FileName))
         End Sub
 
 
