@@ -103,7 +103,7 @@ Namespace SpatialReference
                             ' Expanding by a ratio of 1.5 leaves a margin around the graphics. For
                             ' example, an envelope 100 wide becomes 150 wide about the same
                             ' centre.
-                            refreshEnvelope.Envelope.Expand(1.5, 1.5, True)
+                            refreshEnvelope.Expand(1.5, 1.5, True)
                             mapControl.ActiveView.Extent = refreshEnvelope.Envelope
                         End If
                     Else
