@@ -4,12 +4,6 @@ Namespace ESRI.ArcGIS.Carto
 Public Class AnnotationFeatureClassDescription
 End Class
 
-Public Class CadFeatureLayer
-End Class
-
-Public Class CadLayer
-End Class
-
 Public Class ElementCollection
     Inherits ElementCollectionClass
 End Class
@@ -25,34 +19,7 @@ Public Class ElementCollectionClass
     End Function
 End Class
 
-Public Class FDOGraphicsLayerFactory
-    Inherits FDOGraphicsLayerFactoryClass
-End Class
-
-Public Class FDOGraphicsLayerFactoryClass
-    Implements IFDOGraphicsLayerFactory
-    Public Property OpenGraphicsLayer As Object Implements IFDOGraphicsLayerFactory.OpenGraphicsLayer
-End Class
-
-Public Class FeatureLayerClass
-    Implements IFeatureLayer
-    Public Property FeatureClass As Object Implements IFeatureLayer.FeatureClass
-    Public Property Name As Object Implements IFeatureLayer.Name
-End Class
-
 Public Class GraphicsLayerScale
-End Class
-
-Public Class GroupLayer
-    Inherits GroupLayerClass
-End Class
-
-Public Class GroupLayerClass
-    Implements IGroupLayer
-    Public Function Add(ParamArray args() As Object) As Object Implements IGroupLayer.Add
-        Throw New NotImplementedException()
-    End Function
-    Public Property Name As Object Implements IGroupLayer.Name
 End Class
 
 Public Interface IActiveView
@@ -72,20 +39,6 @@ End Interface
 
 Public Interface IAnnotationFeature
     Property Annotation As Object
-End Interface
-
-Public Interface ICadLayer
-    Property CadDrawingDataset As Object
-    Property Name As Object
-End Interface
-
-Public Interface ICompositeLayer
-    Property Count As Object
-    Property Layer As Object
-End Interface
-
-Public Interface IDataLayer
-    Property DataSourceName As Object
 End Interface
 
 Public Interface IElement
@@ -112,25 +65,6 @@ Public Interface IEnumLayer
     Property [Next] As Object
 End Interface
 
-Public Interface IFDOAttributeConversion
-    Function SetupAttributeConversion2(ParamArray args() As Object) As Object
-End Interface
-
-Public Interface IFDOGraphicsLayer2
-    Function BeginAddElements(ParamArray args() As Object) As Object
-    Function DoAddFeature(ParamArray args() As Object) As Object
-    Function EndAddElements(ParamArray args() As Object) As Object
-End Interface
-
-Public Interface IFDOGraphicsLayerFactory
-    Property OpenGraphicsLayer As Object
-End Interface
-
-Public Interface IFeatureLayer
-    Property FeatureClass As Object
-    Property Name As Object
-End Interface
-
 Public Interface IFeatureSelection
     Property SelectionSet As Object
 End Interface
@@ -141,10 +75,6 @@ End Interface
 
 Public Interface IFillShapeElement
     Property Symbol As Object
-End Interface
-
-Public Interface IGdbRasterCatalogLayer
-    Function Setup(ParamArray args() As Object) As Object
 End Interface
 
 Public Interface IGraphicElement
@@ -169,16 +99,6 @@ Public Interface IGraphicsLayerScale
     Property Units As Object
 End Interface
 
-Public Interface IGroupLayer
-    Function Add(ParamArray args() As Object) As Object
-    Property Name As Object
-End Interface
-
-Public Interface ILayer
-    Property Name As Object
-    Property Valid As Object
-End Interface
-
 Public Interface ILineElement
     Property Symbol As Object
 End Interface
@@ -191,14 +111,6 @@ Public Interface IMap
     Property Layers As Object
     Function MoveLayer(ParamArray args() As Object) As Object
     Property SpatialReference As ESRI.ArcGIS.Geometry.ISpatialReference
-End Interface
-
-Public Interface IMapDocument
-    Function Close(ParamArray args() As Object) As Object
-    Property Map As Object
-    Property MapCount As Object
-    Function Open(ParamArray args() As Object) As Object
-    Function SaveAs(ParamArray args() As Object) As Object
 End Interface
 
 Public Interface IMapFrame
@@ -216,48 +128,13 @@ End Interface
 Public Interface IPolygonElement
 End Interface
 
-Public Interface IRasterLayer
-    Function CreateFromDataset(ParamArray args() As Object) As Object
-    Function CreateFromFilePath(ParamArray args() As Object) As Object
-    Property Name As Object
-End Interface
-
-Public Interface ITinLayer
-    Property Dataset As Object
-    Property Name As Object
-End Interface
-
 Public Class LineElement
-End Class
-
-Public Class MapDocument
 End Class
 
 Public Class MarkerElement
 End Class
 
 Public Class PolygonElement
-End Class
-
-Public Class RasterLayer
-    Inherits RasterLayerClass
-End Class
-
-Public Class RasterLayerClass
-    Implements IRasterLayer
-    Public Function CreateFromDataset(ParamArray args() As Object) As Object Implements IRasterLayer.CreateFromDataset
-        Throw New NotImplementedException()
-    End Function
-    Public Function CreateFromFilePath(ParamArray args() As Object) As Object Implements IRasterLayer.CreateFromFilePath
-        Throw New NotImplementedException()
-    End Function
-    Public Property Name As Object Implements IRasterLayer.Name
-End Class
-
-Public Class TinLayerClass
-    Implements ITinLayer
-    Public Property Dataset As Object Implements ITinLayer.Dataset
-    Public Property Name As Object Implements ITinLayer.Name
 End Class
 
 Public Enum esriViewDrawPhase

@@ -2,7 +2,15 @@
 Namespace ESRI.ArcGIS.DataSourcesRaster
 
 Public Interface IRasterWorkspace
-    Property OpenRasterDataset As Object
+    Function OpenRasterDataset(ByVal name As String) As ESRI.ArcGIS.Geodatabase.IRasterDataset
 End Interface
+
+Public Interface IRasterProps
+    ReadOnly Property Width As Integer
+    ReadOnly Property Height As Integer
+End Interface
+
+Public Class RasterWorkspaceFactory
+End Class
 
 End Namespace

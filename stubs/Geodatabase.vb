@@ -207,8 +207,8 @@ Public Interface IGeoDatabaseBridge
 End Interface
 
 Public Interface IGeoDataset
-    Property Extent As Object
-    Property SpatialReference As Object
+    ReadOnly Property Extent As ESRI.ArcGIS.Geometry.IEnvelope
+    ReadOnly Property SpatialReference As ESRI.ArcGIS.Geometry.ISpatialReference
 End Interface
 
 Public Interface IGeometricNetworkName
