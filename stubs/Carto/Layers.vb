@@ -10,6 +10,8 @@ Namespace ESRI.ArcGIS.Carto
 Public Interface ILayer
     Property Name As String
     ReadOnly Property Valid As Boolean
+    ''' <summary>The spatial reference the layer is drawn in.</summary>
+    Property SpatialReference As ISpatialReference
 End Interface
 
 Public Interface IDataLayer
@@ -85,6 +87,7 @@ Public MustInherit Class LayerBase
     ''' <summary>The layer-file record a layer was read with (see MapDocument.vb).</summary>
     Friend Record As String()
     Public Property Name As String Implements ILayer.Name
+    Public Property DisplaySpatialReference As ISpatialReference Implements ILayer.SpatialReference
     ''' <summary>The dataset the layer draws; Nothing when its source is missing.</summary>
     Friend MustOverride Property Data As Object
     Public Overridable ReadOnly Property Valid As Boolean Implements ILayer.Valid
