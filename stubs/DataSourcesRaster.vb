@@ -10,7 +10,4 @@ Public Interface IRasterProps
     ReadOnly Property Height As Integer
 End Interface
 
-Public Class RasterWorkspaceFactory
-End Class
-
 End Namespace

@@ -21,7 +21,7 @@ Public MustInherit Class FileWorkspaceFactoryBase
 
     Public Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
         Dim folder As String = Path.GetFullPath(fileName).TrimEnd(Path.DirectorySeparatorChar)
-        If Not IsWorkspace(folder) Then Throw New COMException(GetType().Name & " cannot open " & folder)
+        If Not IsWorkspace(folder) Then Throw New COMException(Me.GetType().Name & " cannot open " & folder)
         Return MakeWorkspace(folder)
     End Function
 
@@ -46,7 +46,7 @@ Public MustInherit Class FileWorkspaceFactoryBase
 
     Friend ReadOnly Property ProgID As String
         Get
-            Return CType(Attribute.GetCustomAttribute(GetType(), GetType(ProgIdAttribute)), ProgIdAttribute).Value
+            Return CType(Attribute.GetCustomAttribute(Me.GetType(), GetType(ProgIdAttribute)), ProgIdAttribute).Value
         End Get
     End Property
 End Class

@@ -128,7 +128,7 @@ Friend MustInherit Class FileDataset
     Public MustOverride ReadOnly Property Type As esriDatasetType Implements IDataset.Type
     Public ReadOnly Property Category As String Implements IDataset.Category
         Get
-            Return GetType().Name
+            Return Me.GetType().Name
         End Get
     End Property
     Public ReadOnly Property FullName As IName Implements IDataset.FullName
