@@ -44,6 +44,18 @@ Public MustInherit Class FileWorkspaceFactoryBase
         Return result
     End Function
 
+    Public ReadOnly Property WorkspaceDescription(ByVal plural As Boolean) As String Implements IWorkspaceFactory.WorkspaceDescription
+        Get
+            Return Me.GetType().Name.Replace("WorkspaceFactory", If(plural, " workspaces", " workspace"))
+        End Get
+    End Property
+
+    Public ReadOnly Property WorkspaceType As esriWorkspaceType Implements IWorkspaceFactory.WorkspaceType
+        Get
+            Return esriWorkspaceType.esriFileSystemWorkspace
+        End Get
+    End Property
+
     Friend ReadOnly Property ProgID As String
         Get
             Return CType(Attribute.GetCustomAttribute(Me.GetType(), GetType(ProgIdAttribute)), ProgIdAttribute).Value

@@ -60,6 +60,12 @@ Friend Class FolderWorkspace
         End Get
     End Property
 
+    Public ReadOnly Property AllDatasets(ByVal type As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
+        Get
+            Return New DatasetEnum(Datasets(type))
+        End Get
+    End Property
+
     Public Function OpenRasterDataset(ByVal name As String) As IRasterDataset Implements IRasterWorkspace.OpenRasterDataset
         Dim file As String = FileRules.FilesWith(m_Path, FileRules.RasterExtensions).FirstOrDefault(Function(f) String.Equals(Path.GetFileName(f), name, StringComparison.OrdinalIgnoreCase))
         If file Is Nothing AndAlso Not System.IO.File.Exists(Path.Combine(m_Path, name, "hdr.adf")) Then Throw New COMException("No raster dataset " & name & " in " & m_Path)
@@ -73,6 +79,28 @@ Friend Class FolderWorkspace
 
     Public Function IsTin(ByVal name As String) As Boolean Implements ITinWorkspace.IsTin
         Return System.IO.File.Exists(Path.Combine(m_Path, name, "tdenv.adf"))
+    End Function
+End Class
+
+''' <summary>The name of a file dataset; opening reopens it through its workspace factory.</summary>
+Public Class FileDatasetName
+    Implements IDatasetName, IName
+    Friend Kind As esriDatasetType = esriDatasetType.esriDTRasterDataset
+    Public Property Category As String Implements IDatasetName.Category
+    Public Property Name As String Implements IDatasetName.Name
+    Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
+    Public ReadOnly Property Type As esriDatasetType Implements IDatasetName.Type
+        Get
+            Return Kind
+        End Get
+    End Property
+    Public Function Open() As Object Implements IName.Open
+        Dim ws As Object = CType(WorkspaceName, IName).Open()
+        Select Case Kind
+            Case esriDatasetType.esriDTTin : Return CType(ws, ITinWorkspace).OpenTin(Name)
+            Case esriDatasetType.esriDTCadDrawing : Return CType(ws, ICadDrawingWorkspace).OpenCadDrawingDataset(Name)
+            Case Else : Return CType(ws, IRasterWorkspace).OpenRasterDataset(Name)
+        End Select
     End Function
 End Class
 
@@ -107,7 +135,7 @@ Friend MustInherit Class FileDataset
     Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
         m_Workspace = workspace
         m_Name = name
-        BrowseName = name
+        _BrowseName = name
     End Sub
     Friend ReadOnly Property FilePath As String
         Get
@@ -119,7 +147,7 @@ Friend MustInherit Class FileDataset
             Return m_Name
         End Get
     End Property
-    Public Property BrowseName As String Implements IDataset.BrowseName
+    Public ReadOnly Property BrowseName As String Implements IDataset.BrowseName
     Public ReadOnly Property Workspace As IWorkspace Implements IDataset.Workspace
         Get
             Return m_Workspace
@@ -136,11 +164,7 @@ Friend MustInherit Class FileDataset
             Dim ws As IWorkspaceName = New WorkspaceNameClass()
             ws.PathName = m_Workspace.PathName
             ws.WorkspaceFactoryProgID = CType(m_Workspace.WorkspaceFactory, FileWorkspaceFactoryBase).ProgID
-            Dim result As New DatasetNameClass()
-            result.Name = m_Name
-            result.Type = Type
-            result.WorkspaceName = ws
-            Return result
+            Return New FileDatasetName With {.Name = m_Name, .Kind = Type, .WorkspaceName = ws}
         End Get
     End Property
     Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
@@ -151,9 +175,9 @@ Friend MustInherit Class FileDataset
     Public Function CanCopy() As Boolean Implements IDataset.CanCopy
         Return True
     End Function
-    Public Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IDataset Implements IDataset.Copy
+    Public Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
         FileRules.CopyDataset(FilePath, copyWorkspace.PathName, copyName)
-        Return Reopen(copyWorkspace, copyName)
+        Return CType(Reopen(copyWorkspace, copyName), IDataset).FullName
     End Function
     Protected MustOverride Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
 End Class
@@ -186,6 +210,9 @@ End Class
 Friend Class RasterFileDataset
     Inherits FileDataset
     Implements IRasterDataset, IGeoDataset, IRasterProps
+    Private Function CopyRaster(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IName Implements IRasterDataset.Copy
+        Return Copy(copyName, copyWorkspace)
+    End Function
     Private m_Read As Boolean
     Private m_Width, m_Height As Integer
     Private m_Extent As IEnvelope
