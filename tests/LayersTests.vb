@@ -242,7 +242,7 @@ Public Class LayersTests
         Dim cover As DirectoryInfo = MakeCoverage(NewFolder(), "streams", "arc.adf", "pat.adf")
         Dim layers As IList(Of ILayer) = New Directory().GetCoverageLayers(cover)
         Assert.Equal({"arc", "polygon"}, layers.Select(Function(l) l.Name).OrderBy(Function(n) n).ToArray())
-        Assert.Equal("arc", CType(New Directory().GetCoverageFeatureClass("streams/arc", cover.Parent), IDataset).Name)
+        Assert.Equal("arc", CType(New Directory().GetCoverageFeatureClass("streams:arc", cover.Parent), IDataset).Name)
     End Sub
 
     <Fact>

@@ -3,7 +3,8 @@
 '   map <name>                                    starts a map (documents only; a layer file holds layer lines only)
 '   <kind> <name> <factory ProgID> <workspace path> <dataset name>
 '                                                 one layer; kind is feature, cadfeature, graphics, raster, tin, cad or
-'                                                 rastercatalog; a class inside a feature dataset is named "dataset/class"
+'                                                 rastercatalog; a class of a drawing, coverage or VPF library is named
+'                                                 "dataset:class"
 '   group <name>  ...  end                        a group layer and its members
 ' Layers are listed top first. Opening reopens each source through its workspace factory (made from the ProgID,
 ' OpenFromFile on the path, a relative path taken from the document's folder); a source that no longer opens
@@ -134,18 +135,7 @@ Friend Module LayerFiles
                 Case "tin" : layer.Data = CType(ws, ITinWorkspace).OpenTin(name)
                 Case "cad" : layer.Data = CType(ws, ICadDrawingWorkspace).OpenCadDrawingDataset(name)
                 Case "rastercatalog" : layer.Data = CType(ws, IRasterWorkspaceEx).OpenRasterCatalog(name)
-                Case Else
-                    Dim slash As Integer = name.IndexOf("/"c)
-                    If slash < 0 Then
-                        layer.Data = CType(ws, IFeatureWorkspace).OpenFeatureClass(name)
-                    Else
-                        Dim subsets As IEnumDataset = CType(ws, IFeatureWorkspace).OpenFeatureDataset(name.Substring(0, slash)).Subsets
-                        Dim ds As IDataset = subsets.Next()
-                        While ds IsNot Nothing AndAlso Not String.Equals(ds.Name, name.Substring(slash + 1), StringComparison.OrdinalIgnoreCase)
-                            ds = subsets.Next()
-                        End While
-                        layer.Data = ds
-                    End If
+                Case Else : layer.Data = CType(ws, IFeatureWorkspace).OpenFeatureClass(name)
             End Select
         Catch ex As Exception
             layer.Data = Nothing
@@ -197,7 +187,7 @@ Friend Module LayerFiles
         Dim wsPath As String = ws.PathName
         If relative Then wsPath = RelativePath(folder, wsPath)
         Dim name As String = ds.Name
-        If TypeOf ds Is IFeatureClass AndAlso CType(ds, IFeatureClass).FeatureDataset IsNot Nothing Then name = CType(CType(ds, IFeatureClass).FeatureDataset, IDataset).Name & "/" & name
+        If TypeOf ws Is FileFeatureWorkspace AndAlso CType(ds, IFeatureClass).FeatureDataset IsNot Nothing Then name = CType(ds, IFeatureClass).FeatureDataset.Name & ":" & name
         lines.Add(String.Join(Tab, {kind, layer.Name, progId, wsPath, name}))
     End Sub
 

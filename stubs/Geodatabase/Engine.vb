@@ -140,7 +140,7 @@ Public Class GdbWorkspace
     Public Function CreateTable(Name As String, Fields As IFields, CLSID As Object, EXTCLSID As Object, ConfigKeyword As String) As ITable Implements IFeatureWorkspace.CreateTable
         Return AddClass(Name, Fields, Nothing)
     End Function
-    Public Function OpenFeatureClass(Name As String) As IFeatureClass Implements IFeatureWorkspace.OpenFeatureClass
+    Public Overridable Function OpenFeatureClass(Name As String) As IFeatureClass Implements IFeatureWorkspace.OpenFeatureClass
         Dim t As GdbTable = Typed(Of GdbTable)(Name, "feature class")
         If t.ShapeIndex < 0 Then Throw Fail("The table " & Name & " is not a feature class.")
         Return t

@@ -66,15 +66,11 @@ Public Class Field
             F_Editable = value
         End Set
     End Property
-    Public Property Clone As Object Implements IClone.Clone
-        Get
-            Dim c As Field = CType(MemberwiseClone(), Field)
-            If TypeOf F_Def Is GeometryDefClass Then c.F_Def = CType(F_Def, GeometryDefClass).Copy()
-            Return c
-        End Get
-        Set(value As Object)
-        End Set
-    End Property
+    Public Function Clone() As IClone Implements IClone.Clone
+        Dim c As Field = CType(MemberwiseClone(), Field)
+        If TypeOf F_Def Is GeometryDefClass Then c.F_Def = CType(F_Def, GeometryDefClass).Copy()
+        Return c
+    End Function
 End Class
 
 Public Class FieldsClass
@@ -248,7 +244,7 @@ Public Class WorkspaceNameClass
             Return WorkspaceFactory.WorkspaceType
         End Get
     End Property
-    Public Function Open(ParamArray args() As Object) As Object Implements IName.Open
+    Public Function Open() As Object Implements IName.Open
         Dim factory As IWorkspaceFactory = WorkspaceFactory
         If Not String.IsNullOrEmpty(PathName) Then Return factory.OpenFromFile(PathName, 0)
         Return factory.Open(ConnectionProperties, 0)
@@ -265,7 +261,7 @@ Public MustInherit Class GdbName
     Public Property Name As String Implements IDatasetName.Name
     Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
     Public MustOverride ReadOnly Property Type As esriDatasetType Implements IDatasetName.Type
-    Public Function Open(ParamArray args() As Object) As Object Implements IName.Open
+    Public Function Open() As Object Implements IName.Open
         If WorkspaceName Is Nothing Then Throw GdbWorkspace.Fail("The name has no workspace name.")
         Dim ws As IWorkspace = CType(WorkspaceName, IName).Open()
         Dim g As GdbWorkspace = TryCast(ws, GdbWorkspace)
@@ -432,15 +428,11 @@ Public Class CodedValueDomain
             Return Codes(Index).Key
         End Get
     End Property
-    Public Property Clone As Object Implements IClone.Clone
-        Get
-            Dim c As New CodedValueDomain With {.Description = Description, .FieldType = FieldType, .MergePolicy = MergePolicy, .Name = Name, .SplitPolicy = SplitPolicy}
-            c.Codes.AddRange(Codes)
-            Return c
-        End Get
-        Set(value As Object)
-        End Set
-    End Property
+    Public Function Clone() As IClone Implements IClone.Clone
+        Dim c As New CodedValueDomain With {.Description = Description, .FieldType = FieldType, .MergePolicy = MergePolicy, .Name = Name, .SplitPolicy = SplitPolicy}
+        c.Codes.AddRange(Codes)
+        Return c
+    End Function
 End Class
 
 Public Interface IEnumSubtype
