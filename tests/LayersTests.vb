@@ -18,7 +18,12 @@ Friend Module LayerData
 
     Friend Function WriteShapefile(ByVal folder As String, ByVal name As String) As FileInfo
         Dim f As New GeometryFactory()
-        Dim features = TownPoints.Select(Function(c, i) CType(New Feature(f.CreatePoint(c), New AttributesTable From {{"ID", i}}), IFeature))
+        Dim features As New List(Of NetTopologySuite.Features.IFeature)
+        For i As Integer = 0 To TownPoints.Length - 1
+            Dim attributes As New AttributesTable()
+            attributes.Add("ID", i)
+            features.Add(New Feature(f.CreatePoint(TownPoints(i)), attributes))
+        Next
         Dim shp As String = Path.Combine(folder, name & ".shp")
         Shapefile.WriteAllFeatures(features, shp)
         Return New FileInfo(shp)
@@ -129,7 +134,7 @@ Public Class LayersTests
     Public Sub AscWithTooFewValuesIsRefused()
         Dim asc As FileInfo = WriteAsc(NewFolder(), "dem")
         IO.File.WriteAllText(asc.FullName, "ncols 3" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 1" & vbLf & "1 2 3" & vbLf)
-        Assert.ThrowsAny(Of Exception)(Sub() New File().GetASCRasterLayer(asc))
+        Assert.ThrowsAny(Of Exception)(Function() New File().GetASCRasterLayer(asc))
     End Sub
 
     <Fact>
@@ -249,7 +254,7 @@ Public Class LayersTests
     Public Sub CoverageWorkspaceNeedsAnInfoFolder()
         Dim cover As DirectoryInfo = MakeCoverage(NewFolder(), "streams", "arc.adf")
         IO.Directory.Delete(Path.Combine(cover.Parent.FullName, "info"))
-        Assert.ThrowsAny(Of Exception)(Sub() New Directory().GetCoverageLayers(cover))
+        Assert.ThrowsAny(Of Exception)(Function() New Directory().GetCoverageLayers(cover))
     End Sub
 
     <Fact>

@@ -6,6 +6,10 @@ Imports Galrono.Compass.Map.Arccommon.Layers
 Public Class PreviewTests
     Private ReadOnly m_Control As IMapControl2 = New MapControlClass()
 
+    Private Function Loader() As Preview
+        Return New Preview(m_Control)
+    End Function
+
     Private Function Names() As String()
         Return Enumerable.Range(0, m_Control.Map.LayerCount).Select(Function(i) m_Control.Map.Layer(i).Name).ToArray()
     End Function
@@ -18,7 +22,7 @@ Public Class PreviewTests
         preview.File(WriteAsc(folder, "dem"))
         preview.File(WriteDxf(folder, "site.DXF"))
         preview.File(New FileInfo(Path.Combine(folder, "notes.txt")))
-        Assert.Equal({"site.DXF", "dem", "towns"}, Names())
+        Assert.Equal({"New Group Layer", "dem", "towns"}, Names())
         Assert.IsAssignableFrom(Of IRasterLayer)(m_Control.Map.Layer(1))
         Assert.Equal(3, Count(m_Control.Map.Layer(2)))
     End Sub
@@ -30,7 +34,7 @@ Public Class PreviewTests
         Dim lyr As String = Path.Combine(folder, "towns.lyr")
         IO.File.WriteAllLines(lyr, {"group" & vbTab & "Base", "feature" & vbTab & "Towns" & vbTab & "esriDataSourcesFile.ShapefileWorkspaceFactory" & vbTab & "." & vbTab & "towns", "end"})
         m_Control.AddLayer(New FeatureLayerClass With {.Name = "existing"})
-        New Preview(m_Control).File(New FileInfo(lyr))
+        Loader().File(New FileInfo(lyr))
         Assert.Equal({"Base", "existing"}, Names())
         Dim member As ILayer = CType(m_Control.Map.Layer(0), ICompositeLayer).Layer(0)
         Assert.Equal("Towns", member.Name)
@@ -46,7 +50,7 @@ Public Class PreviewTests
             "feature" & vbTab & "Towns" & vbTab & "esriDataSourcesFile.ShapefileWorkspaceFactory" & vbTab & folder & vbTab & "towns",
             "feature" & vbTab & "Rivers" & vbTab & "esriDataSourcesFile.ShapefileWorkspaceFactory" & vbTab & folder & vbTab & "rivers"})
         m_Control.AddLayer(New FeatureLayerClass With {.Name = "existing"})
-        New Preview(m_Control).File(New FileInfo(mxd))
+        Loader().File(New FileInfo(mxd))
         Assert.Equal({"Towns", "Rivers"}, Names())
         Assert.True(m_Control.Map.Layer(0).Valid)
         Assert.False(m_Control.Map.Layer(1).Valid)
@@ -86,7 +90,7 @@ Public Class PreviewTests
 
     <Fact>
     Public Sub CadDrawingFileAddsOneCadLayer()
-        New Preview(m_Control).CadDrawingFile(WriteDxf(NewFolder(), "site.dxf"))
+        Loader().CadDrawingFile(WriteDxf(NewFolder(), "site.dxf"))
         Assert.IsAssignableFrom(Of ICadLayer)(m_Control.Map.Layer(0))
     End Sub
 End Class

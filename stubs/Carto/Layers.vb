@@ -226,6 +226,9 @@ Public Class GroupLayerClass
     Inherits LayerBase
     Implements IGroupLayer, ICompositeLayer
     Private ReadOnly m_Layers As New List(Of ILayer)
+    Public Sub New()
+        Name = "New Group Layer"
+    End Sub
     Friend Overrides Property Data As Object
         Get
             Return m_Layers

@@ -193,7 +193,7 @@ Friend Module LayerFiles
 
     Private Function RelativePath(ByVal folder As String, ByVal target As String) As String
         Dim from As New Uri(folder.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar)
-        Dim rel As String = Uri.UnescapeDataString(from.MakeRelativeUri(New Uri(Path.GetFullPath(target))).ToString()).Replace("/"c, Path.DirectorySeparatorChar)
+        Dim rel As String = Uri.UnescapeDataString(from.MakeRelativeUri(New Uri(Path.GetFullPath(target).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar)).ToString()).Replace("/"c, Path.DirectorySeparatorChar).TrimEnd(Path.DirectorySeparatorChar)
         Return If(rel.Length = 0, ".", rel)
     End Function
 End Module
