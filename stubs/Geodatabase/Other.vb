@@ -54,8 +54,8 @@ Public Interface IRaster
 End Interface
 
 Public Interface IRasterCatalog
-    Property RasterFieldIndex As Object
-    Property RasterFieldName As Object
+    ReadOnly Property RasterFieldIndex As Integer
+    ReadOnly Property RasterFieldName As String
 End Interface
 
 Public Interface IRasterCatalogItem
@@ -63,9 +63,9 @@ Public Interface IRasterCatalogItem
 End Interface
 
 Public Interface IRasterDataset
-    Property CompleteName As Object
-    Function Copy(ParamArray args() As Object) As Object
-    Property Format As Object
+    ReadOnly Property CompleteName As String
+    Function Copy(copyName As String, copyWorkspace As IWorkspace) As ESRI.ArcGIS.esriSystem.IName
+    ReadOnly Property Format As String
 End Interface
 
 Public Interface IRasterDataset2
@@ -84,9 +84,9 @@ Public Interface IRasterValue
 End Interface
 
 Public Interface IRasterWorkspaceEx
-    Property CreateRasterCatalog As Object
-    Property OpenRasterCatalog As Object
-    Property OpenRasterDataset As Object
+    Function CreateRasterCatalog(Name As String, Fields As IFields, ShapeFieldName As String, RasterFieldName As String, ConfigKeyword As String) As IRasterCatalog
+    Function OpenRasterCatalog(Name As String) As IRasterCatalog
+    Function OpenRasterDataset(Name As String) As IRasterDataset
 End Interface
 
 Public Interface IRelationshipClassContainer
@@ -98,18 +98,21 @@ Public Interface ISaveAs
 End Interface
 
 Public Interface ISetDefaultConnectionInfo
-    Function SetParameters(ParamArray args() As Object) As Object
+    Sub SetParameters(Server As String, Instance As String, User As String, Password As String, Version As String)
 End Interface
 
 Public Interface ITin
-    Function SaveAs(ParamArray args() As Object) As Object
+    Sub SaveAs(newName As String, Optional overwrite As Object = Nothing)
 End Interface
 
 Public Interface ITinWorkspace
-    Property OpenTin As Object
+    Function OpenTin(name As String) As ITin
+    Function IsTin(name As String) As Boolean
 End Interface
 
+''' <summary>The name of a raster dataset of a folder (see DataSourcesFile/FolderDatasets.vb).</summary>
 Public Class RasterDatasetNameClass
+    Inherits ESRI.ArcGIS.DataSourcesFile.FileDatasetName
     Implements IRasterDatasetName
 End Class
 
