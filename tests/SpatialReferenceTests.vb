@@ -126,6 +126,84 @@ Public Class SpatialReferenceTests
         Assert.Contains(result(2).CoordinateCollection, Function(c) c.X = 521000 AndAlso c.Y = 171000)
     End Sub
 
+    Private Class TextLikeElement
+        Inherits ESRI.ArcGIS.Carto.GraphicElementBase
+    End Class
+
+    Private Shared Function Elements(ParamArray items As ESRI.ArcGIS.Carto.IElement()) As ESRI.ArcGIS.Carto.IElementCollection
+        Dim result As ESRI.ArcGIS.Carto.IElementCollection = New ESRI.ArcGIS.Carto.ElementCollectionClass()
+        For Each e In items
+            result.Add(e)
+        Next
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub ElementsGiveMarkersLinesAndPolygonsAndSkipTheRest()
+        Dim point As IPoint = New PointClass()
+        point.PutCoords(1, 2)
+        Dim line = Multipart(Of PolylineClass)(Part(Of PathClass)(0, 0, 1, 1), Part(Of PathClass)(5, 5, 6, 6, 7, 5))
+        Dim area = Multipart(Of PolygonClass)(Part(Of RingClass)(0, 0, 0, 1, 1, 1, 1, 0, 0, 0))
+        Dim collection = Elements(New ESRI.ArcGIS.Carto.MarkerElementClass With {.Geometry = point}, New TextLikeElement With {.Geometry = point},
+                                  New ESRI.ArcGIS.Carto.LineElementClass With {.Geometry = line}, New ESRI.ArcGIS.Carto.PolygonElementClass With {.Geometry = area})
+
+        Dim result = New AOGeometriesToSpatialReference(collection).ComapssGeometries
+
+        Assert.Equal({Biz.SpatialReferenceType.Point, Biz.SpatialReferenceType.Line, Biz.SpatialReferenceType.Line, Biz.SpatialReferenceType.Polygon}, result.Select(Function(g) g.Type).ToArray())
+        Assert.Equal({1.0, 2.0}, {result(0).CoordinateCollection(0).X, result(0).CoordinateCollection(0).Y})
+        Assert.Equal({7.0, 5.0}, {result(2).CoordinateCollection(2).X, result(2).CoordinateCollection(2).Y})
+        Assert.Equal(5, result(3).CoordinateCollection.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ElementsWithATransformationAreShiftedOnlyWhenAskedForWgs84()
+        Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
+        Dim marker = Function()
+                         Dim point As IPoint = New PointClass With {.SpatialReference = bng}
+                         point.PutCoords(530000, 180000)
+                         Return Elements(New ESRI.ArcGIS.Carto.MarkerElementClass With {.Geometry = point})
+                     End Function
+        Dim transformation = New ESRITransformations(bng).DefaultTransformation
+
+        Dim shifted = New AOGeometriesToSpatialReference(marker(), bng, transformation, True).ComapssGeometries(0).CoordinateCollection(0)
+        Dim kept = New AOGeometriesToSpatialReference(marker(), bng, transformation, False).ComapssGeometries(0).CoordinateCollection(0)
+
+        Dim expected = BngToWgs84(530000, 180000)
+        Assert.Equal(expected(0), shifted.X, 9)
+        Assert.Equal(expected(1), shifted.Y, 9)
+        Assert.Equal({530000.0, 180000.0}, {kept.X, kept.Y})
+    End Sub
+
+    <Fact>
+    Public Sub MapTakesTheLayersReferenceAndItsExtentWidenedByATenth()
+        Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
+        Dim layer As New ESRI.ArcGIS.Carto.FeatureLayerClass With {.FeatureClass = NewFeatureClass(esriGeometryType.esriGeometryPolygon, bng, Multipart(Of PolygonClass)(Part(Of RingClass)(0, 0, 0, 500, 1000, 500, 1000, 0, 0, 0)))}
+        Dim map As New ESRI.ArcGIS.Carto.MapClass()
+
+        SpatialReferenceClass.SetSpatialReference(map, layer)
+
+        Assert.Same(bng, map.SpatialReference)
+        Dim extent = CType(map, ESRI.ArcGIS.Carto.IActiveView).Extent
+        Assert.Equal({-100.0, -50.0, 1100.0, 550.0}, {extent.XMin, extent.YMin, extent.XMax, extent.YMax})
+    End Sub
+
+    <Fact>
+    Public Sub MapTakesTheChildsReferenceAndTheGroupsExtent()
+        Dim wgs84 = SpatialReferenceClass.WGS84SpatialReference()
+        Dim child As New ESRI.ArcGIS.Carto.FeatureLayerClass With {.FeatureClass = NewFeatureClass(esriGeometryType.esriGeometryPolygon, wgs84, Multipart(Of PolygonClass)(Part(Of RingClass)(0, 0, 0, 10, 10, 10, 10, 0, 0, 0)))}
+        Dim other As New ESRI.ArcGIS.Carto.FeatureLayerClass With {.FeatureClass = NewFeatureClass(esriGeometryType.esriGeometryPolygon, wgs84, Multipart(Of PolygonClass)(Part(Of RingClass)(20, 20, 20, 30, 30, 30, 30, 20, 20, 20)))}
+        Dim group As New ESRI.ArcGIS.Carto.GroupLayerClass()
+        group.Add(child)
+        group.Add(other)
+        Dim map As New ESRI.ArcGIS.Carto.MapClass()
+
+        SpatialReferenceClass.SetSpatialReference(map, group, child)
+
+        Assert.Same(wgs84, map.SpatialReference)
+        Dim extent = CType(map, ESRI.ArcGIS.Carto.IActiveView).Extent
+        Assert.Equal({-3.0, -3.0, 33.0, 33.0}, {extent.XMin, extent.YMin, extent.XMax, extent.YMax})
+    End Sub
+
     <Fact>
     Public Sub DatasetThatIsNotAGeodatasetThrowsToTheCaller()
         Dim workspace = CType(CType(MixedFeatures(), IDataset).Workspace, IDataset)

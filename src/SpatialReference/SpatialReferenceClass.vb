@@ -38,7 +38,7 @@ Public Class SpatialReferenceClass
             dataset = groupLayer
             If Not dataset.Extent Is Nothing Then
                 activeView.Extent = dataset.Extent
-                activeView.FullExtent.Expand(activeView.Extent.Width / 10, activeView.Extent.Height / 10, True)
+                activeView.FullExtent.Expand(activeView.Extent.Width / 10, activeView.Extent.Height / 10, False)
                 activeView.Extent = activeView.FullExtent
             End If
             activeView.Refresh()
@@ -59,7 +59,7 @@ Public Class SpatialReferenceClass
             End If
             If Not dataset.Extent Is Nothing Then
                 activeView.Extent = dataset.Extent
-                activeView.FullExtent.Expand(activeView.Extent.Width / 10, activeView.Extent.Height / 10, True)
+                activeView.FullExtent.Expand(activeView.Extent.Width / 10, activeView.Extent.Height / 10, False)
                 activeView.Extent = activeView.FullExtent
             End If
             activeView.Refresh()
