@@ -204,6 +204,49 @@ Public Class SpatialReferenceTests
         Assert.Equal({-3.0, -3.0, 33.0, 33.0}, {extent.XMin, extent.YMin, extent.XMax, extent.YMax})
     End Sub
 
+    ''' <summary>A search source over one geodatabase whose layers all report the given WKT.</summary>
+    Private Class FakeSearchSource
+        Implements SpatialSearch.IGeoDatabaseSearch
+        Public Workspace As IFeatureWorkspace, Wkt As String
+        Public ReadOnly Property Featureworkspace As IFeatureWorkspace Implements SpatialSearch.IGeoDatabaseSearch.Featureworkspace
+            Get
+                Return Workspace
+            End Get
+        End Property
+        Public Function SpatialReference(layername As String) As String Implements SpatialSearch.IGeoDatabaseSearch.SpatialReference
+            Return Wkt
+        End Function
+        Public Function DatasetExists(datasetName As String, datasetType As esriDatasetType) As Boolean Implements SpatialSearch.IGeoDatabaseSearch.DatasetExists
+            Return True
+        End Function
+        Public Function FTableNameAndGeometryType(layername As String) As SpatialSearch.TableNameAndGeometry Implements SpatialSearch.IGeoDatabaseSearch.FTableNameAndGeometryType
+            Return New SpatialSearch.TableNameAndGeometry(layername, 1)
+        End Function
+        Public Function QuickSearch(selectGeometry As IGeometry, tableName As String, displayName As String, searchMethod As Biz.SearchOperator) As Boolean Implements SpatialSearch.IGeoDatabaseSearch.QuickSearch
+            Return False
+        End Function
+        Public Function AdvancedSearch(selectGeometry As IGeometry, featureClassName As String, tableName As String, displayName As String, searchMethod As Biz.SearchOperator) As Boolean Implements SpatialSearch.IGeoDatabaseSearch.AdvancedSearch
+            Return False
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub DatabaseSearchProjectsTheAreaIntoTheLayersReference()
+        Dim parcel = Multipart(Of PolygonClass)(Part(Of RingClass)(530000, 180000, 530000, 181000, 531000, 181000, 531000, 180000, 530000, 180000))
+        Dim features = NewFeatureClass(esriGeometryType.esriGeometryPolygon, Factory.CreateProjectedCoordinateSystem(27700), parcel)
+        Dim bngWkt = BngWithShift.Replace("]],PROJECTION", "],AUTHORITY[""EPSG"",""4277""]],PROJECTION").Replace("UNIT[""metre"",1]]", "UNIT[""metre"",1],AUTHORITY[""EPSG"",""27700""]]")
+        Dim source As New FakeSearchSource With {.Workspace = CType(CType(features, IDataset).Workspace, IFeatureWorkspace), .Wkt = bngWkt}
+        Dim centre = BngToWgs84(530500, 180500)
+        Dim search As New SpatialSearch.DatabaseSearch With {.Name = "features", .DisplayName = "features", .DatasetType = esriDatasetType.esriDTFeatureClass}
+        Dim settings As New Biz.Search With {.SearchType = Biz.SearchType.OuterBounds}
+        Dim near As New Biz.Reference(), far As New Biz.Reference()
+        near.GeometryCollection.Add(Square(centre(0) - 0.001, centre(1) - 0.001, 0.002))
+        far.GeometryCollection.Add(Square(centre(0) + 0.1, centre(1), 0.002))
+
+        Assert.True(search.Search(source, near, settings))
+        Assert.False(search.Search(source, far, settings))
+    End Sub
+
     <Fact>
     Public Sub DatasetThatIsNotAGeodatasetThrowsToTheCaller()
         Dim workspace = CType(CType(MixedFeatures(), IDataset).Workspace, IDataset)

@@ -216,6 +216,7 @@ Friend Module Projection
     Friend Function Transformer(source As ISpatialReference, target As ISpatialReference, shift As IGeoTransformation) As Func(Of Double(), Double())
         Dim s = CType(source, SpatialReferenceBase).System, t = CType(target, SpatialReferenceBase).System
         Dim steps As New List(Of MathTransform)
+        If s.EqualParams(t) Then Return Function(p) p
         Dim sg = Geographic(s), tg = Geographic(t)
         If TypeOf s Is ProjectedCoordinateSystem Then steps.Add(Factory.CreateFromCoordinateSystems(s, sg).MathTransform)
         Dim datum = TryCast(shift, GeoTransformationClass)
