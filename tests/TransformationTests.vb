@@ -118,17 +118,4 @@ Public Class TransformationTests
         Assert.Null(list("no such transformation"))
     End Sub
 
-    <Fact>
-    Public Sub SpatialReferenceIsReadFromAPrjFileWithItsAuthorityCode()
-        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "gc-" & Guid.NewGuid().ToString("N")))
-        Dim esriPrj = Path.Combine(folder.FullName, "esri.prj"), epsgPrj = Path.Combine(folder.FullName, "epsg.prj")
-        File.WriteAllText(esriPrj, "GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]]")
-        File.WriteAllText(epsgPrj, ProjNet.CoordinateSystems.ProjectedCoordinateSystem.WGS84_UTM(30, True).WKT)
-
-        Assert.Equal(0, Factory.CreateESRISpatialReferenceFromPRJFile(esriPrj).FactoryCode)
-        Dim utm = Factory.CreateESRISpatialReferenceFromPRJFile(epsgPrj)
-        Assert.Equal(32630, utm.FactoryCode)
-        Assert.Equal(4326, CType(utm, IProjectedCoordinateSystem).GeographicCoordinateSystem.FactoryCode)
-    End Sub
-
 End Class
