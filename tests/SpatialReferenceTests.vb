@@ -1,4 +1,5 @@
 Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.Geodatabase
 Imports Galrono.Compass.Map.Arccommon
 Imports Galrono.Compass.Map.Arccommon.SpatialReference
 Imports Biz = Galrono.Compass.BusinessLayer.Spatial
@@ -40,6 +41,218 @@ Public Class SpatialReferenceTests
         Next
         Return Math.Abs(total) / 2
     End Function
+
+    ''' <summary>A new file geodatabase feature class with SHAPE of the given type and reference, holding the shapes.</summary>
+    Friend Shared Function NewFeatureClass(shapeType As esriGeometryType, reference As ISpatialReference, ParamArray shapes As IGeometry()) As IFeatureClass
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "gc-" & Guid.NewGuid().ToString("N")))
+        Dim workspace = CType(CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass().Create(folder.FullName, "data", Nothing, 0), ESRI.ArcGIS.esriSystem.IName).Open(), IFeatureWorkspace)
+        Dim fields As IFields = New FieldsClass()
+        Dim oid As IFieldEdit = New Field() With {.Name = "OBJECTID", .Type = esriFieldType.esriFieldTypeOID}
+        Dim definition As IGeometryDefEdit = New GeometryDefClass() With {.GeometryType = shapeType, .SpatialReference = reference}
+        Dim shape As IFieldEdit = New Field() With {.Name = "SHAPE", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = CType(definition, IGeometryDef)}
+        CType(fields, IFieldsEdit).AddField(CType(oid, IField))
+        CType(fields, IFieldsEdit).AddField(CType(shape, IField))
+        Dim result = workspace.CreateFeatureClass("features", fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
+        For Each g In shapes
+            Dim feature = result.CreateFeature()
+            g.SpatialReference = reference
+            feature.Shape = g
+            feature.Store()
+        Next
+        Return result
+    End Function
+
+    ''' <summary>A path, ring or multipoint through the given x, y pairs.</summary>
+    Friend Shared Function Part(Of T As {IGeometry, New})(ParamArray xy As Double()) As T
+        Dim result As New T()
+        For i = 0 To xy.Length - 1 Step 2
+            Dim p As IPoint = New PointClass()
+            p.PutCoords(xy(i), xy(i + 1))
+            CType(result, IPointCollection).AddPoint(p)
+        Next
+        Return result
+    End Function
+
+    Friend Shared Function Multipart(Of T As {IGeometry, New})(ParamArray parts As IGeometry()) As T
+        Dim result As New T()
+        For Each g In parts
+            CType(result, IGeometryCollection).AddGeometry(g)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>A feature class in British National Grid: a two-path polyline, a polygon of two outer rings and a point.</summary>
+    Private Shared Function MixedFeatures() As IFeatureClass
+        Dim line = Multipart(Of PolylineClass)(Part(Of PathClass)(530000, 180000, 530500, 180500), Part(Of PathClass)(531000, 181000, 531500, 181000, 531500, 181500))
+        Dim polygon = Multipart(Of PolygonClass)(Part(Of RingClass)(520000, 170000, 520000, 171000, 521000, 171000, 521000, 170000, 520000, 170000),
+                                                 Part(Of RingClass)(525000, 175000, 525000, 176000, 526000, 176000, 526000, 175000, 525000, 175000))
+        Dim point As IPoint = New PointClass()
+        point.PutCoords(540000, 190000)
+        Return NewFeatureClass(esriGeometryType.esriGeometryPolyline, Factory.CreateProjectedCoordinateSystem(27700), line, polygon, point)
+    End Function
+
+    <Fact>
+    Public Sub FeaturesGiveOneGeometryPerPartShiftedToWgs84()
+        Dim features = MixedFeatures()
+        Dim transformation = New ESRITransformations(features).DefaultTransformation
+
+        Dim result = New AOGeometriesToSpatialReference(features, transformation).ComapssGeometries
+
+        Assert.Equal({Biz.SpatialReferenceType.Line, Biz.SpatialReferenceType.Line, Biz.SpatialReferenceType.Polygon, Biz.SpatialReferenceType.Polygon, Biz.SpatialReferenceType.Point}, result.Select(Function(g) g.Type).ToArray())
+        Dim path = result(1).CoordinateCollection
+        Assert.Equal(3, path.Count)
+        Dim expected = BngToWgs84(531500, 181500)
+        Assert.Equal(expected(0), path(2).X, 9)
+        Assert.Equal(expected(1), path(2).Y, 9)
+        Dim ring = result(3).CoordinateCollection
+        Assert.Equal(5, ring.Count)
+        Assert.Equal({ring(0).X, ring(0).Y}, {ring(4).X, ring(4).Y})
+        expected = BngToWgs84(526000, 176000)
+        Assert.Contains(ring, Function(c) Math.Abs(c.X - expected(0)) < 0.000000001 AndAlso Math.Abs(c.Y - expected(1)) < 0.000000001)
+        expected = BngToWgs84(540000, 190000)
+        Assert.Equal(expected(0), result(4).CoordinateCollection(0).X, 9)
+    End Sub
+
+    <Fact>
+    Public Sub FeaturesNotInWgs84KeepTheirStoredCoordinates()
+        Dim features = MixedFeatures()
+
+        Dim result = New AOGeometriesToSpatialReference(features, New ESRITransformations(features).DefaultTransformation, False).ComapssGeometries
+
+        Assert.Equal(5, result.Count)
+        Assert.Equal({530500.0, 180500.0}, {result(0).CoordinateCollection(1).X, result(0).CoordinateCollection(1).Y})
+        Assert.Equal({540000.0, 190000.0}, {result(4).CoordinateCollection(0).X, result(4).CoordinateCollection(0).Y})
+        Assert.Equal(4, result(2).CoordinateCollection.Select(Function(c) c.X & "," & c.Y).Distinct().Count())
+        Assert.Contains(result(2).CoordinateCollection, Function(c) c.X = 521000 AndAlso c.Y = 171000)
+    End Sub
+
+    Private Class TextLikeElement
+        Inherits ESRI.ArcGIS.Carto.GraphicElementBase
+    End Class
+
+    Private Shared Function Elements(ParamArray items As ESRI.ArcGIS.Carto.IElement()) As ESRI.ArcGIS.Carto.IElementCollection
+        Dim result As ESRI.ArcGIS.Carto.IElementCollection = New ESRI.ArcGIS.Carto.ElementCollectionClass()
+        For Each e In items
+            result.Add(e)
+        Next
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub ElementsGiveMarkersLinesAndPolygonsAndSkipTheRest()
+        Dim point As IPoint = New PointClass()
+        point.PutCoords(1, 2)
+        Dim line = Multipart(Of PolylineClass)(Part(Of PathClass)(0, 0, 1, 1), Part(Of PathClass)(5, 5, 6, 6, 7, 5))
+        Dim area = Multipart(Of PolygonClass)(Part(Of RingClass)(0, 0, 0, 1, 1, 1, 1, 0, 0, 0))
+        Dim collection = Elements(New ESRI.ArcGIS.Carto.MarkerElementClass With {.Geometry = point}, New TextLikeElement With {.Geometry = point},
+                                  New ESRI.ArcGIS.Carto.LineElementClass With {.Geometry = line}, New ESRI.ArcGIS.Carto.PolygonElementClass With {.Geometry = area})
+
+        Dim result = New AOGeometriesToSpatialReference(collection).ComapssGeometries
+
+        Assert.Equal({Biz.SpatialReferenceType.Point, Biz.SpatialReferenceType.Line, Biz.SpatialReferenceType.Line, Biz.SpatialReferenceType.Polygon}, result.Select(Function(g) g.Type).ToArray())
+        Assert.Equal({1.0, 2.0}, {result(0).CoordinateCollection(0).X, result(0).CoordinateCollection(0).Y})
+        Assert.Equal({7.0, 5.0}, {result(2).CoordinateCollection(2).X, result(2).CoordinateCollection(2).Y})
+        Assert.Equal(5, result(3).CoordinateCollection.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ElementsWithATransformationAreShiftedOnlyWhenAskedForWgs84()
+        Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
+        Dim marker = Function()
+                         Dim point As IPoint = New PointClass With {.SpatialReference = bng}
+                         point.PutCoords(530000, 180000)
+                         Return Elements(New ESRI.ArcGIS.Carto.MarkerElementClass With {.Geometry = point})
+                     End Function
+        Dim transformation = New ESRITransformations(bng).DefaultTransformation
+
+        Dim shifted = New AOGeometriesToSpatialReference(marker(), bng, transformation, True).ComapssGeometries(0).CoordinateCollection(0)
+        Dim kept = New AOGeometriesToSpatialReference(marker(), bng, transformation, False).ComapssGeometries(0).CoordinateCollection(0)
+
+        Dim expected = BngToWgs84(530000, 180000)
+        Assert.Equal(expected(0), shifted.X, 9)
+        Assert.Equal(expected(1), shifted.Y, 9)
+        Assert.Equal({530000.0, 180000.0}, {kept.X, kept.Y})
+    End Sub
+
+    <Fact>
+    Public Sub MapTakesTheLayersReferenceAndItsExtentWidenedByATenth()
+        Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
+        Dim layer As New ESRI.ArcGIS.Carto.FeatureLayerClass With {.FeatureClass = NewFeatureClass(esriGeometryType.esriGeometryPolygon, bng, Multipart(Of PolygonClass)(Part(Of RingClass)(0, 0, 0, 500, 1000, 500, 1000, 0, 0, 0)))}
+        Dim map As New ESRI.ArcGIS.Carto.MapClass()
+
+        SpatialReferenceClass.SetSpatialReference(map, layer)
+
+        Assert.Same(bng, map.SpatialReference)
+        Dim extent = CType(map, ESRI.ArcGIS.Carto.IActiveView).Extent
+        Assert.Equal({-100.0, -50.0, 1100.0, 550.0}, {extent.XMin, extent.YMin, extent.XMax, extent.YMax})
+    End Sub
+
+    <Fact>
+    Public Sub MapTakesTheChildsReferenceAndTheGroupsExtent()
+        Dim wgs84 = SpatialReferenceClass.WGS84SpatialReference()
+        Dim child As New ESRI.ArcGIS.Carto.FeatureLayerClass With {.FeatureClass = NewFeatureClass(esriGeometryType.esriGeometryPolygon, wgs84, Multipart(Of PolygonClass)(Part(Of RingClass)(0, 0, 0, 10, 10, 10, 10, 0, 0, 0)))}
+        Dim other As New ESRI.ArcGIS.Carto.FeatureLayerClass With {.FeatureClass = NewFeatureClass(esriGeometryType.esriGeometryPolygon, wgs84, Multipart(Of PolygonClass)(Part(Of RingClass)(20, 20, 20, 30, 30, 30, 30, 20, 20, 20)))}
+        Dim group As New ESRI.ArcGIS.Carto.GroupLayerClass()
+        group.Add(child)
+        group.Add(other)
+        Dim map As New ESRI.ArcGIS.Carto.MapClass()
+
+        SpatialReferenceClass.SetSpatialReference(map, group, child)
+
+        Assert.Same(wgs84, map.SpatialReference)
+        Dim extent = CType(map, ESRI.ArcGIS.Carto.IActiveView).Extent
+        Assert.Equal({-3.0, -3.0, 33.0, 33.0}, {extent.XMin, extent.YMin, extent.XMax, extent.YMax})
+    End Sub
+
+    ''' <summary>A search source over one geodatabase whose layers all report the given WKT.</summary>
+    Private Class FakeSearchSource
+        Implements SpatialSearch.IGeoDatabaseSearch
+        Public Workspace As IFeatureWorkspace, Wkt As String
+        Public ReadOnly Property Featureworkspace As IFeatureWorkspace Implements SpatialSearch.IGeoDatabaseSearch.Featureworkspace
+            Get
+                Return Workspace
+            End Get
+        End Property
+        Public Function SpatialReference(layername As String) As String Implements SpatialSearch.IGeoDatabaseSearch.SpatialReference
+            Return Wkt
+        End Function
+        Public Function DatasetExists(datasetName As String, datasetType As esriDatasetType) As Boolean Implements SpatialSearch.IGeoDatabaseSearch.DatasetExists
+            Return True
+        End Function
+        Public Function FTableNameAndGeometryType(layername As String) As SpatialSearch.TableNameAndGeometry Implements SpatialSearch.IGeoDatabaseSearch.FTableNameAndGeometryType
+            Return New SpatialSearch.TableNameAndGeometry(layername, 1)
+        End Function
+        Public Function QuickSearch(selectGeometry As IGeometry, tableName As String, displayName As String, searchMethod As Biz.SearchOperator) As Boolean Implements SpatialSearch.IGeoDatabaseSearch.QuickSearch
+            Return False
+        End Function
+        Public Function AdvancedSearch(selectGeometry As IGeometry, featureClassName As String, tableName As String, displayName As String, searchMethod As Biz.SearchOperator) As Boolean Implements SpatialSearch.IGeoDatabaseSearch.AdvancedSearch
+            Return False
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub DatabaseSearchProjectsTheAreaIntoTheLayersReference()
+        Dim parcel = Multipart(Of PolygonClass)(Part(Of RingClass)(530000, 180000, 530000, 181000, 531000, 181000, 531000, 180000, 530000, 180000))
+        Dim features = NewFeatureClass(esriGeometryType.esriGeometryPolygon, Factory.CreateProjectedCoordinateSystem(27700), parcel)
+        Dim bngWkt = BngWithShift.Replace("]],PROJECTION", "],AUTHORITY[""EPSG"",""4277""]],PROJECTION").Replace("UNIT[""metre"",1]]", "UNIT[""metre"",1],AUTHORITY[""EPSG"",""27700""]]")
+        Dim source As New FakeSearchSource With {.Workspace = CType(CType(features, IDataset).Workspace, IFeatureWorkspace), .Wkt = bngWkt}
+        Dim centre = BngToWgs84(530500, 180500)
+        Dim search As New SpatialSearch.DatabaseSearch With {.Name = "features", .DisplayName = "features", .DatasetType = esriDatasetType.esriDTFeatureClass}
+        Dim settings As New Biz.Search With {.SearchType = Biz.SearchType.OuterBounds}
+        Dim near As New Biz.Reference(), far As New Biz.Reference()
+        near.GeometryCollection.Add(Square(centre(0) - 0.001, centre(1) - 0.001, 0.002))
+        far.GeometryCollection.Add(Square(centre(0) + 0.1, centre(1), 0.002))
+
+        Assert.True(search.Search(source, near, settings))
+        Assert.False(search.Search(source, far, settings))
+    End Sub
+
+    <Fact>
+    Public Sub DatasetThatIsNotAGeodatasetThrowsToTheCaller()
+        Dim workspace = CType(CType(MixedFeatures(), IDataset).Workspace, IDataset)
+        Dim area = Search.GetSearchArea(New Biz.Reference With {.GeometryCollection = New Biz.GeometryCollection From {Square(1, 2, 3)}})
+        Assert.Throws(Of InvalidCastException)(Function() Search.DatasetSearchGeometry(workspace, area))
+    End Sub
 
     <Fact>
     Public Sub BusinessGeometriesBecomeArcObjectsGeometriesInWgs84ByDefault()

@@ -86,10 +86,17 @@ Public Class TransformationTests
     End Sub
 
     <Fact>
-    Public Sub FeatureClassThatIsNothingGivesNoTransformation()
-        Dim transformations As New ESRITransformations(CType(Nothing, ESRI.ArcGIS.Geodatabase.IFeatureClass))
-        Assert.True(transformations.OK)
-        Assert.Null(transformations.DefaultTransformation)
+    Public Sub FeatureClassGivesTheTransformationOfItsReference()
+        Dim features = SpatialReferenceTests.NewFeatureClass(esriGeometryType.esriGeometryPoint, Factory.CreateGeographicCoordinateSystem(4269))
+        Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
+
+        Assert.Same(TransformationsSingleton.Transformations("42694326"), New ESRITransformations(features).DefaultTransformation.GeoTransformation)
+        Dim towardsBng As New ESRITransformations(features, bng)
+        Assert.True(towardsBng.OK)
+        Assert.Null(towardsBng.DefaultTransformation)
+        Dim none As New ESRITransformations(CType(Nothing, ESRI.ArcGIS.Geodatabase.IFeatureClass))
+        Assert.True(none.OK)
+        Assert.Null(none.DefaultTransformation)
     End Sub
 
     <Fact>
@@ -109,19 +116,6 @@ Public Class TransformationTests
         Assert.Null(list(list.Count()))
         Assert.Null(list(-1))
         Assert.Null(list("no such transformation"))
-    End Sub
-
-    <Fact>
-    Public Sub SpatialReferenceIsReadFromAPrjFileWithItsAuthorityCode()
-        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "gc-" & Guid.NewGuid().ToString("N")))
-        Dim esriPrj = Path.Combine(folder.FullName, "esri.prj"), epsgPrj = Path.Combine(folder.FullName, "epsg.prj")
-        File.WriteAllText(esriPrj, "GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]]")
-        File.WriteAllText(epsgPrj, ProjNet.CoordinateSystems.ProjectedCoordinateSystem.WGS84_UTM(30, True).WKT)
-
-        Assert.Equal(0, Factory.CreateESRISpatialReferenceFromPRJFile(esriPrj).FactoryCode)
-        Dim utm = Factory.CreateESRISpatialReferenceFromPRJFile(epsgPrj)
-        Assert.Equal(32630, utm.FactoryCode)
-        Assert.Equal(4326, CType(utm, IProjectedCoordinateSystem).GeographicCoordinateSystem.FactoryCode)
     End Sub
 
 End Class

@@ -242,6 +242,7 @@ Public Enum esriDatasetType
     esriDTRelationshipClass = 11
     esriDTRasterDataset = 12
     esriDTTin = 14
+    esriDTCadDrawing = 15
     esriDTRasterCatalog = 16
 End Enum
 

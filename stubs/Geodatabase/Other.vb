@@ -63,9 +63,9 @@ Public Interface IRasterCatalogItem
 End Interface
 
 Public Interface IRasterDataset
-    Property CompleteName As Object
-    Function Copy(ParamArray args() As Object) As Object
-    Property Format As Object
+    ReadOnly Property CompleteName As String
+    Function Copy(copyName As String, copyWorkspace As IWorkspace) As ESRI.ArcGIS.esriSystem.IName
+    ReadOnly Property Format As String
 End Interface
 
 Public Interface IRasterDataset2
@@ -102,14 +102,17 @@ Public Interface ISetDefaultConnectionInfo
 End Interface
 
 Public Interface ITin
-    Function SaveAs(ParamArray args() As Object) As Object
+    Sub SaveAs(newName As String, Optional overwrite As Object = Nothing)
 End Interface
 
 Public Interface ITinWorkspace
-    Property OpenTin As Object
+    Function OpenTin(name As String) As ITin
+    Function IsTin(name As String) As Boolean
 End Interface
 
+''' <summary>The name of a raster dataset of a folder (see DataSourcesFile/FolderDatasets.vb).</summary>
 Public Class RasterDatasetNameClass
+    Inherits ESRI.ArcGIS.DataSourcesFile.FileDatasetName
     Implements IRasterDatasetName
 End Class
 
