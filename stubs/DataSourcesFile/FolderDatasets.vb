@@ -99,7 +99,7 @@ Public Class FileDatasetName
         Select Case Kind
             Case esriDatasetType.esriDTTin : Return CType(ws, ITinWorkspace).OpenTin(Name)
             Case esriDatasetType.esriDTCadDrawing : Return CType(ws, ICadDrawingWorkspace).OpenCadDrawingDataset(Name)
-            Case Else : Return CType(ws, IRasterWorkspace).OpenRasterDataset(Name)
+            Case Else : Return If(TypeOf ws Is IRasterWorkspace, CType(ws, IRasterWorkspace).OpenRasterDataset(Name), CType(ws, IRasterWorkspaceEx).OpenRasterDataset(Name))
         End Select
     End Function
 End Class
@@ -137,9 +137,18 @@ Friend MustInherit Class FileDataset
         m_Name = name
         _BrowseName = name
     End Sub
+    ''' <summary>The folder holding the dataset's files: the workspace folder, or beside a geodatabase that is a file.</summary>
+    Friend ReadOnly Property Folder As String
+        Get
+            Return FolderOf(m_Workspace)
+        End Get
+    End Property
+    Friend Shared Function FolderOf(ByVal ws As IWorkspace) As String
+        Return If(TypeOf ws Is GdbWorkspace AndAlso Not System.IO.Directory.Exists(ws.PathName), ws.PathName & ".rasters", ws.PathName)
+    End Function
     Friend ReadOnly Property FilePath As String
         Get
-            Return Path.Combine(m_Workspace.PathName, m_Name)
+            Return Path.Combine(Folder, m_Name)
         End Get
     End Property
     Public ReadOnly Property Name As String Implements IDataset.Name
@@ -161,10 +170,7 @@ Friend MustInherit Class FileDataset
     End Property
     Public ReadOnly Property FullName As IName Implements IDataset.FullName
         Get
-            Dim ws As IWorkspaceName = New WorkspaceNameClass()
-            ws.PathName = m_Workspace.PathName
-            ws.WorkspaceFactoryProgID = CType(m_Workspace.WorkspaceFactory, FileWorkspaceFactoryBase).ProgID
-            Return New FileDatasetName With {.Name = m_Name, .Kind = Type, .WorkspaceName = ws}
+            Return New FileDatasetName With {.Name = m_Name, .Kind = Type, .WorkspaceName = GdbName.OfWorkspace(m_Workspace)}
         End Get
     End Property
     Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
@@ -175,8 +181,14 @@ Friend MustInherit Class FileDataset
     Public Function CanCopy() As Boolean Implements IDataset.CanCopy
         Return True
     End Function
+    ''' <summary>Copies the files; a raster copied into a geodatabase of the engine joins its datasets.</summary>
     Public Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
-        FileRules.CopyDataset(FilePath, copyWorkspace.PathName, copyName)
+        FileRules.CopyDataset(FilePath, FolderOf(copyWorkspace), copyName)
+        If TypeOf copyWorkspace Is GdbWorkspace AndAlso TypeOf Me Is RasterFileDataset Then
+            Dim copied As New RasterFileDataset(copyWorkspace, copyName)
+            CType(copyWorkspace, GdbWorkspace).All.Add(copied)
+            Return copied.FullName
+        End If
         Return CType(Reopen(copyWorkspace, copyName), IDataset).FullName
     End Function
     Protected MustOverride Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
