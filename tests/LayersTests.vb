@@ -2,6 +2,7 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.DataSourcesFile
 Imports Galrono.Compass.Map.Arccommon.Layers
+Imports Galrono.Compass.Map.Arccommon.Workspace
 Imports NetTopologySuite.Features
 Imports NetTopologySuite.Geometries
 Imports NetTopologySuite.IO.Esri
@@ -268,5 +269,23 @@ Public Class LayersTests
         IO.File.WriteAllText(Path.Combine(cov, "inwatera.aft"), "")
         Dim layers As IList(Of ILayer) = New Directory().GetVPFLayers(New DirectoryInfo(db), "noamer")
         Assert.Equal({"inwatera", "watrcrsl"}, layers.Select(Function(l) l.Name).OrderBy(Function(n) n).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub WorkspaceFactoriesRecogniseFoldersByTheirFiles()
+        Dim folder As String = NewFolder()
+        Dim empty As New DirectoryInfo(NewFolder())
+        Dim shp As FileInfo = WriteShapefile(folder, "towns")
+        Dim dxf As FileInfo = WriteDxf(folder, "site.dxf")
+        Assert.True(WorkspaceFactory.IsWorkspace(shp))
+        Assert.True(WorkspaceFactory.IsWorkspace(dxf))
+        Assert.False(WorkspaceFactory.IsShapefileWorkspaceFactory(empty))
+        Assert.False(WorkspaceFactory.IsCADWorkspaceFactory(empty))
+        Assert.False(WorkspaceFactory.IsArcInfoWorkspaceFactory(empty))
+        IO.Directory.CreateDirectory(Path.Combine(empty.FullName, "info"))
+        IO.File.WriteAllText(Path.Combine(empty.FullName, "dht"), "")
+        Assert.True(WorkspaceFactory.IsArcInfoWorkspaceFactory(empty))
+        Assert.True(WorkspaceFactory.IsVPFWorkspaceFactory(empty))
+        Assert.False(WorkspaceFactory.IsRasterWorkspaceFactory(New DirectoryInfo(Path.Combine(folder, "missing"))))
     End Sub
 End Class
