@@ -125,8 +125,61 @@ Public MustInherit Class LayerBase
     End Sub
 End Class
 
-Public Class FeatureLayerClass
+''' <summary>A layer that is also the dataset it draws (feature, raster and raster catalog layers), as in ArcObjects.</summary>
+Public MustInherit Class DatasetLayerBase
     Inherits LayerBase
+    Implements IDataset
+    Private ReadOnly Property Dataset As IDataset
+        Get
+            If Data Is Nothing Then Throw New InvalidOperationException("The layer has no data source: " & Name)
+            Return CType(Data, IDataset)
+        End Get
+    End Property
+    Private ReadOnly Property DatasetBrowseName As String Implements IDataset.BrowseName
+        Get
+            Return Dataset.BrowseName
+        End Get
+    End Property
+    Private Function DatasetCanCopy() As Boolean Implements IDataset.CanCopy
+        Return Dataset.CanCopy()
+    End Function
+    Private ReadOnly Property DatasetCategory As String Implements IDataset.Category
+        Get
+            Return Dataset.Category
+        End Get
+    End Property
+    Private Function DatasetCopy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
+        Return Dataset.Copy(copyName, copyWorkspace)
+    End Function
+    Private ReadOnly Property DatasetFullName As IName Implements IDataset.FullName
+        Get
+            Return DataSourceName
+        End Get
+    End Property
+    Private ReadOnly Property DatasetName As String Implements IDataset.Name
+        Get
+            Return Dataset.Name
+        End Get
+    End Property
+    Private ReadOnly Property DatasetSubsets As IEnumDataset Implements IDataset.Subsets
+        Get
+            Return Dataset.Subsets
+        End Get
+    End Property
+    Private ReadOnly Property DatasetType As esriDatasetType Implements IDataset.Type
+        Get
+            Return Dataset.Type
+        End Get
+    End Property
+    Private ReadOnly Property DatasetWorkspace As IWorkspace Implements IDataset.Workspace
+        Get
+            Return Dataset.Workspace
+        End Get
+    End Property
+End Class
+
+Public Class FeatureLayerClass
+    Inherits DatasetLayerBase
     Implements IFeatureLayer
     Public Property FeatureClass As IFeatureClass Implements IFeatureLayer.FeatureClass
     Friend Overrides Property Data As Object
@@ -177,7 +230,7 @@ Public Class TinLayerClass
 End Class
 
 Public Class RasterLayerClass
-    Inherits LayerBase
+    Inherits DatasetLayerBase
     Implements IRasterLayer
     Private m_Dataset As IRasterDataset
     Friend Overrides Property Data As Object
@@ -282,7 +335,7 @@ End Class
 ''' <summary>A layer over a raster catalog of a geodatabase, named after the catalog.</summary>
 <System.Runtime.InteropServices.ProgId("esriCarto.GdbRasterCatalogLayer")>
 Public Class GdbRasterCatalogLayerClass
-    Inherits LayerBase
+    Inherits DatasetLayerBase
     Implements IGdbRasterCatalogLayer
     Private m_Catalog As ITable
     Friend Overrides Property Data As Object
