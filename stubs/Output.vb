@@ -89,7 +89,9 @@ Public MustInherit Class ExportImageBase
             Using g = Graphics.FromImage(bmp)
                 g.Clear(Color.White)
             End Using
-            bmp.Save(path, Format)
+            Using fs = File.Create(path)
+                bmp.Save(fs, Format)
+            End Using
         End Using
     End Sub
 End Class
