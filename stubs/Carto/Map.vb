@@ -191,8 +191,8 @@ End Class
 ''' <summary>The map's basic graphics layer; it keeps the spatial reference given to it.</summary>
 Public Class CompositeGraphicsLayer
     Implements ILayer
-    Public Property Name As Object = "Basic Graphics" Implements ILayer.Name
-    Public Property Valid As Object = True Implements ILayer.Valid
+    Public Property Name As String = "Basic Graphics" Implements ILayer.Name
+    Public ReadOnly Property Valid As Boolean = True Implements ILayer.Valid
     Public Property SpatialReference As ISpatialReference Implements ILayer.SpatialReference
 End Class
 
