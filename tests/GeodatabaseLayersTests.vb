@@ -23,7 +23,7 @@ Public Class GeodatabaseLayersTests
         fw.CreateFeatureClass("labels", PointFields(), Nothing, Nothing, esriFeatureType.esriFTAnnotation, "SHAPE", "")
     End Sub
 
-    Private Shared Function PointFields() As IFields
+    Friend Shared Function PointFields() As IFields
         Dim fields As IFieldsEdit = New FieldsClass()
         Dim oid As IFieldEdit = New Field()
         oid.Name = "OBJECTID" : oid.Type = esriFieldType.esriFieldTypeOID

@@ -21,10 +21,16 @@ Public Class PreviewTests
         preview.File(WriteShapefile(folder, "towns"))
         preview.File(WriteAsc(folder, "dem"))
         preview.File(WriteDxf(folder, "site.DXF"))
+        Using bmp As New Drawing.Bitmap(2, 2)
+            bmp.Save(Path.Combine(folder, "photo.tif"), Drawing.Imaging.ImageFormat.Tiff)
+        End Using
+        preview.File(New FileInfo(Path.Combine(folder, "photo.tif")))
+        IO.File.WriteAllText(Path.Combine(folder, "roads.sdc"), "")
+        preview.File(New FileInfo(Path.Combine(folder, "roads.sdc")))
         preview.File(New FileInfo(Path.Combine(folder, "notes.txt")))
-        Assert.Equal({"New Group Layer", "dem", "towns"}, Names())
-        Assert.IsAssignableFrom(Of IRasterLayer)(m_Control.Map.Layer(1))
-        Assert.Equal(3, Count(m_Control.Map.Layer(2)))
+        Assert.Equal({"roads", "photo.tif", "New Group Layer", "dem", "towns"}, Names())
+        Assert.Equal(2, CType(m_Control.Map.Layer(1), IRasterLayer).RowCount)
+        Assert.Equal(3, Count(m_Control.Map.Layer(4)))
     End Sub
 
     <Fact>
@@ -92,5 +98,31 @@ Public Class PreviewTests
     Public Sub CadDrawingFileAddsOneCadLayer()
         Loader().CadDrawingFile(WriteDxf(NewFolder(), "site.dxf"))
         Assert.IsAssignableFrom(Of ICadLayer)(m_Control.Map.Layer(0))
+    End Sub
+
+    <Fact>
+    Public Sub GeodatabaseLoadersAddTheirLayersOnTop()
+        Dim folder As String = NewFolder()
+        Dim factory As IWorkspaceFactory = New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass()
+        factory.Create(folder, "a.gdb", Nothing, 0)
+        Dim gdb As IWorkspace = factory.OpenFromFile(Path.Combine(folder, "a.gdb"), 0)
+        CType(gdb, IRasterWorkspaceEx).CreateRasterCatalog("images", GeodatabaseLayersTests.PointFields(), "SHAPE", "RASTER", "")
+        CType(gdb, IFeatureWorkspace).CreateFeatureClass("roads", GeodatabaseLayersTests.PointFields(), Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
+        Dim cad As IWorkspace = New ESRI.ArcGIS.DataSourcesFile.CadWorkspaceFactory().OpenFromFile(WriteDxf(NewFolder(), "site.dxf").DirectoryName, 0)
+        Loader().RasterCatalog(gdb, "images")
+        Loader().FeatureDataset(cad, "site.dxf")
+        Loader().FeatureClass(gdb, "roads", "Roads")
+        Assert.Equal({"Roads", "site.dxf", "images"}, Names())
+    End Sub
+
+    <Fact>
+    Public Sub CoverageLayersGoOnTopOfTheGivenMap()
+        Dim folder As String = NewFolder()
+        IO.Directory.CreateDirectory(Path.Combine(folder, "info"))
+        IO.Directory.CreateDirectory(Path.Combine(folder, "streams"))
+        IO.File.WriteAllText(Path.Combine(folder, "streams", "arc.adf"), "")
+        m_Control.AddLayer(New FeatureLayerClass With {.Name = "existing"})
+        Loader().CoverageFeatureDataset(New DirectoryInfo(Path.Combine(folder, "streams")), m_Control.Map)
+        Assert.Equal({"arc", "existing"}, Names())
     End Sub
 End Class
