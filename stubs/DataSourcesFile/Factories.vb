@@ -18,6 +18,9 @@ Public MustInherit Class FileWorkspaceFactoryBase
     ''' <summary>True when the folder is a workspace of this factory's kind.</summary>
     Public MustOverride Function IsWorkspace(ByVal fileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
     Friend MustOverride Function MakeWorkspace(ByVal folder As String) As IWorkspace
+    ''' <summary>Makes a new folder a workspace of this kind (Create).</summary>
+    Friend Overridable Sub Prepare(ByVal folder As String)
+    End Sub
 
     Public Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
         Dim folder As String = Path.GetFullPath(fileName).TrimEnd(Path.DirectorySeparatorChar)
@@ -32,6 +35,7 @@ Public MustInherit Class FileWorkspaceFactoryBase
     Public Function Create(ByVal parentDirectory As String, ByVal name As String, ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
         Dim folder As String = Path.Combine(parentDirectory, name)
         System.IO.Directory.CreateDirectory(folder)
+        Prepare(folder)
         Dim result As IWorkspaceName = New WorkspaceNameClass()
         result.WorkspaceFactoryProgID = ProgID
         result.PathName = folder

@@ -36,15 +36,48 @@ Friend Class FileFeatureWorkspace
         Return New CadDrawingFileDataset(Me, name)
     End Function
 
-    ''' <summary>A class of a feature dataset, named freely (several datasets may hold the same class names).</summary>
-    Friend Function AddMember(ByVal fd As GdbFeatureDataset, ByVal name As String, ByVal shapeType As esriGeometryType, ByVal fields As IFields) As GdbTable
-        Dim t As New GdbTable With {.DsName = name, .Ws = Me, .Dataset = fd, .FieldList = GdbFields.Copy(fields), .OidIndex = 0, .ShapeIndex = 1}
-        fd.Children.Add(t)
+    ''' <summary>A class kept in a file, or one of a feature dataset (several datasets may hold the same class names).</summary>
+    Friend Function AddFileClass(ByVal fd As GdbFeatureDataset, ByVal name As String, ByVal fields As IFields, ByVal source As String) As GdbTable
+        Dim t As New FileTable With {.DsName = name, .Ws = Me, .Dataset = fd, .FieldList = GdbFields.Copy(fields), .OidIndex = 0, .ShapeIndex = 1, .Source = source}
+        If fd Is Nothing Then All.Add(t) Else fd.Children.Add(t)
         Return t
     End Function
 
     Friend Function AddMember(ByVal fd As GdbFeatureDataset, ByVal name As String, ByVal shapeType As esriGeometryType, ByVal ParamArray nameTypePairs() As Object) As GdbTable
-        Return AddMember(fd, name, shapeType, GdbFields.Make(shapeType, Nothing, nameTypePairs))
+        Return AddFileClass(fd, name, GdbFields.Make(shapeType, Nothing, nameTypePairs), Nothing)
+    End Function
+
+    Friend Function AddFileDataset(ByVal name As String, ByVal source As String) As GdbFeatureDataset
+        Dim fd As New FileFeatureDataset With {.DsName = name, .Ws = Me, .Source = source}
+        All.Add(fd)
+        Return fd
+    End Function
+
+    ''' <summary>Copies the dataset's files into a folder of the same kind and reopens the copy there.</summary>
+    Friend Shared Function CopyFiles(ByVal source As String, ByVal copyName As String, ByVal copyWorkspace As IWorkspace, ByVal featureClass As Boolean) As ESRI.ArcGIS.esriSystem.IName
+        FileRules.CopyDataset(source, copyWorkspace.PathName, copyName)
+        Dim reopened As IFeatureWorkspace = copyWorkspace.WorkspaceFactory.OpenFromFile(copyWorkspace.PathName, 0)
+        Return CType(If(featureClass, CType(reopened.OpenFeatureClass(copyName), IDataset), reopened.OpenFeatureDataset(copyName)), IDataset).FullName
+    End Function
+End Class
+
+''' <summary>A shapefile class; copying it into another file workspace copies its files.</summary>
+Friend Class FileTable
+    Inherits GdbTable
+    Friend Source As String
+    Public Overrides Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As ESRI.ArcGIS.esriSystem.IName
+        If Source IsNot Nothing AndAlso TypeOf copyWorkspace Is FileFeatureWorkspace Then Return FileFeatureWorkspace.CopyFiles(Source, copyName, copyWorkspace, True)
+        Return MyBase.Copy(copyName, copyWorkspace)
+    End Function
+End Class
+
+''' <summary>A drawing, coverage or VPF library; copying it into another file workspace copies its file or folder.</summary>
+Friend Class FileFeatureDataset
+    Inherits GdbFeatureDataset
+    Friend Source As String
+    Public Overrides Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As ESRI.ArcGIS.esriSystem.IName
+        If TypeOf copyWorkspace Is FileFeatureWorkspace Then Return FileFeatureWorkspace.CopyFiles(Source, copyName, copyWorkspace, False)
+        Return MyBase.Copy(copyName, copyWorkspace)
     End Function
 End Class
 
@@ -91,7 +124,7 @@ Friend Module FeatureReaders
                         Case Else : pairs.Add(esriFieldType.esriFieldTypeString)
                     End Select
                 Next
-                Dim t As GdbTable = ws.AddClass(System.IO.Path.GetFileNameWithoutExtension(shp), GdbFields.Make(shapeType, sr, pairs.ToArray()), Nothing)
+                Dim t As GdbTable = ws.AddFileClass(Nothing, System.IO.Path.GetFileNameWithoutExtension(shp), GdbFields.Make(shapeType, sr, pairs.ToArray()), shp)
                 Dim deleted As Boolean
                 Dim feature As NetTopologySuite.Features.Feature = Nothing
                 While reader.Read(deleted, feature)
@@ -107,7 +140,7 @@ Friend Module FeatureReaders
     ''' <summary>Each drawing becomes a feature dataset holding Point, Polyline, Polygon and Annotation.</summary>
     Friend Sub ReadDrawings(ByVal ws As FileFeatureWorkspace)
         For Each drawing As String In FileRules.FilesWith(ws.PathName, FileRules.CadExtensions)
-            Dim fd As GdbFeatureDataset = ws.AddFeatureDataset(System.IO.Path.GetFileName(drawing), Nothing)
+            Dim fd As GdbFeatureDataset = ws.AddFileDataset(System.IO.Path.GetFileName(drawing), drawing)
             Dim classes As New Dictionary(Of String, GdbTable)
             classes("Point") = ws.AddMember(fd, "Point", esriGeometryType.esriGeometryPoint, "Layer", esriFieldType.esriFieldTypeString)
             classes("Polyline") = ws.AddMember(fd, "Polyline", esriGeometryType.esriGeometryPolyline, "Layer", esriFieldType.esriFieldTypeString)
@@ -129,7 +162,7 @@ Friend Module FeatureReaders
     ''' <summary>Each coverage folder becomes a feature dataset with a class per coverage file found.</summary>
     Friend Sub ReadCoverages(ByVal ws As FileFeatureWorkspace)
         For Each cover As String In FileRules.CoverageFolders(ws.PathName)
-            Dim fd As GdbFeatureDataset = ws.AddFeatureDataset(System.IO.Path.GetFileName(cover), Nothing)
+            Dim fd As GdbFeatureDataset = ws.AddFileDataset(System.IO.Path.GetFileName(cover), cover)
             For Each c As String In FileRules.CoverageClasses(cover)
                 ws.AddMember(fd, c, If(c = "arc", esriGeometryType.esriGeometryPolyline, If(c = "polygon", esriGeometryType.esriGeometryPolygon, esriGeometryType.esriGeometryPoint)))
             Next
@@ -139,7 +172,7 @@ Friend Module FeatureReaders
     ''' <summary>Each library becomes a feature dataset with a class per feature table of its coverages.</summary>
     Friend Sub ReadVpf(ByVal ws As FileFeatureWorkspace)
         For Each library As String In FileRules.FoldersHolding(ws.PathName, "cat")
-            Dim fd As GdbFeatureDataset = ws.AddFeatureDataset(System.IO.Path.GetFileName(library), Nothing)
+            Dim fd As GdbFeatureDataset = ws.AddFileDataset(System.IO.Path.GetFileName(library), library)
             For Each table As String In FileRules.VpfClassFiles(library)
                 Dim ext As String = System.IO.Path.GetExtension(table).ToLowerInvariant()
                 ws.AddMember(fd, System.IO.Path.GetFileNameWithoutExtension(table), If(ext = ".aft", esriGeometryType.esriGeometryPolygon, If(ext = ".lft", esriGeometryType.esriGeometryPolyline, esriGeometryType.esriGeometryPoint)))
@@ -149,7 +182,7 @@ Friend Module FeatureReaders
 
     Friend Sub ReadSdc(ByVal ws As FileFeatureWorkspace)
         For Each sdc As String In FileRules.FilesWith(ws.PathName, ".sdc")
-            ws.AddClass(System.IO.Path.GetFileNameWithoutExtension(sdc), GdbFields.Make(esriGeometryType.esriGeometryPolygon, Nothing), Nothing)
+            ws.AddFileClass(Nothing, System.IO.Path.GetFileNameWithoutExtension(sdc), GdbFields.Make(esriGeometryType.esriGeometryPolygon, Nothing), sdc)
         Next
     End Sub
 End Module
@@ -186,6 +219,9 @@ Public Class ArcInfoWorkspaceFactory
     Public Overrides Function IsWorkspace(ByVal fileName As String) As Boolean
         Return FileRules.IsArcInfoWorkspace(fileName)
     End Function
+    Friend Overrides Sub Prepare(ByVal folder As String)
+        System.IO.Directory.CreateDirectory(Path.Combine(folder, "info"))
+    End Sub
     Friend Overrides Function MakeWorkspace(ByVal folder As String) As IWorkspace
         Dim ws As New FileFeatureWorkspace(Me, folder)
         ReadCoverages(ws)

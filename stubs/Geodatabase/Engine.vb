@@ -292,7 +292,7 @@ Public MustInherit Class GdbDataset
         End Get
     End Property
     ' Copies the dataset with its rows into another workspace of the engine.
-    Public Function Copy(copyName As String, copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
+    Public Overridable Function Copy(copyName As String, copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
         Dim target As GdbWorkspace = TryCast(copyWorkspace, GdbWorkspace)
         If target Is Nothing OrElse Not CanCopy() Then Throw GdbWorkspace.Fail("The dataset cannot be copied there.")
         CopyInto(target, copyName, Nothing)
