@@ -59,6 +59,17 @@ Public Class WorkspaceTests
     End Sub
 
     <Fact>
+    Public Sub IsWorkspaceRecognisesAnSdcFileThroughTheSdcFactory()
+        Dim folder As DirectoryInfo = NewFolder()
+        Dim sdc As String = Path.Combine(folder.FullName, "streets.sdc")
+        File.WriteAllBytes(sdc, New Byte() {0})
+
+        Assert.True(WorkspaceFactory.IsWorkspace(New FileInfo(sdc)))
+        Assert.True(WorkspaceFactory.IsSDCWorkspaceFactory(folder))
+        Assert.False(WorkspaceFactory.IsSDCWorkspaceFactory(NewFolder()))
+    End Sub
+
+    <Fact>
     Public Sub IsFileDatabaseWorkspaceFactoryNeedsAGdbFolder()
         Dim folder As DirectoryInfo = NewFolder()
         Dim gdb As DirectoryInfo = folder.CreateSubdirectory("city.gdb")
