@@ -1,47 +1,8 @@
 ' Stand-in for ESRI.ArcGIS.Geodatabase: a plain replacement for the ArcObjects types the library calls, not the real library.
 Namespace ESRI.ArcGIS.Geodatabase
 
-Public Class FeatureDataConverter
-End Class
-
-Public Class FieldChecker
-End Class
-
-Public Class GeoDBDataTransfer
-End Class
-
-Public Class GeoDatabaseHelper
-End Class
-
-Public Interface IEnumFieldError
-End Interface
-
-Public Interface IEnumInvalidObject
-End Interface
-
-Public Interface IEnumNameMapping
-End Interface
-
 Public Interface IFeatureClassDescription
     Property ShapeFieldName As Object
-End Interface
-
-Public Interface IFeatureDataConverter
-    Property ConvertFeatureClass As Object
-    Function ConvertTable(ParamArray args() As Object) As Object
-End Interface
-
-Public Interface IFieldChecker
-    Function Validate(ParamArray args() As Object) As Object
-End Interface
-
-Public Interface IGeoDBDataTransfer
-    Property GenerateNameMapping As Object
-    Function Transfer(ParamArray args() As Object) As Object
-End Interface
-
-Public Interface IGeoDatabaseBridge
-    Property GetFeatures As Object
 End Interface
 
 Public Interface IObjectClassDescription
