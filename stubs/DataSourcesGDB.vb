@@ -164,7 +164,13 @@ Public Class SdeWorkspaceFactoryClass
         Dim g As SdeGeodatabase = SdeServer.Connect(ConnectionProperties)
         Dim ws As New Sde3Workspace With {.Path = "", .Kind = esriWorkspaceType.esriRemoteDatabaseWorkspace, .Factory = Me, .Geodatabase = g}
         ws.All = g.Store.All : ws.DomainList = g.Store.DomainList
-        ws.Props = ConnectionProperties
+        ' The connection keeps its own copy of the properties it was opened with.
+        Dim names As Object = Nothing, values As Object = Nothing
+        ConnectionProperties.GetAllProperties(names, values)
+        ws.Props = New PropertySetClass
+        For i As Integer = 0 To CType(names, Object()).Length - 1
+            ws.Props.SetProperty(CStr(names(i)), values(i))
+        Next
         g.Connections.Add(ws)
         Return ws
     End Function
