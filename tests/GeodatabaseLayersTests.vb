@@ -38,18 +38,17 @@ Public Class GeodatabaseLayersTests
 
     ''' <summary>Runs the call and closes every message box it shows; returns how many were shown.</summary>
     Private Shared Function DialogsShown(ByVal action As Action) As Integer
-        Dim shown As Integer = 0
+        Dim shown As New HashSet(Of Windows.Forms.Form)
         Using timer As New Windows.Forms.Timer With {.Interval = 50}
             AddHandler timer.Tick, Sub()
                                        For Each form As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
-                                           shown += 1
-                                           form.Close()
+                                           If shown.Add(form) Then form.Close()
                                        Next
                                    End Sub
             timer.Start()
             action()
         End Using
-        Return shown
+        Return shown.Count
     End Function
 
     Private Shared Function CadWorkspace() As IWorkspace
