@@ -1,7 +1,8 @@
 ' Stand-in for the file-based datasets of ESRI.ArcGIS.DataSourcesFile/DataSourcesRaster (rasters, grids, TINs, CAD drawings): a plain replacement, not the real library.
 ' A raster is a file or a grid folder (see FileRules.vb); its size and corner come from the grid's ASCII header, from the
 ' image itself (System.Drawing) with its world file (*.tfw, *.jgw, *.pgw, *.wld: cell size and upper-left cell centre),
-' or are unknown (0 x 0) for formats the stand-in cannot read. A TIN is a folder holding tdenv.adf. Copying copies files.
+' or are unknown (0 x 0) for formats the stand-in cannot read; the spatial reference comes from
+' prj.adf or <name>.prj. A TIN is a folder holding tdenv.adf. Copying copies files.
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -306,9 +307,11 @@ Friend Class RasterFileDataset
             Return m_Extent
         End Get
     End Property
+    ''' <summary>Read from the grid's prj.adf or the file's .prj, when there is one.</summary>
     Public ReadOnly Property SpatialReference As ISpatialReference Implements IGeoDataset.SpatialReference
         Get
-            Return Nothing
+            Dim prj As String = If(System.IO.Directory.Exists(FilePath), Path.Combine(FilePath, "prj.adf"), Path.ChangeExtension(FilePath, ".prj"))
+            Return If(System.IO.File.Exists(prj), New SpatialReferenceEnvironmentClass().CreateESRISpatialReferenceFromPRJFile(prj), Nothing)
         End Get
     End Property
 End Class
