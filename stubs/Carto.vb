@@ -15,9 +15,6 @@ Public Interface IAnnotationFeature
     Property Annotation As Object
 End Interface
 
-Public Interface IFeatureSelection
-    Property SelectionSet As Object
-End Interface
 
 Public Interface IFeatureWorkspaceAnno
     Property CreateAnnotationClass As Object

@@ -1,0 +1,104 @@
+' Stand-in for the feature selection of ESRI.ArcGIS.Carto feature layers and ESRI.ArcGIS.Geodatabase selection sets:
+' a plain replacement, not the real library. A selection set keeps object IDs of its feature class; searching it
+' returns the selected features that are still in the class, in the class's order.
+Imports ESRI.ArcGIS.Geodatabase
+
+Namespace ESRI.ArcGIS.Geodatabase
+
+Public Interface ISelectionSet
+    Sub Add(oid As Integer)
+    ReadOnly Property Count As Integer
+    Sub Search(queryFilter As IQueryFilter, recycling As Boolean, ByRef cursor As ICursor)
+End Interface
+
+Public Class SelectionSetClass
+    Implements ISelectionSet
+    Friend ReadOnly Owner As IFeatureClass
+    Friend ReadOnly Ids As New HashSet(Of Integer)
+    Public Sub New(table As IFeatureClass)
+        Owner = table
+    End Sub
+    Public Sub Add(oid As Integer) Implements ISelectionSet.Add
+        Ids.Add(oid)
+    End Sub
+    Public ReadOnly Property Count As Integer Implements ISelectionSet.Count
+        Get
+            Return Ids.Count
+        End Get
+    End Property
+    Public Sub Search(queryFilter As IQueryFilter, recycling As Boolean, ByRef cursor As ICursor) Implements ISelectionSet.Search
+        Dim found As New List(Of IFeature)
+        Dim all = Owner.Search(queryFilter, False)
+        Dim f = all.NextFeature()
+        While f IsNot Nothing
+            If Ids.Contains(f.OID) Then found.Add(f)
+            f = all.NextFeature()
+        End While
+        cursor = New SelectedFeatureCursor(found)
+    End Sub
+End Class
+
+''' <summary>A read-only cursor over selected features.</summary>
+Friend Class SelectedFeatureCursor
+    Implements ICursor, IFeatureCursor
+    Private ReadOnly items As List(Of IFeature)
+    Private pos As Integer
+    Friend Sub New(items As List(Of IFeature))
+        Me.items = items
+    End Sub
+    Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
+        If pos >= items.Count Then Return Nothing
+        pos += 1
+        Return items(pos - 1)
+    End Function
+    Public Function NextRow() As IRow Implements ICursor.NextRow
+        Return NextFeature()
+    End Function
+    Public Function InsertRow(buffer As IRowBuffer) As Object Implements ICursor.InsertRow
+        Throw New InvalidOperationException("A selection cursor cannot insert.")
+    End Function
+    Public Function InsertFeature(buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
+        Throw New InvalidOperationException("A selection cursor cannot insert.")
+    End Function
+    Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
+    End Sub
+End Class
+
+End Namespace
+
+Namespace ESRI.ArcGIS.Carto
+
+Public Enum esriSelectionResultEnum
+    esriSelectionResultNew = 0
+    esriSelectionResultAdd = 1
+End Enum
+
+Public Interface IFeatureSelection
+    ReadOnly Property SelectionSet As ISelectionSet
+    Sub SelectFeatures(filter As IQueryFilter, method As esriSelectionResultEnum, justOne As Boolean)
+End Interface
+
+Partial Public Class FeatureLayerClass
+    Implements IFeatureSelection
+    Private selection As SelectionSetClass
+    ''' <summary>The selection over the layer's current feature class.</summary>
+    Public ReadOnly Property SelectionSet As ISelectionSet Implements IFeatureSelection.SelectionSet
+        Get
+            If selection Is Nothing OrElse selection.Owner IsNot FeatureClass Then selection = New SelectionSetClass(FeatureClass)
+            Return selection
+        End Get
+    End Property
+    Public Sub SelectFeatures(filter As IQueryFilter, method As esriSelectionResultEnum, justOne As Boolean) Implements IFeatureSelection.SelectFeatures
+        Dim target = CType(SelectionSet, SelectionSetClass)
+        If method = esriSelectionResultEnum.esriSelectionResultNew Then target.Ids.Clear()
+        Dim c = FeatureClass.Search(filter, False)
+        Dim f = c.NextFeature()
+        While f IsNot Nothing
+            target.Add(f.OID)
+            If justOne Then Exit While
+            f = c.NextFeature()
+        End While
+    End Sub
+End Class
+
+End Namespace
