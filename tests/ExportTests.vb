@@ -6,6 +6,7 @@ Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.esriSystem
 Imports Galrono.Compass.Map.Arccommon
 
+<Collection("WinForms")>
 Public Class ExportTests
 
     Private Declare Function SystemParametersInfo Lib "libwinstub.so" (ByVal uiAction As UInt32, ByVal uiParam As UInt32, ByRef pvParam As UInt32, ByVal fWinIni As UInt32) As Boolean
@@ -100,19 +101,17 @@ Public Class ExportTests
 
     <Fact>
     Public Sub UnknownFormatShowsAMessageAndExportsEmf()
-        Dim shown As New List(Of String)
-        Using timer As New Timer() With {.Interval = 200}
-            AddHandler timer.Tick, Sub()
-                                       For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                           shown.Add(f.GetType().Name)
-                                           f.Close()
-                                       Next
-                                   End Sub
-            timer.Start()
-            Dim bytes = New ExportActiveView().ExportMapToBytes("unknown", New MapClass(), "XYZ", 96, 1, False)
-            Assert.Equal(" EMF", Encoding.ASCII.GetString(bytes, 40, 4))
-        End Using
-        Assert.Contains("MessageBoxForm", shown)
+        Dim bytes As Byte() = Nothing
+        Dim texts As New List(Of String)
+
+        DialogsTests.WithForms(Sub() bytes = New ExportActiveView().ExportMapToBytes("unknown", New MapClass(), "XYZ", 96, 1, False),
+                               Sub(f)
+                                   texts.Add(DialogsTests.MessageText(f))
+                                   f.Close()
+                               End Sub)
+
+        Assert.Equal("Unrecognized output format, defaulting to EMF", texts.Single())
+        Assert.Equal(" EMF", Encoding.ASCII.GetString(bytes, 40, 4))
         Assert.False(File.Exists(ExportedFile("unknown", "emf")))
     End Sub
 
