@@ -1,6 +1,5 @@
 Imports System.Drawing
 Imports System.Text
-Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.esriSystem
