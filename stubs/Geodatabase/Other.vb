@@ -51,7 +51,7 @@ Public Interface IRasterWorkspaceEx
 End Interface
 
 Public Interface IRelationshipClassContainer
-    Function CreateRelationshipClass(ParamArray args() As Object) As Object
+    Function CreateRelationshipClass(relClassName As String, OriginClass As IObjectClass, DestinationClass As IObjectClass, ForwardLabel As String, BackwardLabel As String, Cardinality As Object, Notification As Object, IsComposite As Boolean, IsAttributed As Boolean, relAttrFields As IFields, OriginPrimaryKey As String, destPrimaryKey As String, OriginForeignKey As String, destForeignKey As String) As IRelationshipClass
 End Interface
 
 Public Interface ISaveAs
