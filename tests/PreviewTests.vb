@@ -79,7 +79,7 @@ Public Class PreviewTests
     End Sub
 
     <Fact>
-    Public Sub DirectoryLoadersAddGridTinAndCoverageLayers()
+    Public Sub DirectoryLoadersAddGridTinAndRpfLayers()
         Dim folder As String = NewFolder()
         Dim grid As String = Path.Combine(folder, "elev")
         IO.Directory.CreateDirectory(grid)
