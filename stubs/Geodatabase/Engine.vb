@@ -154,10 +154,8 @@ Public Class GdbWorkspace
     Public Function CreateQueryDef() As IQueryDef Implements IFeatureWorkspace.CreateQueryDef
         Return New GdbQueryDef With {.Ws = Me}
     End Function
-    Public Function CreateRelationshipClass(relClassName As String, OriginClass As IObjectClass, DestinationClass As IObjectClass, ForwardLabel As String, BackwardLabel As String, Cardinality As Object, Notification As Object, IsComposite As Boolean, IsAttributed As Boolean, relAttrFields As IFields, OriginPrimaryKey As String, destPrimaryKey As String, OriginForeignKey As String, destForeignKey As String) As IRelationshipClass Implements IFeatureWorkspace.CreateRelationshipClass
-        Dim r As New GdbRelationshipClass With {.DsName = relClassName, .Ws = Me, .OriginClass = OriginClass, .DestinationClass = DestinationClass, .ForwardPathLabel = ForwardLabel, .BackwardPathLabel = BackwardLabel, .Cardinality = Cardinality, .Notification = Notification, .IsComposite = IsComposite, .IsAttributed = IsAttributed, .OriginPrimaryKey = OriginPrimaryKey, .DestinationPrimaryKey = destPrimaryKey, .OriginForeignKey = OriginForeignKey, .DestinationForeignKey = destForeignKey}
-        All.Add(r)
-        Return r
+    Public Function CreateRelationshipClass(relClassName As String, OriginClass As IObjectClass, DestinationClass As IObjectClass, ForwardLabel As String, BackwardLabel As String, Cardinality As esriRelCardinality, Notification As esriRelNotification, IsComposite As Boolean, IsAttributed As Boolean, relAttrFields As IFields, OriginPrimaryKey As String, destPrimaryKey As String, OriginForeignKey As String, destForeignKey As String) As IRelationshipClass Implements IFeatureWorkspace.CreateRelationshipClass
+        Return GdbRelationshipClass.Make(Me, Nothing, relClassName, OriginClass, DestinationClass, ForwardLabel, BackwardLabel, Cardinality, Notification, IsComposite, IsAttributed, OriginPrimaryKey, destPrimaryKey, OriginForeignKey, destForeignKey)
     End Function
 
     Public ReadOnly Property BrowseName As String Implements IDataset.BrowseName
@@ -423,7 +421,7 @@ Public Class GdbTable
     End Function
     Public ReadOnly Property Extension As Object Implements IClass.Extension
         Get
-            Return Nothing
+            Return ClassExtension
         End Get
     End Property
     Public ReadOnly Property AliasName As String Implements IObjectClass.AliasName
@@ -433,7 +431,7 @@ Public Class GdbTable
     End Property
     Public ReadOnly Property RelationshipClasses(role As esriRelRole) As IEnumRelationshipClass Implements IObjectClass.RelationshipClasses
         Get
-            Return New GdbEnum(Ws.All.OfType(Of GdbRelationshipClass).Where(Function(r) (role <> esriRelRole.esriRelRoleDestination AndAlso r.OriginClass Is Me) OrElse (role <> esriRelRole.esriRelRoleOrigin AndAlso r.DestinationClass Is Me)))
+            Return New GdbEnum(Ws.All.Concat(Ws.All.OfType(Of GdbFeatureDataset).SelectMany(Function(f) f.Children)).OfType(Of GdbRelationshipClass).Where(Function(r) (role <> esriRelRole.esriRelRoleDestination AndAlso r.OriginClass Is Me) OrElse (role <> esriRelRole.esriRelRoleOrigin AndAlso r.DestinationClass Is Me)))
         End Get
     End Property
     Public Function CreateRow() As IRow Implements ITable.CreateRow
@@ -525,7 +523,7 @@ Public Class GdbTable
     Public Property DefaultValue(SubtypeCode As Integer, FieldName As String) As Object Implements ISubtypes.DefaultValue
         Get
             Dim v As Object = Nothing
-            Defaults.TryGetValue(SubtypeCode & ":" & FieldName, v)
+            If Not Defaults.TryGetValue(SubtypeCode & ":" & FieldName, v) Then v = DBNull.Value
             Return v
         End Get
         Set(value As Object)
@@ -552,7 +550,7 @@ Public Class GdbTable
     End Property
     Public Property SubtypeFieldName As String Implements ISubtypes.SubtypeFieldName
         Get
-            Return SubtypeField
+            Return If(SubtypeField, "")
         End Get
         Set(value As String)
             SubtypeField = value

@@ -472,32 +472,32 @@ End Interface
 
 Public Interface IRelationshipClass
     ReadOnly Property BackwardPathLabel As String
-    ReadOnly Property Cardinality As Object
+    ReadOnly Property Cardinality As esriRelCardinality
     ReadOnly Property DestinationClass As IObjectClass
     ReadOnly Property DestinationForeignKey As String
     ReadOnly Property DestinationPrimaryKey As String
     ReadOnly Property ForwardPathLabel As String
     ReadOnly Property IsAttributed As Boolean
     ReadOnly Property IsComposite As Boolean
-    ReadOnly Property Notification As Object
+    ReadOnly Property Notification As esriRelNotification
     ReadOnly Property OriginClass As IObjectClass
     ReadOnly Property OriginForeignKey As String
     ReadOnly Property OriginPrimaryKey As String
 End Interface
 
 ' A relationship class kept by its workspace: its two classes and keys (no related rows are kept).
-Public Class GdbRelationshipClass
+Partial Public Class GdbRelationshipClass
     Inherits GdbDataset
     Implements IRelationshipClass
     Public Property BackwardPathLabel As String Implements IRelationshipClass.BackwardPathLabel
-    Public Property Cardinality As Object Implements IRelationshipClass.Cardinality
+    Public Property Cardinality As esriRelCardinality Implements IRelationshipClass.Cardinality
     Public Property DestinationClass As IObjectClass Implements IRelationshipClass.DestinationClass
     Public Property DestinationForeignKey As String Implements IRelationshipClass.DestinationForeignKey
     Public Property DestinationPrimaryKey As String Implements IRelationshipClass.DestinationPrimaryKey
     Public Property ForwardPathLabel As String Implements IRelationshipClass.ForwardPathLabel
     Public Property IsAttributed As Boolean Implements IRelationshipClass.IsAttributed
     Public Property IsComposite As Boolean Implements IRelationshipClass.IsComposite
-    Public Property Notification As Object Implements IRelationshipClass.Notification
+    Public Property Notification As esriRelNotification Implements IRelationshipClass.Notification
     Public Property OriginClass As IObjectClass Implements IRelationshipClass.OriginClass
     Public Property OriginForeignKey As String Implements IRelationshipClass.OriginForeignKey
     Public Property OriginPrimaryKey As String Implements IRelationshipClass.OriginPrimaryKey
