@@ -103,6 +103,7 @@ End Interface
 
 Public Interface IFeatureDataset
     Inherits IDataset
+    Function CreateFeatureClass(Name As String, Fields As IFields, CLSID As Object, EXTCLSID As Object, FeatureType As esriFeatureType, ShapeFieldName As String, ConfigKeyword As String) As IFeatureClass
 End Interface
 
 Public Interface IClass

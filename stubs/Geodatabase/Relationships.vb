@@ -1,4 +1,5 @@
-' Stand-in for ESRI.ArcGIS.Geodatabase: relationship classes made by a workspace or a feature dataset, not the real library.
+' Stand-in for ESRI.ArcGIS.Geodatabase: relationship classes made by a workspace or a feature dataset, and the feature
+' classes a feature dataset makes; not the real library.
 '
 ' Rules of the stand-in: a relationship class needs a name not yet used in its workspace, its origin primary key in the
 ' origin class and its origin foreign key in the destination class (for an attributed one, the destination primary key
@@ -38,6 +39,11 @@ End Class
 
 Partial Public Class GdbFeatureDataset
     Implements IRelationshipClassContainer
+    Public Function CreateFeatureClass(Name As String, Fields As IFields, CLSID As Object, EXTCLSID As Object, FeatureType As esriFeatureType, ShapeFieldName As String, ConfigKeyword As String) As IFeatureClass Implements IFeatureDataset.CreateFeatureClass
+        Dim t As GdbTable = Ws.AddClass(Name, Fields, ShapeFieldName, Me)
+        t.FType = FeatureType
+        Return t
+    End Function
     Public Function CreateRelationshipClass(relClassName As String, OriginClass As IObjectClass, DestinationClass As IObjectClass, ForwardLabel As String, BackwardLabel As String, Cardinality As esriRelCardinality, Notification As esriRelNotification, IsComposite As Boolean, IsAttributed As Boolean, relAttrFields As IFields, OriginPrimaryKey As String, destPrimaryKey As String, OriginForeignKey As String, destForeignKey As String) As IRelationshipClass Implements IRelationshipClassContainer.CreateRelationshipClass
         Return GdbRelationshipClass.Make(Ws, Me, relClassName, OriginClass, DestinationClass, ForwardLabel, BackwardLabel, Cardinality, Notification, IsComposite, IsAttributed, OriginPrimaryKey, destPrimaryKey, OriginForeignKey, destForeignKey)
     End Function
