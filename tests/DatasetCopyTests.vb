@@ -212,28 +212,36 @@ Public Class DatasetCopyTests
     End Sub
 
     <Fact>
-    Public Sub CopyFeatureClassIntoADatasetBringsRelatedTablesAndTheirRelationshipClass()
+    Public Sub CopyFeatureClassIntoADatasetBringsRelatedTablesOnEitherSideWithTheirRelationshipClasses()
         Dim source As IWorkspace = NewGdb(), target As IWorkspace = NewGdb()
         Dim sfw As IFeatureWorkspace = CType(source, IFeatureWorkspace)
-        Dim pipes As IFeatureClass = sfw.CreateFeatureClass("pipes", MakeFields(esriGeometryType.esriGeometryPolyline, "PIPE_ID", esriFieldType.esriFieldTypeInteger), Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
-        AddRow(CType(pipes, ITable), Line(0, 0, 5, 5), "PIPE_ID", 7)
+        Dim pipes As IFeatureClass = sfw.CreateFeatureClass("pipes", MakeFields(esriGeometryType.esriGeometryPolyline, "PIPE_ID", esriFieldType.esriFieldTypeInteger, "OWNER_ID", esriFieldType.esriFieldTypeInteger), Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
+        AddRow(CType(pipes, ITable), Line(0, 0, 5, 5), "PIPE_ID", 7, "OWNER_ID", 3)
         Dim inspections As ITable = sfw.CreateTable("inspections", MakeFields(0, "PIPE_ID", esriFieldType.esriFieldTypeInteger, "RESULT", esriFieldType.esriFieldTypeString), Nothing, Nothing, "")
         AddRow(inspections, Nothing, "PIPE_ID", 7, "RESULT", "good")
         AddRow(inspections, Nothing, "PIPE_ID", 7, "RESULT", "leaking")
         sfw.CreateRelationshipClass("PipeInspections", pipes, CType(inspections, IObjectClass), "inspected by", "inspects", esriRelCardinality.esriRelCardinalityOneToMany, esriRelNotification.esriRelNotificationNone, False, False, Nothing, "PIPE_ID", "", "PIPE_ID", "")
+        ' The pipes are the destination of their owners.
+        Dim owners As ITable = sfw.CreateTable("gis.owners", MakeFields(0, "OWNER_ID", esriFieldType.esriFieldTypeInteger), Nothing, Nothing, "")
+        AddRow(owners, Nothing, "OWNER_ID", 3)
+        sfw.CreateRelationshipClass("gis.OwnerPipes", CType(owners, IObjectClass), pipes, "owns", "owned by", esriRelCardinality.esriRelCardinalityOneToMany, esriRelNotification.esriRelNotificationNone, False, False, Nothing, "OWNER_ID", "", "OWNER_ID", "")
         Dim targetNetwork As IFeatureDataset = CType(target, IFeatureWorkspace).CreateFeatureDataset("network", Bng())
 
         DsFeatureClass.CopyFeatureClass(pipes, WsName(source), "pipes", targetNetwork, target, WsName(target), "pipes", Nothing)
 
         Dim copy As IFeatureClass = DsFeatureClass.GetFeatureClass(target, "pipes")
         Assert.Same(targetNetwork, copy.FeatureDataset)
-        Dim rel As IRelationshipClass = Assert.Single(Relations(copy))
-        Assert.Equal("PipeInspections", CType(rel, IDataset).Name)
+        Dim rels As List(Of IRelationshipClass) = Relations(copy)
+        Assert.Equal({"PipeInspections", "OwnerPipes"}, rels.Select(Function(r) CType(r, IDataset).Name))
+        Dim rel As IRelationshipClass = rels(0)
         Assert.Same(copy, rel.OriginClass)
         Assert.Same(CType(target, IFeatureWorkspace).OpenTable("inspections"), rel.DestinationClass)
         Assert.Equal({"PIPE_ID", "PIPE_ID", esriRelCardinality.esriRelCardinalityOneToMany.ToString(), "inspected by"}, {rel.OriginPrimaryKey, rel.OriginForeignKey, rel.Cardinality.ToString(), rel.ForwardPathLabel})
         Assert.Equal({"good", "leaking"}, Column(CType(rel.DestinationClass, ITable), "RESULT"))
-        Assert.Equal({"pipes", "PipeInspections"}, Names(targetNetwork.Subsets))
+        Assert.Same(CType(target, IFeatureWorkspace).OpenTable("owners"), rels(1).OriginClass)
+        Assert.Same(copy, rels(1).DestinationClass)
+        Assert.Equal({3}, Column(CType(rels(1).OriginClass, ITable), "OWNER_ID"))
+        Assert.Equal({"pipes", "PipeInspections", "OwnerPipes"}, Names(targetNetwork.Subsets))
     End Sub
 
     <Fact>
@@ -418,7 +426,12 @@ Public Class DatasetCopyTests
     ' Raster catalogs
 
     Private Shared Function Catalog(ws As IWorkspace, name As String, ParamArray rasters() As IRasterDataset) As IRasterCatalog
-        Dim cat As IRasterCatalog = CType(ws, IRasterWorkspaceEx).CreateRasterCatalog(name, MakeFields(esriGeometryType.esriGeometryPolygon, "RASTER", esriFieldType.esriFieldTypeRaster), "SHAPE", "RASTER", "")
+        ' The ObjectID is not the first field.
+        Dim fields As New FieldsClass
+        For Each f In {Field("RASTER", esriFieldType.esriFieldTypeRaster), Field("OBJECTID", esriFieldType.esriFieldTypeOID), Field("SHAPE", esriFieldType.esriFieldTypeGeometry, esriGeometryType.esriGeometryPolygon, Bng())}
+            fields.AddField(f)
+        Next
+        Dim cat As IRasterCatalog = CType(ws, IRasterWorkspaceEx).CreateRasterCatalog(name, fields, "SHAPE", "RASTER", "")
         For Each r In rasters
             Dim f As IFeature = CType(cat, IFeatureClass).CreateFeature()
             f.Value(cat.RasterFieldIndex) = RasterCatalogue.CreateRasterValue(r)

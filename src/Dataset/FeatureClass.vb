@@ -525,7 +525,7 @@ Public Class FeatureClass
                 relationClassName = StringFunctions.StripSDE(relationDataset.BrowseName, "."c)
                 'get the destination class
 
-                If Not relationshipClass.DestinationClass Is Nothing AndAlso TypeOf relationshipClass.DestinationClass Is ITable Then
+                If Not relationshipClass.DestinationClass Is Nothing AndAlso TypeOf relationshipClass.DestinationClass Is ITable AndAlso relationshipClass.DestinationClass IsNot fromFeatureClass Then
                     relatedClass = CType(relationshipClass.DestinationClass, IDataset)
                     relatedName = relatedClass.FullName
                     isDestination = True

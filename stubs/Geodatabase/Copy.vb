@@ -1,5 +1,6 @@
 ' Stand-in for ESRI.ArcGIS.Geodatabase: copying between geodatabases of the in-memory engine (field checker, feature data
-' converter, geodatabase data transfer and its name mappings, the geodatabase helper's GetFeatures), not the real library.
+' converter, geodatabase data transfer and its name mappings, the geodatabase helper's GetFeatures,
+' query definitions' subfields), not the real library.
 '
 ' Rules of the stand-in:
 '   FieldChecker.Validate returns a copy of the fields (geometry definitions copied too) with each name made valid:
@@ -254,6 +255,20 @@ End Class
 
 Public Class GeoDatabaseHelper
     Inherits GeoDatabaseHelperClass
+End Class
+
+' A query definition's rows hold its subfields only, in the order they are named ("*": every field).
+Partial Friend Class GdbQueryDef
+    Private Function Project(t As GdbTable) As ICursor
+        Dim found As List(Of GdbRow) = t.Query(New QueryFilterClass With {.WhereClause = WhereClause})
+        If SubFields.Trim() = "*" Then Return New GdbCursor With {.Owner = t, .Found = found}
+        Dim idx As Integer() = SubFields.Split(","c).Select(Function(s) t.FindField(s.Trim())).ToArray()
+        If idx.Contains(-1) Then Throw GdbWorkspace.Fail("A subfield of " & SubFields & " does not exist.")
+        Dim view As New GdbTable With {.DsName = t.DsName, .Ws = Ws, .FieldList = New FieldsClass}
+        view.FieldList.List.AddRange(idx.Select(Function(i) t.FieldList.Field(i)))
+        view.OidIndex = Array.IndexOf(idx, t.OidIndex)
+        Return New GdbCursor With {.Owner = view, .Found = found.Select(Function(r) New GdbRow With {.Owner = view, .RowId = r.RowId, .Values = idx.Select(Function(i) r.Values(i)).ToArray()}).ToList()}
+    End Function
 End Class
 
 ' A field list copies itself with its fields.

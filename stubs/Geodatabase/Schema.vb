@@ -526,7 +526,7 @@ Friend Class GdbQueryDef
     Public Property Tables As String Implements IQueryDef.Tables
     Public Property WhereClause As String = "" Implements IQueryDef.WhereClause
     Public Function Evaluate() As ICursor Implements IQueryDef.Evaluate
-        Return Ws.OpenTable(Tables.Trim()).Search(New QueryFilterClass With {.WhereClause = WhereClause}, False)
+        Return Project(CType(Ws.OpenTable(Tables.Trim()), GdbTable))
     End Function
 End Class
 
