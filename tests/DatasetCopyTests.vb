@@ -454,7 +454,11 @@ Public Class DatasetCopyTests
         Dim copy As IRasterCatalog = RasterCatalogue.GetRasterCatalog("Tiles", target)
         Assert.Equal("RASTER", copy.RasterFieldName)
         Dim rows = Column(CType(copy, ITable), "RASTER").Cast(Of IRasterValue).Select(Function(v) v.RasterDataset).ToList()
-        Assert.Equal({dem, slope, dem, slope}, rows)
+        Assert.Equal({"dem", "slope", "dem", "slope"}, rows.Select(Function(r) CType(r, IDataset).Name))
+        Assert.All(rows, Sub(r) Assert.Same(target, CType(r, IDataset).Workspace))
+        Assert.All(rows, Sub(r) Assert.Equal({3, 2}, {CType(r, IRasterProps).Width, CType(r, IRasterProps).Height}))
+        Dim e As IEnvelope = CType(copy, IGeoDataset).Extent
+        Assert.Equal({100.0, 200.0, 130.0, 220.0}, {e.XMin, e.YMin, e.XMax, e.YMax})
     End Sub
 
     <Fact>

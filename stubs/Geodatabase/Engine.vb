@@ -392,6 +392,7 @@ Public Class GdbTable
             If stored IsNot r Then Array.Copy(r.Values, stored.Values, Math.Min(r.Values.Length, stored.Values.Length))
             stored.RowId = NextOid : NextOid += 1
             If OidIndex >= 0 Then stored.Values(OidIndex) = stored.RowId
+            LoadRaster(stored)
             Rows.Add(stored)
             Return stored.RowId
         End If

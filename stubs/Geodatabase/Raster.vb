@@ -8,7 +8,9 @@
 '   (see DataSourcesFile/FolderDatasets.vb) reads its ASCII grid or grid folder; of another image it has the image's
 '   size and extent and no cell values.
 '   A raster catalog row keeps an IRasterValue (or a raster dataset) in its raster field; IRasterCatalogItem reads the
-'   raster dataset from there.
+'   raster dataset from there. A raster value stored into a catalog row is loaded into the catalog: the row keeps a copy
+'   of the raster (same name and format) in the catalog's workspace, and a row without a shape gets the raster's extent
+'   as its footprint.
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.DataSourcesRaster
@@ -117,6 +119,29 @@ Public Class GdbRasterDataset
             Return Grid.Rows
         End Get
     End Property
+End Class
+
+Partial Public Class GdbTable
+    Friend Sub LoadRaster(r As GdbRow)
+        If RasterField Is Nothing Then Return
+        Dim i As Integer = FindField(RasterField)
+        Dim v As IRasterValue = TryCast(r.Values(i), IRasterValue)
+        If v Is Nothing OrElse TypeOf v.RasterDataset IsNot IRasterDataset2 Then Return
+        Dim full As RasterClass = CType(CType(v.RasterDataset, IRasterDataset2).CreateFullRaster(), RasterClass)
+        Dim name As String = If(TypeOf v.RasterDataset Is IDataset, CType(v.RasterDataset, IDataset).Name, DsName)
+        Dim copy As New GdbRasterDataset With {.DsName = name, .Ws = Ws, .Grid = full.Grid, .RasterFormat = v.RasterDataset.Format, .SR = SpatialReference}
+        r.Values(i) = New RasterValueClass With {.RasterDataset = copy, .RasterStorageDef = v.RasterStorageDef}
+        If ShapeIndex < 0 OrElse r.Values(ShapeIndex) IsNot Nothing Then Return
+        Dim e As IEnvelope = copy.Extent
+        Dim footprint As New PolygonClass With {.SpatialReference = SpatialReference}
+        For Each xy In {New Double() {e.XMin, e.YMin}, New Double() {e.XMin, e.YMax}, New Double() {e.XMax, e.YMax}, New Double() {e.XMax, e.YMin}}
+            Dim p As New PointClass
+            p.PutCoords(xy(0), xy(1))
+            footprint.AddPoint(p)
+        Next
+        footprint.Close()
+        r.Values(ShapeIndex) = footprint
+    End Sub
 End Class
 
 ' The raster of a raster catalog row.
