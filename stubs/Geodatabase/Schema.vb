@@ -486,7 +486,7 @@ Public Interface IRelationshipClass
 End Interface
 
 ' A relationship class kept by its workspace: its two classes and keys (no related rows are kept).
-Partial Public Class GdbRelationshipClass
+Public Class GdbRelationshipClass
     Inherits GdbDataset
     Implements IRelationshipClass
     Public Property BackwardPathLabel As String Implements IRelationshipClass.BackwardPathLabel
