@@ -10,6 +10,10 @@ Imports DsFeatureDataset = Galrono.Compass.Map.Arccommon.Dataset.FeatureDataset
 Imports DsFields = Galrono.Compass.Map.Arccommon.Dataset.Fields
 Imports DsGeodatabase = Galrono.Compass.Map.Arccommon.Dataset.Geodatabase
 
+' Test classes run one after another: tests that count the open message boxes (Application.OpenForms) must not see
+' another class's forms.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Input the dataset copy tests make in stand-in file geodatabases.</summary>
 Friend Module GdbData
     ' British National Grid.
