@@ -420,7 +420,7 @@ Public Class DatasetCopyTests
         Dim copy As IDataset = RasterDataset.CopyRasterDataset(dem, "dem2", CType(first, IRasterWorkspaceEx), second)
 
         Dim opened As IRasterDataset = RasterDataset.GetRasterDataset(second, "dem2")
-        Assert.Same(copy, opened)
+        Assert.Same(opened, CType(copy.FullName, IName).Open())
         Assert.Equal("ASC", opened.Format)
         Assert.Equal({3, 2}, {CType(opened, IRasterProps).Width, CType(opened, IRasterProps).Height})
         Dim e As IEnvelope = CType(opened, IGeoDataset).Extent

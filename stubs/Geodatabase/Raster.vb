@@ -64,6 +64,17 @@ Public Class RasterClass
     End Function
 End Class
 
+' The name of a raster dataset of a geodatabase.
+Public Class GdbRasterDatasetName
+    Inherits GdbName
+    Implements IRasterDatasetName
+    Public Overrides ReadOnly Property Type As esriDatasetType
+        Get
+            Return esriDatasetType.esriDTRasterDataset
+        End Get
+    End Property
+End Class
+
 Public Class GdbRasterDataset
     Inherits GdbDataset
     Implements IRasterDataset2, IGeoDataset, IRasterProps

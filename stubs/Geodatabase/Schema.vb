@@ -318,6 +318,7 @@ Public MustInherit Class GdbName
             Case esriDatasetType.esriDTFeatureClass : n = New FeatureClassName
             Case esriDatasetType.esriDTFeatureDataset : n = New FeatureDatasetName
             Case esriDatasetType.esriDTRelationshipClass : n = New RelationshipClassName
+            Case esriDatasetType.esriDTRasterDataset : n = New GdbRasterDatasetName
             Case Else : n = New TableName
         End Select
         n.Name = d.Name
