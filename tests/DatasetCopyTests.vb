@@ -89,15 +89,20 @@ Friend Module GdbData
         Return fc
     End Function
 
-    Friend Function Column(t As ITable, name As String) As Object()
-        Dim result As New List(Of Object)
-        Dim c As ICursor = t.Search(Nothing, False)
-        Dim r As IRow = c.NextRow()
-        Do Until r Is Nothing
-            result.Add(r.Value(t.FindField(name)))
-            r = c.NextRow()
+    ''' <summary>What nextOne gives until it gives Nothing.</summary>
+    Friend Function Drain(Of T As Class)(nextOne As Func(Of T)) As List(Of T)
+        Dim result As New List(Of T)
+        Dim x As T = nextOne()
+        Do Until x Is Nothing
+            result.Add(x)
+            x = nextOne()
         Loop
-        Return result.ToArray()
+        Return result
+    End Function
+
+    Friend Function Column(t As ITable, name As String) As Object()
+        Dim c As ICursor = t.Search(Nothing, False)
+        Return Drain(AddressOf c.NextRow).Select(Function(r) r.Value(t.FindField(name))).ToArray()
     End Function
 
     Friend Function FieldNames(fields As IFields) As String()
@@ -105,24 +110,11 @@ Friend Module GdbData
     End Function
 
     Friend Function Names(e As IEnumDataset) As String()
-        Dim result As New List(Of String)
-        Dim d As IDataset = e.Next()
-        Do Until d Is Nothing
-            result.Add(d.Name)
-            d = e.Next()
-        Loop
-        Return result.ToArray()
+        Return Drain(AddressOf e.Next).Select(Function(d) d.Name).ToArray()
     End Function
 
     Friend Function Relations(c As IObjectClass) As List(Of IRelationshipClass)
-        Dim result As New List(Of IRelationshipClass)
-        Dim e As IEnumRelationshipClass = c.RelationshipClasses(esriRelRole.esriRelRoleAny)
-        Dim r As IRelationshipClass = e.Next()
-        Do Until r Is Nothing
-            result.Add(r)
-            r = e.Next()
-        Loop
-        Return result
+        Return Drain(AddressOf c.RelationshipClasses(esriRelRole.esriRelRoleAny).Next)
     End Function
 End Module
 
