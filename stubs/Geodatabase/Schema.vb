@@ -318,6 +318,7 @@ Public MustInherit Class GdbName
             Case esriDatasetType.esriDTFeatureClass : n = New FeatureClassName
             Case esriDatasetType.esriDTFeatureDataset : n = New FeatureDatasetName
             Case esriDatasetType.esriDTRelationshipClass : n = New RelationshipClassName
+            Case esriDatasetType.esriDTRasterDataset : n = New GdbRasterDatasetName
             Case Else : n = New TableName
         End Select
         n.Name = d.Name
@@ -472,14 +473,14 @@ End Interface
 
 Public Interface IRelationshipClass
     ReadOnly Property BackwardPathLabel As String
-    ReadOnly Property Cardinality As Object
+    ReadOnly Property Cardinality As esriRelCardinality
     ReadOnly Property DestinationClass As IObjectClass
     ReadOnly Property DestinationForeignKey As String
     ReadOnly Property DestinationPrimaryKey As String
     ReadOnly Property ForwardPathLabel As String
     ReadOnly Property IsAttributed As Boolean
     ReadOnly Property IsComposite As Boolean
-    ReadOnly Property Notification As Object
+    ReadOnly Property Notification As esriRelNotification
     ReadOnly Property OriginClass As IObjectClass
     ReadOnly Property OriginForeignKey As String
     ReadOnly Property OriginPrimaryKey As String
@@ -490,14 +491,14 @@ Public Class GdbRelationshipClass
     Inherits GdbDataset
     Implements IRelationshipClass
     Public Property BackwardPathLabel As String Implements IRelationshipClass.BackwardPathLabel
-    Public Property Cardinality As Object Implements IRelationshipClass.Cardinality
+    Public Property Cardinality As esriRelCardinality Implements IRelationshipClass.Cardinality
     Public Property DestinationClass As IObjectClass Implements IRelationshipClass.DestinationClass
     Public Property DestinationForeignKey As String Implements IRelationshipClass.DestinationForeignKey
     Public Property DestinationPrimaryKey As String Implements IRelationshipClass.DestinationPrimaryKey
     Public Property ForwardPathLabel As String Implements IRelationshipClass.ForwardPathLabel
     Public Property IsAttributed As Boolean Implements IRelationshipClass.IsAttributed
     Public Property IsComposite As Boolean Implements IRelationshipClass.IsComposite
-    Public Property Notification As Object Implements IRelationshipClass.Notification
+    Public Property Notification As esriRelNotification Implements IRelationshipClass.Notification
     Public Property OriginClass As IObjectClass Implements IRelationshipClass.OriginClass
     Public Property OriginForeignKey As String Implements IRelationshipClass.OriginForeignKey
     Public Property OriginPrimaryKey As String Implements IRelationshipClass.OriginPrimaryKey
@@ -526,7 +527,7 @@ Friend Class GdbQueryDef
     Public Property Tables As String Implements IQueryDef.Tables
     Public Property WhereClause As String = "" Implements IQueryDef.WhereClause
     Public Function Evaluate() As ICursor Implements IQueryDef.Evaluate
-        Return Ws.OpenTable(Tables.Trim()).Search(New QueryFilterClass With {.WhereClause = WhereClause}, False)
+        Return Project(CType(Ws.OpenTable(Tables.Trim()), GdbTable))
     End Function
 End Class
 
