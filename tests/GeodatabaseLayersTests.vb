@@ -8,6 +8,7 @@ Imports Galrono.Compass.Map.Arccommon.Workspace
 Imports Galrono.Compass.Map.Arccommon.Layers
 
 ''' <summary>Layers.Geodatabase and the LoadArcMapDataset base, on a file geodatabase and a CAD workspace the tests make.</summary>
+<Collection("WinForms")>
 Public Class GeodatabaseLayersTests
     Private ReadOnly m_GdbPath As String
     Private ReadOnly m_Gdb As IWorkspace
