@@ -177,7 +177,11 @@ Public Class SpatialReferenceEnvironmentClass
     Private Shared Function Create(code As Integer) As ISpatialReference
         Dim wkt As String = Nothing
         If Known.TryGetValue(code, wkt) Then Return Read(wkt)
-        If (code > 32600 AndAlso code <= 32660) OrElse (code > 32700 AndAlso code <= 32760) Then Return Read(ProjectedCoordinateSystem.WGS84_UTM(code Mod 100, code < 32700).WKT)
+        If (code > 32600 AndAlso code <= 32660) OrElse (code > 32700 AndAlso code <= 32760) Then
+            Dim zone As Integer = code Mod 100
+            Return Read(String.Format(Globalization.CultureInfo.InvariantCulture, "PROJCS[""WGS 84 / UTM zone {0}{1}"",{2},PROJECTION[""Transverse_Mercator""],PARAMETER[""latitude_of_origin"",0],PARAMETER[""central_meridian"",{3}],PARAMETER[""scale_factor"",0.9996],PARAMETER[""false_easting"",500000],PARAMETER[""false_northing"",{4}],UNIT[""metre"",1],AUTHORITY[""EPSG"",""{5}""]]",
+                zone, If(code < 32700, "N", "S"), GeographicCoordinateSystem.WGS84.WKT, zone * 6 - 183, If(code < 32700, 0, 10000000), code))
+        End If
         Throw New ArgumentException("Unknown factory code " & code & ".")
     End Function
 
