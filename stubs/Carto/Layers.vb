@@ -84,6 +84,7 @@ End Interface
 Public MustInherit Class LayerBase
     Implements ILayer, IGeoDataset, IDataLayer2
     Private m_SourceName As IName
+    Private m_SourceData As Object
     ''' <summary>The layer-file record a layer was read with (see MapDocument.vb).</summary>
     Friend Record As String()
     Public Property Name As String Implements ILayer.Name
@@ -107,7 +108,11 @@ Public MustInherit Class LayerBase
     End Property
     Public Property DataSourceName As IName Implements IDataLayer.DataSourceName
         Get
-            If m_SourceName Is Nothing AndAlso TypeOf Data Is IDataset Then Return CType(Data, IDataset).FullName
+            ' One name object while the layer keeps its data: changing it in place repoints the layer in a saved document.
+            If (m_SourceName Is Nothing OrElse m_SourceData IsNot Data) AndAlso TypeOf Data Is IDataset Then
+                m_SourceName = CType(Data, IDataset).FullName
+                m_SourceData = Data
+            End If
             Return m_SourceName
         End Get
         Set(ByVal value As IName)
@@ -118,6 +123,7 @@ Public MustInherit Class LayerBase
             Catch
                 Data = Nothing
             End Try
+            m_SourceData = Data
         End Set
     End Property
     Public Sub Disconnect() Implements IDataLayer2.Disconnect
@@ -126,7 +132,7 @@ Public MustInherit Class LayerBase
 End Class
 
 Public Class FeatureLayerClass
-    Inherits LayerBase
+    Inherits DatasetLayer
     Implements IFeatureLayer
     Public Property FeatureClass As IFeatureClass Implements IFeatureLayer.FeatureClass
     Friend Overrides Property Data As Object
@@ -177,7 +183,7 @@ Public Class TinLayerClass
 End Class
 
 Public Class RasterLayerClass
-    Inherits LayerBase
+    Inherits DatasetLayer
     Implements IRasterLayer
     Private m_Dataset As IRasterDataset
     Friend Overrides Property Data As Object
@@ -282,7 +288,7 @@ End Class
 ''' <summary>A layer over a raster catalog of a geodatabase, named after the catalog.</summary>
 <System.Runtime.InteropServices.ProgId("esriCarto.GdbRasterCatalogLayer")>
 Public Class GdbRasterCatalogLayerClass
-    Inherits LayerBase
+    Inherits DatasetLayer
     Implements IGdbRasterCatalogLayer
     Private m_Catalog As ITable
     Friend Overrides Property Data As Object

@@ -6,7 +6,8 @@
 '                                                 rastercatalog; a class of a drawing, coverage or VPF library is named
 '                                                 "dataset:class"
 '   group <name>  ...  end                        a group layer and its members
-' Layers are listed top first. Opening reopens each source through its workspace factory (made from the ProgID,
+' Each layer is written from its data source name (IDataLayer.DataSourceName), so a repointed layer is saved where it
+' now points. Layers are listed top first. Opening reopens each source through its workspace factory (made from the ProgID,
 ' OpenFromFile on the path, a relative path taken from the document's folder); a source that no longer opens
 ' gives a layer of its kind that is not Valid.
 Imports ESRI.ArcGIS.Geodatabase
@@ -127,7 +128,7 @@ Friend Module LayerFiles
         layer.Record = f
         Try
             Dim wsPath As String = If(Path.IsPathRooted(f(3)), f(3), Path.GetFullPath(Path.Combine(folder, f(3))))
-            Dim factory As IWorkspaceFactory = CreateObject(f(2))
+            Dim factory As IWorkspaceFactory = GdbName.FactoryOf(f(2))
             Dim ws As IWorkspace = factory.OpenFromFile(wsPath, 0)
             Dim name As String = f(4)
             Select Case f(0)
@@ -175,19 +176,20 @@ Friend Module LayerFiles
         Dim l As LayerBase = CType(layer, LayerBase)
         Dim kind As String = If(TypeOf l Is FDOGraphicsLayerClass, "graphics", If(TypeOf l Is CadFeatureLayer, "cadfeature", If(TypeOf l Is FeatureLayerClass, "feature",
             If(TypeOf l Is RasterLayerClass, "raster", If(TypeOf l Is TinLayerClass, "tin", If(TypeOf l Is CadLayer, "cad", "rastercatalog"))))))
-        Dim ds As IDataset = TryCast(l.Data, IDataset)
-        If ds Is Nothing Then
+        ' The source written is the layer's data source name (IDataLayer.DataSourceName), as repointed.
+        Dim n As IDatasetName = TryCast(l.DataSourceName, IDatasetName)
+        If n Is Nothing OrElse n.WorkspaceName Is Nothing Then
             ' A layer whose source is gone keeps the record it was read with.
             If l.Record Is Nothing Then Throw New InvalidOperationException("Layer has no data source: " & layer.Name)
             lines.Add(String.Join(Tab, l.Record))
             Return
         End If
-        Dim ws As IWorkspace = ds.Workspace
-        Dim progId As String = CType(Attribute.GetCustomAttribute(ws.WorkspaceFactory.GetType(), GetType(System.Runtime.InteropServices.ProgIdAttribute)), System.Runtime.InteropServices.ProgIdAttribute).Value
-        Dim wsPath As String = ws.PathName
-        If relative Then wsPath = RelativePath(folder, wsPath)
-        Dim name As String = ds.Name
-        If TypeOf ws Is FileFeatureWorkspace AndAlso CType(ds, IFeatureClass).FeatureDataset IsNot Nothing Then name = CType(ds, IFeatureClass).FeatureDataset.Name & ":" & name
+        Dim progId As String = n.WorkspaceName.WorkspaceFactoryProgID
+        Dim wsPath As String = If(n.WorkspaceName.PathName, "").Replace("\"c, Path.DirectorySeparatorChar)
+        If relative AndAlso Path.IsPathRooted(wsPath) Then wsPath = RelativePath(folder, wsPath)
+        Dim name As String = n.Name
+        Dim fdName As IDatasetName = If(TypeOf n Is IFeatureClassName, CType(n, IFeatureClassName).FeatureDatasetName, Nothing)
+        If fdName IsNot Nothing AndAlso progId.StartsWith("esriDataSourcesFile", StringComparison.OrdinalIgnoreCase) Then name = fdName.Name & ":" & name
         lines.Add(String.Join(Tab, {kind, layer.Name, progId, wsPath, name}))
     End Sub
 

@@ -32,6 +32,8 @@ Public MustInherit Class FileWorkspaceFactoryBase
     Public Function Create(ByVal parentDirectory As String, ByVal name As String, ByVal connectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspaceName Implements IWorkspaceFactory.Create
         Dim folder As String = Path.Combine(parentDirectory, name)
         System.IO.Directory.CreateDirectory(folder)
+        ' An ArcInfo workspace is a folder holding "info".
+        If TypeOf Me Is ArcInfoWorkspaceFactory Then System.IO.Directory.CreateDirectory(Path.Combine(folder, "info"))
         Dim result As IWorkspaceName = New WorkspaceNameClass()
         result.WorkspaceFactoryProgID = ProgID
         result.PathName = folder

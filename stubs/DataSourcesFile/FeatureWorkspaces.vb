@@ -1,7 +1,8 @@
 ' Stand-in for the feature workspaces of ESRI.ArcGIS.DataSourcesFile (shapefile, CAD, coverage, VPF, SDC): a plain replacement,
 ' not the real library. Each open reads the folder (rules in FileRules.vb) into a fresh in-memory workspace of the geodatabase
 ' engine. A class is opened by its name, a shapefile also with ".shp", a class of a drawing, coverage or library also as
-' "dataset:class" (e.g. "site.dxf:Polyline", "streams:arc"). SDC classes are empty polygon classes (the format is not read).
+' "dataset:class" (e.g. "site.dxf:Polyline", "streams:arc"). An SDC file is a feature dataset named with its file name holding
+' one empty polygon class named after the file without extension (the format is not read).
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -29,6 +30,23 @@ Friend Class FileFeatureWorkspace
         End If
         If name.EndsWith(".shp", StringComparison.OrdinalIgnoreCase) Then name = name.Substring(0, name.Length - 4)
         Return MyBase.OpenFeatureClass(name)
+    End Function
+
+    ''' <summary>"Shapefile/CAD/SDC/VPF Feature Class" (or "... Feature Dataset"); a coverage is "Coverage".</summary>
+    Friend Overrides Function CategoryOf(ByVal d As GdbDataset) As String
+        Dim prefix As String = Factory.GetType().Name.Replace("WorkspaceFactory", "").Replace("ArcInfo", "Coverage").Replace("Cad", "CAD")
+        If d.Type = esriDatasetType.esriDTFeatureDataset Then Return If(prefix = "Coverage", prefix, prefix & " Feature Dataset")
+        Return prefix & " Feature Class"
+    End Function
+
+    ''' <summary>Copies the dataset's file or folder (a shapefile class: its files) into the target folder.</summary>
+    Friend Overrides Function CopyFiles(ByVal d As GdbDataset, ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As ESRI.ArcGIS.esriSystem.IName
+        Dim source As String = System.IO.Path.Combine(Path, d.Name)
+        If Not System.IO.File.Exists(source) AndAlso Not System.IO.Directory.Exists(source) Then source &= ".shp"
+        If Not System.IO.File.Exists(source) AndAlso Not System.IO.Directory.Exists(source) Then Throw Fail("The dataset " & d.Name & " cannot be copied.")
+        FileRules.CopyDataset(source, copyWorkspace.PathName, copyName)
+        Dim copy As GdbWorkspace = copyWorkspace.WorkspaceFactory.OpenFromFile(copyWorkspace.PathName, 0)
+        Return copy(copyName).FullName
     End Function
 
     Public Function OpenCadDrawingDataset(ByVal name As String) As ICadDrawingDataset Implements ICadDrawingWorkspace.OpenCadDrawingDataset
@@ -149,7 +167,7 @@ Friend Module FeatureReaders
 
     Friend Sub ReadSdc(ByVal ws As FileFeatureWorkspace)
         For Each sdc As String In FileRules.FilesWith(ws.PathName, ".sdc")
-            ws.AddClass(System.IO.Path.GetFileNameWithoutExtension(sdc), GdbFields.Make(esriGeometryType.esriGeometryPolygon, Nothing), Nothing)
+            ws.AddMember(ws.AddFeatureDataset(System.IO.Path.GetFileName(sdc), Nothing), System.IO.Path.GetFileNameWithoutExtension(sdc), esriGeometryType.esriGeometryPolygon)
         Next
     End Sub
 End Module

@@ -12,8 +12,10 @@
 '   VPF        folder holding a "dht" file; its libraries (feature datasets) are the sub-folders holding "cat"; each
 '              *.aft/*.lft/*.pft/*.tft file in a library's coverage sub-folders is a polygon/line/point/text class named
 '              after the file.
-'   SDC        folder holding at least one *.sdc; one feature class per file, named after the file without extension.
+'   SDC        folder holding at least one *.sdc; one feature dataset per file, named with its file name, holding one class named
+'              after the file without extension.
 ' Names are matched ignoring case. Copying a file-based dataset copies its files (same base name) or its folder.
+' Categories: "Shapefile/CAD/SDC/VPF Feature Class" ("... Feature Dataset"), "Coverage Feature Class" in a "Coverage".
 Namespace ESRI.ArcGIS.DataSourcesFile
 
 Friend Module FileRules

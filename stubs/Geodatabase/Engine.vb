@@ -44,6 +44,16 @@ Public Class GdbWorkspace
         End SyncLock
     End Function
 
+    ' The category of a dataset, e.g. "File Geodatabase Feature Class", "SDE Feature Class".
+    Friend Overridable Function CategoryOf(d As GdbDataset) As String
+        Dim prefix As String = If(Kind = esriWorkspaceType.esriRemoteDatabaseWorkspace OrElse Factory Is Nothing, "SDE", Factory.WorkspaceDescription(False))
+        Return prefix & " " & Regex.Replace(d.Kind.ToString().Substring(5), "(?<=[a-z])(?=[A-Z])", " ")
+    End Function
+    ' Copying the files of a file-based dataset: only file-based workspaces (stubs/DataSourcesFile) can.
+    Friend Overridable Function CopyFiles(d As GdbDataset, copyName As String, copyWorkspace As IWorkspace) As IName
+        Throw Fail("The dataset cannot be copied there.")
+    End Function
+
     Friend Shared Function Fail(message As String) As Exception
         Return New COMException(message, &H80040228)
     End Function
@@ -281,11 +291,12 @@ Public MustInherit Class GdbDataset
     End Function
     Public ReadOnly Property Category As String Implements IDataset.Category
         Get
-            Return ""
+            Return Ws.CategoryOf(Me)
         End Get
     End Property
-    ' Copies the dataset with its rows into another workspace of the engine.
+    ' Copies the dataset with its rows into another workspace of the engine (a file-based workspace copies its files).
     Public Function Copy(copyName As String, copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
+        If Ws.Kind = esriWorkspaceType.esriFileSystemWorkspace Then Return Ws.CopyFiles(Me, copyName, copyWorkspace)
         Dim target As GdbWorkspace = TryCast(copyWorkspace, GdbWorkspace)
         If target Is Nothing OrElse Not CanCopy() Then Throw GdbWorkspace.Fail("The dataset cannot be copied there.")
         CopyInto(target, copyName, Nothing)

@@ -321,7 +321,9 @@ Public MustInherit Class GdbName
             Case Else : n = New TableName
         End Select
         n.Name = d.Name
+        n.Category = d.Category
         n.WorkspaceName = OfWorkspace(d.Workspace)
+        If TypeOf n Is FeatureClassName AndAlso CType(d, IFeatureClass).FeatureDataset IsNot Nothing Then CType(n, FeatureClassName).FeatureDatasetName = CType(d, IFeatureClass).FeatureDataset.FullName
         Return n
     End Function
 End Class
