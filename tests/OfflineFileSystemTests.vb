@@ -204,4 +204,37 @@ Public Class OfflineFileSystemTests
         Assert.False(File.Exists(Path.Combine(offlinePath, "lib1", "trans", "road.lft")))
     End Sub
 
+    <Fact>
+    Public Sub CopyCovererageCreatesTheArcInfoWorkspaceAndCopiesTheCoverage()
+        Dim root As DirectoryInfo = NewFolder()
+        IO.Directory.CreateDirectory(Path.Combine(root.FullName, "cover", "info"))
+        Dim coverage As String = Path.GetDirectoryName(Touch(root, "cover/streams/arc.adf", "arcs"))
+        Dim offline As DirectoryInfo = NewFolder()
+        Dim offlinePath As String = Nothing
+
+        Assert.True(New Coverage(offline).CopyCovererage(New DirectoryInfo(coverage), offlinePath))
+
+        Dim workspace As String = Target(Path.Combine(root.FullName, "cover"), offline)
+        Assert.Equal(workspace, offlinePath)
+        Assert.True(IO.Directory.Exists(Path.Combine(workspace, "info")))
+        Assert.Equal("arcs", File.ReadAllText(Path.Combine(workspace, "streams", "arc.adf")))
+    End Sub
+
+    <Fact>
+    Public Sub CopyCovererageSkipsACoverageAlreadyOffline()
+        Dim root As DirectoryInfo = NewFolder()
+        IO.Directory.CreateDirectory(Path.Combine(root.FullName, "cover", "info"))
+        Dim coverage As String = Path.GetDirectoryName(Touch(root, "cover/streams/arc.adf", "new"))
+        Dim offline As DirectoryInfo = NewFolder()
+        Dim workspace As New DirectoryInfo(Target(Path.Combine(root.FullName, "cover"), offline))
+        workspace.CreateSubdirectory("info")
+        Dim kept As String = Touch(workspace, "streams/arc.adf", "old")
+        Dim offlinePath As String = "before"
+
+        Assert.False(New Coverage(offline).CopyCovererage(New DirectoryInfo(coverage), offlinePath))
+
+        Assert.Equal("before", offlinePath)
+        Assert.Equal("old", File.ReadAllText(kept))
+    End Sub
+
 End Class

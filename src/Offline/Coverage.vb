@@ -68,7 +68,7 @@ Namespace Offline
                 If fromFeatureDataset Is Nothing Then Return Nothing
                 If Not fromFeatureDataset.CanCopy Then Return Nothing
 
-                Dim toFeatureDataset As IDataset = fromFeatureDataset.Copy(fromDirectoryInfo.Name, toFeatureWorkspace)
+                Dim toFeatureDataset As ESRI.ArcGIS.esriSystem.IName = fromFeatureDataset.Copy(fromDirectoryInfo.Name, toFeatureWorkspace)
 
                 If Not toFeatureDataset Is Nothing Then success = True
                 ' offlinePath is the target workspace folder, not the coverage folder.

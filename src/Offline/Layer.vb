@@ -371,7 +371,7 @@ Namespace Offline
 		Public Sub ShapeFile(ByVal dataset As IDataset, ByVal datasetName As IDatasetName)
 			Dim _fromDirectory As New DirectoryInfo(dataset.Workspace.PathName)
 			Dim _toDirectory As New DirectoryInfo(Common.IO.FileSystem.GetCombinedPath(_fromDirectory, Me.ToDirectory))
-			Dim _fileSystem As New Galrono.Compass.Map.Arccommon.Offline.FileSystem(_toDirectory)
+			Dim _fileSystem As New Galrono.Compass.Map.Arccommon.Offline.FileSystem(Me.ToDirectory)
 			Dim exportPath As String = String.Empty
 			' The source is found as BrowseName plus ".shp" in the workspace folder. The layer is
 			' repointed to whatever path CopyFiles leaves in exportPath.
