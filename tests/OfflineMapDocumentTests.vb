@@ -1,0 +1,63 @@
+Imports ESRI.ArcGIS.Carto
+Imports Galrono.Compass.Map.Arccommon.Offline
+
+Public Class OfflineMapDocumentTests
+
+    Private Shared ReadOnly Tab As String = ControlChars.Tab
+
+    ''' <summary>Each layer record of a saved document: name -> workspace path (made absolute) and dataset name.</summary>
+    Friend Shared Function SavedSources(ByVal document As String) As Dictionary(Of String, String())
+        Dim result As New Dictionary(Of String, String())
+        For Each line As String In File.ReadAllLines(document)
+            Dim f As String() = line.Split(ControlChars.Tab)
+            If f.Length < 5 Then Continue For
+            Dim p As String = f(3).Replace("\"c, Path.DirectorySeparatorChar)
+            result(f(1)) = {Path.GetFullPath(Path.Combine(Path.GetDirectoryName(document), p)).TrimEnd(Path.DirectorySeparatorChar), f(4)}
+        Next
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub RepathTakesEveryValidLayerOfEveryMapOfflineAndSavesTheDocumentThere()
+        Dim root As DirectoryInfo = OfflineFileSystemTests.NewFolder()
+        Dim towns As String = root.CreateSubdirectory("data").FullName
+        LayerData.WriteShapefile(towns, "towns")
+        Dim images As String = Path.GetDirectoryName(OfflineFileSystemTests.Touch(root, "images/dem.asc", "cells"))
+        Dim cad As String = Path.GetDirectoryName(OfflineFileSystemTests.Touch(root, "cad/site.dwg", "drawing"))
+        Dim gone As String = Path.Combine(root.FullName, "gone")
+        Dim document As String = Path.Combine(root.CreateSubdirectory("maps").FullName, "plan.mxd")
+        Dim text As String() = {
+            "map" & Tab & "Main",
+            String.Join(Tab, "feature", "towns", "esriDataSourcesFile.ShapefileWorkspaceFactory", towns, "towns"),
+            "group" & Tab & "backdrop",
+            String.Join(Tab, "raster", "dem", "esriDataSourcesRaster.RasterWorkspaceFactory", images, "dem.asc"),
+            "end",
+            String.Join(Tab, "feature", "lost", "esriDataSourcesFile.ShapefileWorkspaceFactory", gone, "lost"),
+            "map" & Tab & "Second",
+            String.Join(Tab, "cad", "site", "esriDataSourcesFile.CadWorkspaceFactory", cad, "site.dwg")}
+        File.WriteAllLines(document, text)
+        Dim offline As DirectoryInfo = OfflineFileSystemTests.NewFolder()
+        Dim offlinePath As String = Nothing
+
+        Assert.True(New MXDFile(offline).Repath(New FileInfo(document), offlinePath))
+
+        Dim saved As String = Path.Combine(OfflineFileSystemTests.Target(Path.GetDirectoryName(document), offline), "plan.mxd")
+        Assert.Equal(saved, offlinePath.Replace("\"c, Path.DirectorySeparatorChar))
+        Assert.Equal(text, File.ReadAllLines(document))
+        Dim sources As Dictionary(Of String, String()) = SavedSources(saved)
+        Assert.Equal({Path.Combine(OfflineFileSystemTests.Target(towns, offline), "towns.shp"), "towns"}, sources("towns"))
+        Assert.Equal({OfflineFileSystemTests.Target(images, offline), "dem.asc"}, sources("dem"))
+        Assert.Equal({OfflineFileSystemTests.Target(cad, offline), "site.dwg"}, sources("site"))
+        Assert.Equal({gone, "lost"}, sources("lost"))
+        Assert.True(File.Exists(Path.Combine(OfflineFileSystemTests.Target(images, offline), "dem.asc")))
+        Assert.True(File.Exists(Path.Combine(OfflineFileSystemTests.Target(cad, offline), "site.dwg")))
+    End Sub
+
+    <Fact>
+    Public Sub RepathOfAMissingDocumentFails()
+        Dim offlinePath As String = "before"
+        Assert.False(New MXDFile(OfflineFileSystemTests.NewFolder()).Repath(New FileInfo(Path.Combine(OfflineFileSystemTests.NewFolder().FullName, "none.mxd")), offlinePath))
+        Assert.Equal("before", offlinePath)
+    End Sub
+
+End Class
