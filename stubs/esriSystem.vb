@@ -143,7 +143,6 @@ Public Class UnitConverterClass
     End Function
 End Class
 
-' Converts lengths through metres per unit.
 Public Class UnitConverter
     Inherits UnitConverterClass
 End Class

@@ -1,7 +1,8 @@
 ' Stand-in for ESRI.ArcGIS.Geodatabase: the in-memory geodatabase engine (workspaces, datasets, tables, feature classes, rows, cursors), not the real library.
 '
 ' Internal API for other stand-in factories (Friend):
-'   GdbWorkspace.ForPath(path, type, factory)  the one store of that full path (made on first call, kept for the process)
+'   GdbWorkspace.ForPath(path, type, factory)  the one store of that full path (made on first call, kept for the process;
+'                                              GdbWorkspace.Normal(path) is its key and PathName)
 '   GdbWorkspace.Find(path)                    the store of that path or Nothing
 '   ws.AddClass(name, fields, shapeFieldName, featureDataset)   a new GdbTable (feature class when fields hold a geometry field)
 '   ws.AddFeatureDataset(name, spatialReference), ws.Item(name)  datasets by name (case ignored), ws.All
@@ -24,19 +25,25 @@ Public Class GdbWorkspace
     Friend Factory As IWorkspaceFactory
     Friend Props As IPropertySet
 
+    ' The full path, "\" read as the folder separator, without a trailing separator: the key of a store.
+    Friend Shared Function Normal(path As String) As String
+        Return System.IO.Path.GetFullPath(path.Replace("\"c, System.IO.Path.DirectorySeparatorChar)).TrimEnd(System.IO.Path.DirectorySeparatorChar)
+    End Function
+
     Friend Shared Function Find(path As String) As GdbWorkspace
         Dim ws As GdbWorkspace = Nothing
         SyncLock Stores
-            Stores.TryGetValue(path, ws)
+            Stores.TryGetValue(Normal(path), ws)
         End SyncLock
         Return ws
     End Function
 
-    Friend Shared Function ForPath(path As String, kind As esriWorkspaceType, factory As IWorkspaceFactory, Optional make As Func(Of GdbWorkspace) = Nothing) As GdbWorkspace
+    Friend Shared Function ForPath(path As String, kind As esriWorkspaceType, factory As IWorkspaceFactory) As GdbWorkspace
+        path = Normal(path)
         SyncLock Stores
             Dim ws As GdbWorkspace = Nothing
             If Not Stores.TryGetValue(path, ws) Then
-                ws = If(make Is Nothing, New GdbWorkspace, make())
+                ws = New GdbWorkspace
                 ws.Path = path : ws.Kind = kind : ws.Factory = factory
                 Stores(path) = ws
             End If
@@ -48,10 +55,6 @@ Public Class GdbWorkspace
     Friend Overridable Function CategoryOf(d As GdbDataset) As String
         Dim prefix As String = If(Kind = esriWorkspaceType.esriRemoteDatabaseWorkspace OrElse Factory Is Nothing, "SDE", Factory.WorkspaceDescription(False))
         Return prefix & " " & Regex.Replace(d.Kind.ToString().Substring(5), "(?<=[a-z])(?=[A-Z])", " ")
-    End Function
-    ' Copying the files of a file-based dataset: only file-based workspaces (stubs/DataSourcesFile) can.
-    Friend Overridable Function CopyFiles(d As GdbDataset, copyName As String, copyWorkspace As IWorkspace) As IName
-        Throw Fail("The dataset cannot be copied there.")
     End Function
 
     Friend Shared Function Fail(message As String) As Exception
@@ -294,9 +297,8 @@ Public MustInherit Class GdbDataset
             Return Ws.CategoryOf(Me)
         End Get
     End Property
-    ' Copies the dataset with its rows into another workspace of the engine (a file-based workspace copies its files).
-    Public Function Copy(copyName As String, copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
-        If Ws.Kind = esriWorkspaceType.esriFileSystemWorkspace Then Return Ws.CopyFiles(Me, copyName, copyWorkspace)
+    ' Copies the dataset with its rows into another workspace of the engine.
+    Public Overridable Function Copy(copyName As String, copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
         Dim target As GdbWorkspace = TryCast(copyWorkspace, GdbWorkspace)
         If target Is Nothing OrElse Not CanCopy() Then Throw GdbWorkspace.Fail("The dataset cannot be copied there.")
         CopyInto(target, copyName, Nothing)
