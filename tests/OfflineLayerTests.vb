@@ -197,4 +197,123 @@ Public Class OfflineLayerTests
         Assert.Equal({Target(folder.FullName, offline), "towns"}, Source(layer))
     End Sub
 
+    ' Geodatabase sources.
+
+    Private Shared Function LocalGdb(ByVal factory As IWorkspaceFactory, ByVal name As String) As IWorkspace
+        Return CType(CType(factory.Create(NewFolder().FullName, name, Nothing, 0), ESRI.ArcGIS.esriSystem.IName).Open(), IWorkspace)
+    End Function
+
+    Private Shared Function Count(ByVal ws As IWorkspace, ByVal name As String) As Integer
+        Return CType(ws, IFeatureWorkspace).OpenFeatureClass(name).FeatureCount(Nothing)
+    End Function
+
+    Private Shared Function Open(ByVal factory As IWorkspaceFactory, ByVal path As String) As IWorkspace
+        Return factory.OpenFromFile(path, 0)
+    End Function
+
+    <Fact>
+    Public Sub RepathCopiesAFileGeodatabaseFeatureClassIntoTheRerootedGeodatabase()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "data")
+        Dim layer As ILayer = New FeatureLayerClass With {.FeatureClass = GdbData.MakeRoads(sourceWs, "roads"), .Name = "roads"}
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Call New OfflineLayer(offline).Repath(layer, Nothing)
+
+        Dim copyPath As String = Target(sourceWs.PathName, offline)
+        Assert.Equal(3, Count(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copyPath), "roads"))
+        Assert.Equal({copyPath, "roads"}, Source(layer))
+    End Sub
+
+    <Fact>
+    Public Sub RepathCopiesAnSdeFeatureClassIntoAGeodatabaseNamedAfterTheConnection()
+        Dim server As String = "Srv" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        ESRI.ArcGIS.DataSourcesGDB.SdeServer.Register(server, "5151", "GIS").AddAccount("gis", "secret")
+        Dim props As ESRI.ArcGIS.esriSystem.IPropertySet = New ESRI.ArcGIS.esriSystem.PropertySetClass()
+        For Each kv In {"SERVER", server, "INSTANCE", "5151", "DATABASE", "GIS", "USER", "gis", "PASSWORD", "secret"}.Select(Function(v, i) New With {v, i}).GroupBy(Function(x) x.i \ 2)
+            props.SetProperty(kv.First().v, kv.Last().v)
+        Next
+        Dim sourceWs As IWorkspace = New ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactoryClass().Open(props, 0)
+        Dim layer As ILayer = New FeatureLayerClass With {.FeatureClass = GdbData.MakeRoads(sourceWs, "roads"), .Name = "roads"}
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Call New OfflineLayer(offline).Repath(layer, Nothing)
+
+        Dim copyPath As String = Path.Combine(offline.FullName, "sde", "gis_" & server.ToLower() & "_5151.gdb")
+        Assert.Equal(3, Count(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copyPath), "roads"))
+        Assert.Equal({copyPath, "roads"}, Source(layer))
+    End Sub
+
+    <Fact>
+    Public Sub RepathCopiesAPersonalGeodatabaseFeatureClassIntoTheRerootedDatabase()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), "data.mdb")
+        Dim layer As ILayer = New FeatureLayerClass With {.FeatureClass = GdbData.MakeRoads(sourceWs, "roads"), .Name = "roads"}
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Call New OfflineLayer(offline).Repath(layer, Nothing)
+
+        Dim copyPath As String = Path.Combine(Target(Path.GetDirectoryName(sourceWs.PathName), offline), "data.mdb")
+        Assert.Equal(3, Count(Open(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), copyPath), "roads"))
+        Assert.Equal({copyPath, "roads"}, Source(layer))
+    End Sub
+
+    Private Shared Function GdbRasterLayer(ByVal ws As IWorkspace) As RasterLayerClass
+        Dim asc As IRasterDataset = CType(New RasterWorkspaceFactory().OpenFromFile(LayerData.WriteAsc(NewFolder().FullName, "dem").DirectoryName, 0), IRasterWorkspace).OpenRasterDataset("dem.asc")
+        Galrono.Compass.Map.Arccommon.Dataset.RasterDataset.CopyRasterDataset(asc, "dem", Nothing, ws)
+        Dim layer As New RasterLayerClass()
+        layer.CreateFromDataset(CType(ws, IRasterWorkspaceEx).OpenRasterDataset("dem"))
+        Return layer
+    End Function
+
+    <Fact>
+    Public Sub RepathCopiesAFileGeodatabaseRasterAndReconnectsTheLayerToTheCopy()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "images")
+        Dim layer As RasterLayerClass = GdbRasterLayer(sourceWs)
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Call New OfflineLayer(offline).Repath(layer, Nothing)
+
+        Dim copyPath As String = Target(sourceWs.PathName, offline)
+        Dim copy As IRasterDataset = CType(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copyPath), IRasterWorkspaceEx).OpenRasterDataset("dem")
+        Assert.Equal({3, 2}, {CType(copy, IRasterProps).Width, CType(copy, IRasterProps).Height})
+        Assert.Equal({copyPath, "dem"}, Source(layer))
+        Assert.Equal(copyPath, CType(layer, IDataset).Workspace.PathName)
+    End Sub
+
+    <Fact>
+    Public Sub RepathCopiesAPersonalGeodatabaseRaster()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), "images.mdb")
+        Dim layer As RasterLayerClass = GdbRasterLayer(sourceWs)
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Call New OfflineLayer(offline).Repath(layer, Nothing)
+
+        Dim copyPath As String = Path.Combine(Target(Path.GetDirectoryName(sourceWs.PathName), offline), "images.mdb")
+        Assert.NotNull(CType(Open(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), copyPath), IRasterWorkspaceEx).OpenRasterDataset("dem"))
+        Assert.Equal({copyPath, "dem"}, Source(layer))
+    End Sub
+
+    <Fact>
+    Public Sub RepathCopiesARasterCatalogWithItsRasters()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "images")
+        GdbRasterLayer(sourceWs)
+        Dim dem As IRasterDataset = CType(sourceWs, IRasterWorkspaceEx).OpenRasterDataset("dem")
+        Dim fields As New FieldsClass
+        For Each f In {GdbData.Field("OBJECTID", esriFieldType.esriFieldTypeOID), GdbData.Field("SHAPE", esriFieldType.esriFieldTypeGeometry, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, GdbData.Bng()), GdbData.Field("RASTER", esriFieldType.esriFieldTypeRaster)}
+            fields.AddField(f)
+        Next
+        Dim catalog As IRasterCatalog = CType(sourceWs, IRasterWorkspaceEx).CreateRasterCatalog("scans", fields, "SHAPE", "RASTER", "")
+        Dim row As IFeature = CType(catalog, IFeatureClass).CreateFeature()
+        row.Value(catalog.RasterFieldIndex) = Galrono.Compass.Map.Arccommon.Dataset.RasterCatalogue.CreateRasterValue(dem)
+        row.Store()
+        Dim layer As New GdbRasterCatalogLayerClass()
+        layer.Setup(CType(catalog, ITable))
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Call New OfflineLayer(offline).Repath(layer, Nothing)
+
+        Dim copyPath As String = Target(sourceWs.PathName, offline)
+        Assert.Equal(1, CType(CType(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copyPath), IRasterWorkspaceEx).OpenRasterCatalog("scans"), IFeatureClass).FeatureCount(Nothing))
+        Assert.Equal({copyPath, "scans"}, Source(layer))
+    End Sub
+
 End Class

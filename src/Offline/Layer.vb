@@ -28,12 +28,14 @@ Namespace Offline
 
 #Region " Repath Dataset "
 
+		Private m_SearchGeometry As IGeometry
 		''' <summary>
 		''' Repaths an ILayer that has an IDataset to the ToDirectory specified in the constructor.
 		''' </summary>
 		''' <param name="layer"></param>
 		''' <remarks></remarks>
 		Public Sub Repath(ByVal layer As ILayer, ByVal searchgeometry As IGeometry)
+			m_SearchGeometry = searchgeometry
 			' The order of these checks matters: a layer that is an IDataset always goes through
 			' RepathDataset, and the CAD and TIN paths are tried only otherwise. A layer matching
 			' none of the three is left pointing at its source.
@@ -103,6 +105,7 @@ Namespace Offline
 				targetGeodatabase = New Galrono.Compass.Map.Arccommon.Offline.PersonalGeodatabase(dataset, datasetName, Me.ToDirectory)
 			End If
 
+			targetGeodatabase.SearchGeometry = m_SearchGeometry
 			targetGeodatabase.CopyFeatureClass()
 
 			'assign the new dataset workspace name information to the layer

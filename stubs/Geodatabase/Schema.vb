@@ -318,6 +318,8 @@ Public MustInherit Class GdbName
             Case esriDatasetType.esriDTFeatureClass : n = New FeatureClassName
             Case esriDatasetType.esriDTFeatureDataset : n = New FeatureDatasetName
             Case esriDatasetType.esriDTRelationshipClass : n = New RelationshipClassName
+            Case esriDatasetType.esriDTRasterDataset : n = New RasterDatasetName
+            Case esriDatasetType.esriDTRasterCatalog : n = New RasterCatalogName
             Case Else : n = New TableName
         End Select
         n.Name = d.Name
@@ -355,6 +357,24 @@ Public Class FeatureDatasetName
     Public Overrides ReadOnly Property Type As esriDatasetType
         Get
             Return esriDatasetType.esriDTFeatureDataset
+        End Get
+    End Property
+End Class
+
+Public Class RasterDatasetName
+    Inherits GdbName
+    Public Overrides ReadOnly Property Type As esriDatasetType
+        Get
+            Return esriDatasetType.esriDTRasterDataset
+        End Get
+    End Property
+End Class
+
+Public Class RasterCatalogName
+    Inherits GdbName
+    Public Overrides ReadOnly Property Type As esriDatasetType
+        Get
+            Return esriDatasetType.esriDTRasterCatalog
         End Get
     End Property
 End Class
