@@ -316,4 +316,71 @@ Public Class OfflineLayerTests
         Assert.Equal({copyPath, "scans"}, Source(layer))
     End Sub
 
+    ' Geodatabase copies called directly.
+
+    <Fact>
+    Public Sub FileGeodatabaseOfAFolderCopiesAFeatureDatasetWithinTheSearchGeometry()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "data")
+        Dim network As IFeatureDataset = CType(sourceWs, IFeatureWorkspace).CreateFeatureDataset("network", GdbData.Bng())
+        Dim mains As IFeatureClass = network.CreateFeatureClass("mains", GdbData.MakeFields(ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, "NAME", esriFieldType.esriFieldTypeString), Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
+        GdbData.AddRow(CType(mains, ITable), GdbData.Line(0, 0, 10, 0), "NAME", "near")
+        GdbData.AddRow(CType(mains, ITable), GdbData.Line(500, 500, 510, 500), "NAME", "far")
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Dim copier As New FileGeodatabase(New DirectoryInfo(sourceWs.PathName), "network", offline) With {.SearchGeometry = GdbData.Box(-1, -1, 5, 5)}
+        Assert.False(copier.CopyFeaturedataset())
+
+        Assert.Equal(Target(sourceWs.PathName, offline), copier.TargetPath)
+        Dim copy As IFeatureClass = CType(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copier.TargetPath), IFeatureWorkspace).OpenFeatureClass("mains")
+        Assert.Equal({"near"}, GdbData.Column(CType(copy, ITable), "NAME"))
+        Assert.Equal("network", CType(copy.FeatureDataset, IDataset).Name)
+    End Sub
+
+    <Fact>
+    Public Sub FileGeodatabaseOfAConnectionReusesTheTargetForASecondClass()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "data")
+        GdbData.MakeRoads(sourceWs, "roads")
+        GdbData.MakeRoads(sourceWs, "tracks")
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Assert.False(New FileGeodatabase(sourceWs, "roads", offline).CopyFeatureClass())
+        Dim second As New FileGeodatabase(sourceWs, "tracks", offline)
+        second.CopyFeatureClass()
+
+        Dim copy As IWorkspace = Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), second.TargetPath)
+        Assert.Equal({3, 3}, {Count(copy, "roads"), Count(copy, "tracks")})
+    End Sub
+
+    <Fact>
+    Public Sub GetSDEDatabaseNameLeavesOutMissingPropertiesButKeepsTheirSeparators()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "data")
+        GdbData.MakeRoads(sourceWs, "roads")
+        Dim offline As DirectoryInfo = NewFolder()
+        Dim props As ESRI.ArcGIS.esriSystem.IPropertySet = New ESRI.ArcGIS.esriSystem.PropertySetClass()
+        props.SetProperty("DATABASE", "GIS")
+        props.SetProperty("SERVER", "Srv:1")
+
+        Dim name As String = New FileGeodatabase(sourceWs, "roads", offline).GetSDEDatabaseName(props, offline)
+
+        Assert.Equal(Path.Combine(offline.FullName, "sde", "gis_srv_1_.gdb"), name.Replace("\"c, Path.DirectorySeparatorChar))
+    End Sub
+
+    <Fact>
+    Public Sub PersonalGeodatabaseCopiesWithinTheSearchGeometryIntoOneTargetDatabase()
+        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), "data.mdb")
+        GdbData.MakeRoads(sourceWs, "roads")
+        GdbData.MakeRoads(sourceWs, "tracks")
+        Dim offline As DirectoryInfo = NewFolder()
+
+        Dim first As New PersonalGeodatabase(sourceWs.PathName, offline, "roads") With {.SearchGeometry = GdbData.Box(20, 1, 29, 5)}
+        first.CopyFeatureClass()
+        Dim second As New PersonalGeodatabase(sourceWs.PathName, offline, "tracks")
+        second.CopyFeatureClass()
+
+        Assert.Equal(Path.Combine(Target(Path.GetDirectoryName(sourceWs.PathName), offline), "data.mdb"), second.TargetPath)
+        Dim copy As IWorkspace = Open(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), second.TargetPath)
+        Assert.Equal({"Bypass"}, GdbData.Column(CType(CType(copy, IFeatureWorkspace).OpenFeatureClass("roads"), ITable), "NAME"))
+        Assert.Equal(3, Count(copy, "tracks"))
+    End Sub
+
 End Class
