@@ -54,13 +54,6 @@ Public Class OfflineFileSystemTests
     End Sub
 
     <Fact>
-    Public Sub CadDatasetOfAMissingDrawingFailsAndLeavesOfflinePath()
-        Dim offlinePath As String = "before"
-        Assert.False(New FileSystem(NewFolder()).CadDataset(New FileInfo(Path.Combine(NewFolder().FullName, "gone.dwg")), offlinePath))
-        Assert.Equal("before", offlinePath)
-    End Sub
-
-    <Fact>
     Public Sub TinDirectorySavesTheTinUnderTheOfflineFolder()
         Dim root As DirectoryInfo = NewFolder()
         Touch(root, "tins/ground/tdenv.adf", "env")
@@ -87,15 +80,6 @@ Public Class OfflineFileSystemTests
 
         Assert.Equal("before", offlinePath)
         Assert.Empty(IO.Directory.GetFiles(Target(tin, offline)))
-    End Sub
-
-    <Fact>
-    Public Sub TinDirectoryOfAFolderThatIsNoTinFails()
-        Dim root As DirectoryInfo = NewFolder()
-        Dim folder As String = Path.GetDirectoryName(Touch(root, "tins/notes/readme.txt"))
-        Dim offlinePath As String = "before"
-        Assert.False(New FileSystem(NewFolder()).TinDirectory(New DirectoryInfo(folder), offlinePath))
-        Assert.Equal("before", offlinePath)
     End Sub
 
     <Fact>
@@ -127,15 +111,6 @@ Public Class OfflineFileSystemTests
     End Sub
 
     <Fact>
-    Public Sub GridOfAFolderThatIsNoGridFails()
-        Dim root As DirectoryInfo = NewFolder()
-        Dim folder As String = Path.GetDirectoryName(Touch(root, "rasters/notes/readme.txt"))
-        Dim offlinePath As String = "before"
-        Assert.False(New FileSystem(NewFolder()).Grid(New DirectoryInfo(folder), offlinePath))
-        Assert.Equal("before", offlinePath)
-    End Sub
-
-    <Fact>
     Public Sub RPFDatasetCopiesTheWholeFolderTree()
         Dim root As DirectoryInfo = NewFolder()
         Dim rpf As String = Path.GetDirectoryName(Touch(root, "cadrg/RPF/a.toc", "toc"))
@@ -163,13 +138,6 @@ Public Class OfflineFileSystemTests
         Assert.Equal(Target(folder, offline), offlinePath)
         Assert.Equal("old", File.ReadAllText(kept))
         Assert.False(File.Exists(Path.Combine(offlinePath, "extra.txt")))
-    End Sub
-
-    <Fact>
-    Public Sub RPFDatasetOfAMissingFolderFails()
-        Dim offlinePath As String = "before"
-        Assert.False(New FileSystem(NewFolder()).RPFDataset(Path.Combine(NewFolder().FullName, "gone"), "a.toc", offlinePath))
-        Assert.Equal("before", offlinePath)
     End Sub
 
     <Fact>
@@ -235,6 +203,19 @@ Public Class OfflineFileSystemTests
 
         Assert.Equal("before", offlinePath)
         Assert.Equal("old", File.ReadAllText(kept))
+    End Sub
+
+    <Fact>
+    Public Sub CopiesOfWhatIsNotThereOrNotOfTheirKindFailAndLeaveOfflinePath()
+        Dim root As DirectoryInfo = NewFolder()
+        Dim notes As New DirectoryInfo(Path.GetDirectoryName(Touch(root, "data/notes/readme.txt")))
+        Dim copier As New FileSystem(NewFolder())
+        Dim offlinePath As String = "before"
+        Assert.False(copier.CadDataset(New FileInfo(Path.Combine(root.FullName, "gone.dwg")), offlinePath))
+        Assert.False(copier.TinDirectory(notes, offlinePath))
+        Assert.False(copier.Grid(notes, offlinePath))
+        Assert.False(copier.RPFDataset(Path.Combine(root.FullName, "gone"), "a.toc", offlinePath))
+        Assert.Equal("before", offlinePath)
     End Sub
 
 End Class

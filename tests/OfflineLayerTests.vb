@@ -2,8 +2,11 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.DataSourcesRaster
+Imports ESRI.ArcGIS.DataSourcesGDB
+Imports ESRI.ArcGIS.esriSystem
 Imports Galrono.Compass.Map.Arccommon.Offline
 Imports OfflineLayer = Galrono.Compass.Map.Arccommon.Offline.Layer
+Imports Ds = Galrono.Compass.Map.Arccommon.Dataset
 
 Public Class OfflineLayerTests
 
@@ -19,9 +22,13 @@ Public Class OfflineLayerTests
         Return OfflineFileSystemTests.Target(source, offline)
     End Function
 
-    ''' <summary>The workspace path and dataset name the layer's data source name gives, with "\" read as a separator.</summary>
+    Private Shared Function SourceName(ByVal layer As ILayer) As IDatasetName
+        Return CType(CType(layer, IDataLayer).DataSourceName, IDatasetName)
+    End Function
+
+    ' The workspace path (with "\" read as a separator) and dataset name of the layer's data source name.
     Friend Shared Function Source(ByVal layer As ILayer) As String()
-        Dim n As IDatasetName = CType(CType(layer, IDataLayer).DataSourceName, IDatasetName)
+        Dim n As IDatasetName = SourceName(layer)
         Return {n.WorkspaceName.PathName.Replace("\"c, Path.DirectorySeparatorChar), n.Name}
     End Function
 
@@ -30,11 +37,15 @@ Public Class OfflineLayerTests
         Return New FeatureLayerClass With {.FeatureClass = fc, .Name = name}
     End Function
 
+    Private Shared Function Towns(ByVal folder As DirectoryInfo) As ILayer
+        LayerData.WriteShapefile(folder.FullName, "towns")
+        Return FeatureLayer(New ShapefileWorkspaceFactory(), folder.FullName, "towns")
+    End Function
+
     <Fact>
     Public Sub RepathCopiesAShapefileAndPointsTheLayerAtTheCopy()
         Dim folder As DirectoryInfo = NewFolder().CreateSubdirectory("data")
-        LayerData.WriteShapefile(folder.FullName, "towns")
-        Dim layer As ILayer = FeatureLayer(New ShapefileWorkspaceFactory(), folder.FullName, "towns")
+        Dim layer As ILayer = Towns(folder)
         Dim offline As DirectoryInfo = NewFolder()
 
         Call New OfflineLayer(offline).Repath(layer, Nothing)
@@ -150,21 +161,19 @@ Public Class OfflineLayerTests
     <Fact>
     Public Sub SetDatasetWorkspaceNameKeepsTheFactoryAndSetsPathAndBrowseName()
         Dim folder As DirectoryInfo = NewFolder()
-        LayerData.WriteShapefile(folder.FullName, "towns")
-        Dim layer As ILayer = FeatureLayer(New ShapefileWorkspaceFactory(), folder.FullName, "towns")
+        Dim layer As ILayer = Towns(folder)
 
         RepathDatasetWorkspace.SetDatasetWorkspaceName(CType(layer, IDataset), "/elsewhere")
 
-        Dim n As IWorkspaceName = CType(CType(layer, IDataLayer).DataSourceName, IDatasetName).WorkspaceName
+        Dim n As IWorkspaceName = SourceName(layer).WorkspaceName
         Assert.Equal({"esriDataSourcesFile.ShapefileWorkspaceFactory", "towns", "/elsewhere"}, {n.WorkspaceFactoryProgID, n.BrowseName, n.PathName})
     End Sub
 
     <Fact>
     Public Sub SetDatasetWorkspaceNameOfATargetFileTakesItsNameWithoutExtension()
         Dim folder As DirectoryInfo = NewFolder()
-        LayerData.WriteShapefile(folder.FullName, "towns")
-        Dim layer As ILayer = FeatureLayer(New ShapefileWorkspaceFactory(), folder.FullName, "towns")
-        Dim name As IDatasetName = CType(CType(layer, IDataLayer).DataSourceName, IDatasetName)
+        Dim layer As ILayer = Towns(folder)
+        Dim name As IDatasetName = SourceName(layer)
 
         RepathDatasetWorkspace.SetDatasetWorkspaceName(name, CType(layer, IDataset), "/out/roads.mdb", "towns2", "esriDataSourcesGDB.AccessWorkspaceFactory")
 
@@ -174,13 +183,12 @@ Public Class OfflineLayerTests
     <Fact>
     Public Sub SetDatasetWorkspaceNameWithANewWorkspaceNameRenamesTheDataset()
         Dim folder As DirectoryInfo = NewFolder()
-        LayerData.WriteShapefile(folder.FullName, "towns")
-        Dim layer As ILayer = FeatureLayer(New ShapefileWorkspaceFactory(), folder.FullName, "towns")
+        Dim layer As ILayer = Towns(folder)
         Dim workspaceName As IWorkspaceName = New WorkspaceNameClass With {.WorkspaceFactoryProgID = "esriDataSourcesGDB.FileGDBWorkspaceFactory"}
 
         RepathDatasetWorkspace.SetDatasetWorkspaceName(CType(layer, IDataset), "/out/data.gdb", workspaceName, "places")
 
-        Dim n As IDatasetName = CType(CType(layer, IDataLayer).DataSourceName, IDatasetName)
+        Dim n As IDatasetName = SourceName(layer)
         Assert.Same(workspaceName, n.WorkspaceName)
         Assert.Equal({"/out/data.gdb", "places", "places"}, {n.WorkspaceName.PathName, n.WorkspaceName.BrowseName, n.Name})
     End Sub
@@ -188,8 +196,7 @@ Public Class OfflineLayerTests
     <Fact>
     Public Sub SetDatasetWorkspaceNameOfADirectoryReRootsTheWorkspacePath()
         Dim folder As DirectoryInfo = NewFolder()
-        LayerData.WriteShapefile(folder.FullName, "towns")
-        Dim layer As ILayer = FeatureLayer(New ShapefileWorkspaceFactory(), folder.FullName, "towns")
+        Dim layer As ILayer = Towns(folder)
         Dim offline As DirectoryInfo = NewFolder()
 
         RepathDatasetWorkspace.SetDatasetWorkspaceName(CType(layer, IDataset), offline)
@@ -199,8 +206,11 @@ Public Class OfflineLayerTests
 
     ' Geodatabase sources.
 
+    Private Shared ReadOnly Fgdb As New FileGDBWorkspaceFactoryClass(), Mdb As New AccessWorkspaceFactoryClass()
+    Private Const PolylineType = ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, PolygonType = ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon
+
     Private Shared Function LocalGdb(ByVal factory As IWorkspaceFactory, ByVal name As String) As IWorkspace
-        Return CType(CType(factory.Create(NewFolder().FullName, name, Nothing, 0), ESRI.ArcGIS.esriSystem.IName).Open(), IWorkspace)
+        Return CType(CType(factory.Create(NewFolder().FullName, name, Nothing, 0), IName).Open(), IWorkspace)
     End Function
 
     Private Shared Function Count(ByVal ws As IWorkspace, ByVal name As String) As Integer
@@ -213,52 +223,52 @@ Public Class OfflineLayerTests
 
     <Fact>
     Public Sub RepathCopiesAFileGeodatabaseFeatureClassIntoTheRerootedGeodatabase()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "data")
+        Dim sourceWs As IWorkspace = LocalGdb(Fgdb, "data")
         Dim layer As ILayer = New FeatureLayerClass With {.FeatureClass = GdbData.MakeRoads(sourceWs, "roads"), .Name = "roads"}
         Dim offline As DirectoryInfo = NewFolder()
 
         Call New OfflineLayer(offline).Repath(layer, Nothing)
 
         Dim copyPath As String = Target(sourceWs.PathName, offline)
-        Assert.Equal(3, Count(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copyPath), "roads"))
+        Assert.Equal(3, Count(Open(Fgdb, copyPath), "roads"))
         Assert.Equal({copyPath, "roads"}, Source(layer))
     End Sub
 
     <Fact>
     Public Sub RepathCopiesAnSdeFeatureClassIntoAGeodatabaseNamedAfterTheConnection()
         Dim server As String = "Srv" & Guid.NewGuid().ToString("N").Substring(0, 6)
-        ESRI.ArcGIS.DataSourcesGDB.SdeServer.Register(server, "5151", "GIS").AddAccount("gis", "secret")
-        Dim props As ESRI.ArcGIS.esriSystem.IPropertySet = New ESRI.ArcGIS.esriSystem.PropertySetClass()
+        SdeServer.Register(server, "5151", "GIS").AddAccount("gis", "secret")
+        Dim props As IPropertySet = New PropertySetClass()
         For Each kv In {"SERVER", server, "INSTANCE", "5151", "DATABASE", "GIS", "USER", "gis", "PASSWORD", "secret"}.Select(Function(v, i) New With {v, i}).GroupBy(Function(x) x.i \ 2)
             props.SetProperty(kv.First().v, kv.Last().v)
         Next
-        Dim sourceWs As IWorkspace = New ESRI.ArcGIS.DataSourcesGDB.SdeWorkspaceFactoryClass().Open(props, 0)
+        Dim sourceWs As IWorkspace = New SdeWorkspaceFactoryClass().Open(props, 0)
         Dim layer As ILayer = New FeatureLayerClass With {.FeatureClass = GdbData.MakeRoads(sourceWs, "roads"), .Name = "roads"}
         Dim offline As DirectoryInfo = NewFolder()
 
         Call New OfflineLayer(offline).Repath(layer, Nothing)
 
         Dim copyPath As String = Path.Combine(offline.FullName, "sde", "gis_" & server.ToLower() & "_5151.gdb")
-        Assert.Equal(3, Count(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copyPath), "roads"))
+        Assert.Equal(3, Count(Open(Fgdb, copyPath), "roads"))
         Assert.Equal({copyPath, "roads"}, Source(layer))
     End Sub
 
     <Fact>
     Public Sub RepathCopiesAPersonalGeodatabaseFeatureClassIntoTheRerootedDatabase()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), "data.mdb")
+        Dim sourceWs As IWorkspace = LocalGdb(Mdb, "data.mdb")
         Dim layer As ILayer = New FeatureLayerClass With {.FeatureClass = GdbData.MakeRoads(sourceWs, "roads"), .Name = "roads"}
         Dim offline As DirectoryInfo = NewFolder()
 
         Call New OfflineLayer(offline).Repath(layer, Nothing)
 
         Dim copyPath As String = Path.Combine(Target(Path.GetDirectoryName(sourceWs.PathName), offline), "data.mdb")
-        Assert.Equal(3, Count(Open(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), copyPath), "roads"))
+        Assert.Equal(3, Count(Open(Mdb, copyPath), "roads"))
         Assert.Equal({copyPath, "roads"}, Source(layer))
     End Sub
 
     Private Shared Function GdbRasterLayer(ByVal ws As IWorkspace) As RasterLayerClass
         Dim asc As IRasterDataset = CType(New RasterWorkspaceFactory().OpenFromFile(LayerData.WriteAsc(NewFolder().FullName, "dem").DirectoryName, 0), IRasterWorkspace).OpenRasterDataset("dem.asc")
-        Galrono.Compass.Map.Arccommon.Dataset.RasterDataset.CopyRasterDataset(asc, "dem", Nothing, ws)
+        Ds.RasterDataset.CopyRasterDataset(asc, "dem", Nothing, ws)
         Dim layer As New RasterLayerClass()
         layer.CreateFromDataset(CType(ws, IRasterWorkspaceEx).OpenRasterDataset("dem"))
         Return layer
@@ -266,14 +276,14 @@ Public Class OfflineLayerTests
 
     <Fact>
     Public Sub RepathCopiesAFileGeodatabaseRasterAndReconnectsTheLayerToTheCopy()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "images")
+        Dim sourceWs As IWorkspace = LocalGdb(Fgdb, "images")
         Dim layer As RasterLayerClass = GdbRasterLayer(sourceWs)
         Dim offline As DirectoryInfo = NewFolder()
 
         Call New OfflineLayer(offline).Repath(layer, Nothing)
 
         Dim copyPath As String = Target(sourceWs.PathName, offline)
-        Dim copy As IRasterDataset = CType(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copyPath), IRasterWorkspaceEx).OpenRasterDataset("dem")
+        Dim copy As IRasterDataset = CType(Open(Fgdb, copyPath), IRasterWorkspaceEx).OpenRasterDataset("dem")
         Assert.Equal({3, 2}, {CType(copy, IRasterProps).Width, CType(copy, IRasterProps).Height})
         Assert.Equal({copyPath, "dem"}, Source(layer))
         Assert.Equal(copyPath, CType(layer, IDataset).Workspace.PathName)
@@ -281,29 +291,29 @@ Public Class OfflineLayerTests
 
     <Fact>
     Public Sub RepathCopiesAPersonalGeodatabaseRaster()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), "images.mdb")
+        Dim sourceWs As IWorkspace = LocalGdb(Mdb, "images.mdb")
         Dim layer As RasterLayerClass = GdbRasterLayer(sourceWs)
         Dim offline As DirectoryInfo = NewFolder()
 
         Call New OfflineLayer(offline).Repath(layer, Nothing)
 
         Dim copyPath As String = Path.Combine(Target(Path.GetDirectoryName(sourceWs.PathName), offline), "images.mdb")
-        Assert.NotNull(CType(Open(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), copyPath), IRasterWorkspaceEx).OpenRasterDataset("dem"))
+        Assert.NotNull(CType(Open(Mdb, copyPath), IRasterWorkspaceEx).OpenRasterDataset("dem"))
         Assert.Equal({copyPath, "dem"}, Source(layer))
     End Sub
 
     <Fact>
     Public Sub RepathCopiesARasterCatalogWithItsRasters()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "images")
+        Dim sourceWs As IWorkspace = LocalGdb(Fgdb, "images")
         GdbRasterLayer(sourceWs)
         Dim dem As IRasterDataset = CType(sourceWs, IRasterWorkspaceEx).OpenRasterDataset("dem")
         Dim fields As New FieldsClass
-        For Each f In {GdbData.Field("OBJECTID", esriFieldType.esriFieldTypeOID), GdbData.Field("SHAPE", esriFieldType.esriFieldTypeGeometry, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, GdbData.Bng()), GdbData.Field("RASTER", esriFieldType.esriFieldTypeRaster)}
+        For Each f In {GdbData.Field("OBJECTID", esriFieldType.esriFieldTypeOID), GdbData.Field("SHAPE", esriFieldType.esriFieldTypeGeometry, PolygonType, GdbData.Bng()), GdbData.Field("RASTER", esriFieldType.esriFieldTypeRaster)}
             fields.AddField(f)
         Next
         Dim catalog As IRasterCatalog = CType(sourceWs, IRasterWorkspaceEx).CreateRasterCatalog("scans", fields, "SHAPE", "RASTER", "")
         Dim row As IFeature = CType(catalog, IFeatureClass).CreateFeature()
-        row.Value(catalog.RasterFieldIndex) = Galrono.Compass.Map.Arccommon.Dataset.RasterCatalogue.CreateRasterValue(dem)
+        row.Value(catalog.RasterFieldIndex) = Ds.RasterCatalogue.CreateRasterValue(dem)
         row.Store()
         Dim layer As New GdbRasterCatalogLayerClass()
         layer.Setup(CType(catalog, ITable))
@@ -312,7 +322,7 @@ Public Class OfflineLayerTests
         Call New OfflineLayer(offline).Repath(layer, Nothing)
 
         Dim copyPath As String = Target(sourceWs.PathName, offline)
-        Assert.Equal(1, CType(CType(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copyPath), IRasterWorkspaceEx).OpenRasterCatalog("scans"), IFeatureClass).FeatureCount(Nothing))
+        Assert.Equal(1, CType(CType(Open(Fgdb, copyPath), IRasterWorkspaceEx).OpenRasterCatalog("scans"), IFeatureClass).FeatureCount(Nothing))
         Assert.Equal({copyPath, "scans"}, Source(layer))
     End Sub
 
@@ -320,9 +330,9 @@ Public Class OfflineLayerTests
 
     <Fact>
     Public Sub FileGeodatabaseOfAFolderCopiesAFeatureDatasetWithinTheSearchGeometry()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "data")
+        Dim sourceWs As IWorkspace = LocalGdb(Fgdb, "data")
         Dim network As IFeatureDataset = CType(sourceWs, IFeatureWorkspace).CreateFeatureDataset("network", GdbData.Bng())
-        Dim mains As IFeatureClass = network.CreateFeatureClass("mains", GdbData.MakeFields(ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, "NAME", esriFieldType.esriFieldTypeString), Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
+        Dim mains As IFeatureClass = network.CreateFeatureClass("mains", GdbData.MakeFields(PolylineType, "NAME", esriFieldType.esriFieldTypeString), Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
         GdbData.AddRow(CType(mains, ITable), GdbData.Line(0, 0, 10, 0), "NAME", "near")
         GdbData.AddRow(CType(mains, ITable), GdbData.Line(500, 500, 510, 500), "NAME", "far")
         Dim offline As DirectoryInfo = NewFolder()
@@ -331,14 +341,14 @@ Public Class OfflineLayerTests
         Assert.False(copier.CopyFeaturedataset())
 
         Assert.Equal(Target(sourceWs.PathName, offline), copier.TargetPath)
-        Dim copy As IFeatureClass = CType(Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), copier.TargetPath), IFeatureWorkspace).OpenFeatureClass("mains")
+        Dim copy As IFeatureClass = CType(Open(Fgdb, copier.TargetPath), IFeatureWorkspace).OpenFeatureClass("mains")
         Assert.Equal({"near"}, GdbData.Column(CType(copy, ITable), "NAME"))
         Assert.Equal("network", CType(copy.FeatureDataset, IDataset).Name)
     End Sub
 
     <Fact>
     Public Sub FileGeodatabaseOfAConnectionReusesTheTargetForASecondClass()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "data")
+        Dim sourceWs As IWorkspace = LocalGdb(Fgdb, "data")
         GdbData.MakeRoads(sourceWs, "roads")
         GdbData.MakeRoads(sourceWs, "tracks")
         Dim offline As DirectoryInfo = NewFolder()
@@ -347,16 +357,16 @@ Public Class OfflineLayerTests
         Dim second As New FileGeodatabase(sourceWs, "tracks", offline)
         second.CopyFeatureClass()
 
-        Dim copy As IWorkspace = Open(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), second.TargetPath)
+        Dim copy As IWorkspace = Open(Fgdb, second.TargetPath)
         Assert.Equal({3, 3}, {Count(copy, "roads"), Count(copy, "tracks")})
     End Sub
 
     <Fact>
     Public Sub GetSDEDatabaseNameLeavesOutMissingPropertiesButKeepsTheirSeparators()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass(), "data")
+        Dim sourceWs As IWorkspace = LocalGdb(Fgdb, "data")
         GdbData.MakeRoads(sourceWs, "roads")
         Dim offline As DirectoryInfo = NewFolder()
-        Dim props As ESRI.ArcGIS.esriSystem.IPropertySet = New ESRI.ArcGIS.esriSystem.PropertySetClass()
+        Dim props As IPropertySet = New PropertySetClass()
         props.SetProperty("DATABASE", "GIS")
         props.SetProperty("SERVER", "Srv:1")
 
@@ -367,7 +377,7 @@ Public Class OfflineLayerTests
 
     <Fact>
     Public Sub PersonalGeodatabaseCopiesWithinTheSearchGeometryIntoOneTargetDatabase()
-        Dim sourceWs As IWorkspace = LocalGdb(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), "data.mdb")
+        Dim sourceWs As IWorkspace = LocalGdb(Mdb, "data.mdb")
         GdbData.MakeRoads(sourceWs, "roads")
         GdbData.MakeRoads(sourceWs, "tracks")
         Dim offline As DirectoryInfo = NewFolder()
@@ -378,7 +388,7 @@ Public Class OfflineLayerTests
         second.CopyFeatureClass()
 
         Assert.Equal(Path.Combine(Target(Path.GetDirectoryName(sourceWs.PathName), offline), "data.mdb"), second.TargetPath)
-        Dim copy As IWorkspace = Open(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass(), second.TargetPath)
+        Dim copy As IWorkspace = Open(Mdb, second.TargetPath)
         Assert.Equal({"Bypass"}, GdbData.Column(CType(CType(copy, IFeatureWorkspace).OpenFeatureClass("roads"), ITable), "NAME"))
         Assert.Equal(3, Count(copy, "tracks"))
     End Sub

@@ -1,4 +1,8 @@
 Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.DataSourcesGDB
+Imports ESRI.ArcGIS.esriSystem
+Imports Geo = ESRI.ArcGIS.Geometry
 Imports Galrono.Compass.Map.Arccommon.Offline
 
 Public Class OfflineMapDocumentTests
@@ -62,16 +66,16 @@ Public Class OfflineMapDocumentTests
 
     <Fact>
     Public Sub RepathWithAReferenceCopiesOnlyTheFeaturesMeetingItsGeographicArea()
-        Dim wgs84 As ESRI.ArcGIS.Geometry.ISpatialReference = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironment().CreateGeographicCoordinateSystem(4326)
+        Dim wgs84 As Geo.ISpatialReference = New Geo.SpatialReferenceEnvironment().CreateGeographicCoordinateSystem(4326)
         Dim folder As String = OfflineFileSystemTests.NewFolder().FullName
-        Dim gdb As ESRI.ArcGIS.Geodatabase.IWorkspace = CType(CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass().Create(folder, "data", Nothing, 0), ESRI.ArcGIS.esriSystem.IName).Open(), ESRI.ArcGIS.Geodatabase.IWorkspace)
-        Dim fields As New ESRI.ArcGIS.Geodatabase.FieldsClass()
-        fields.AddField(GdbData.Field("OBJECTID", ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeOID))
-        fields.AddField(GdbData.Field("SHAPE", ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeGeometry, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, wgs84))
-        fields.AddField(GdbData.Field("NAME", ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString))
-        Dim roads As ESRI.ArcGIS.Geodatabase.ITable = CType(gdb, ESRI.ArcGIS.Geodatabase.IFeatureWorkspace).CreateFeatureClass("roads", fields, Nothing, Nothing, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, "SHAPE", "")
+        Dim gdb As IWorkspace = CType(CType(New FileGDBWorkspaceFactoryClass().Create(folder, "data", Nothing, 0), IName).Open(), IWorkspace)
+        Dim fields As New FieldsClass()
+        fields.AddField(GdbData.Field("OBJECTID", esriFieldType.esriFieldTypeOID))
+        fields.AddField(GdbData.Field("SHAPE", esriFieldType.esriFieldTypeGeometry, Geo.esriGeometryType.esriGeometryPolyline, wgs84))
+        fields.AddField(GdbData.Field("NAME", esriFieldType.esriFieldTypeString))
+        Dim roads As ITable = CType(gdb, IFeatureWorkspace).CreateFeatureClass("roads", fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
         For Each road In {New Object() {"inside", 0.2, 0.4}, New Object() {"outside", 5.0, 6.0}}
-            Dim line As ESRI.ArcGIS.Geometry.IGeometry = GdbData.Line(road(1), road(1), road(2), road(2))
+            Dim line As Geo.IGeometry = GdbData.Line(road(1), road(1), road(2), road(2))
             line.SpatialReference = wgs84
             GdbData.AddRow(roads, line, "NAME", road(0))
         Next
@@ -85,7 +89,7 @@ Public Class OfflineMapDocumentTests
         Assert.True(New MXDFile(offline).Repath(document, reference, offlinePath))
 
         Dim target As String = OfflineFileSystemTests.Target(gdb.PathName, offline)
-        Dim copy As ESRI.ArcGIS.Geodatabase.ITable = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass().OpenFromFile(target, 0), ESRI.ArcGIS.Geodatabase.IFeatureWorkspace).OpenTable("roads")
+        Dim copy As ITable = CType(New FileGDBWorkspaceFactoryClass().OpenFromFile(target, 0), IFeatureWorkspace).OpenTable("roads")
         Assert.Equal({"inside"}, GdbData.Column(copy, "NAME"))
         Assert.Equal({target, "roads"}, SavedSources(offlinePath.Replace("\"c, Path.DirectorySeparatorChar))("roads"))
     End Sub
