@@ -318,7 +318,7 @@ Public MustInherit Class GdbName
             Case esriDatasetType.esriDTFeatureClass : n = New FeatureClassName
             Case esriDatasetType.esriDTFeatureDataset : n = New FeatureDatasetName
             Case esriDatasetType.esriDTRelationshipClass : n = New RelationshipClassName
-            Case esriDatasetType.esriDTRasterDataset : n = New RasterDatasetName
+            Case esriDatasetType.esriDTRasterDataset : n = New GdbRasterDatasetName
             Case esriDatasetType.esriDTRasterCatalog : n = New RasterCatalogName
             Case Else : n = New TableName
         End Select
@@ -357,15 +357,6 @@ Public Class FeatureDatasetName
     Public Overrides ReadOnly Property Type As esriDatasetType
         Get
             Return esriDatasetType.esriDTFeatureDataset
-        End Get
-    End Property
-End Class
-
-Public Class RasterDatasetName
-    Inherits GdbName
-    Public Overrides ReadOnly Property Type As esriDatasetType
-        Get
-            Return esriDatasetType.esriDTRasterDataset
         End Get
     End Property
 End Class
@@ -508,7 +499,7 @@ Public Interface IRelationshipClass
 End Interface
 
 ' A relationship class kept by its workspace: its two classes and keys (no related rows are kept).
-Partial Public Class GdbRelationshipClass
+Public Class GdbRelationshipClass
     Inherits GdbDataset
     Implements IRelationshipClass
     Public Property BackwardPathLabel As String Implements IRelationshipClass.BackwardPathLabel
