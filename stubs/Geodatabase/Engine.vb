@@ -346,11 +346,7 @@ End Class
 
 Public Class GdbFeatureDataset
     Inherits GdbDataset
-    Implements IFeatureDataset, IGeoDataset, IRelationshipClassContainer
-    ' Kept by the workspace, as every relationship class of the geodatabase.
-    Public Function CreateRelationshipClass(relClassName As String, OriginClass As IObjectClass, DestinationClass As IObjectClass, ForwardLabel As String, BackwardLabel As String, Cardinality As Object, Notification As Object, IsComposite As Boolean, IsAttributed As Boolean, relAttrFields As IFields, OriginPrimaryKey As String, destPrimaryKey As String, OriginForeignKey As String, destForeignKey As String) As IRelationshipClass Implements IRelationshipClassContainer.CreateRelationshipClass
-        Return Ws.CreateRelationshipClass(relClassName, OriginClass, DestinationClass, ForwardLabel, BackwardLabel, Cardinality, Notification, IsComposite, IsAttributed, relAttrFields, OriginPrimaryKey, destPrimaryKey, OriginForeignKey, destForeignKey)
-    End Function
+    Implements IFeatureDataset, IGeoDataset
     Friend SR As ISpatialReference
     Friend ReadOnly Children As New List(Of IDataset)
     Friend Overrides ReadOnly Property Kind As esriDatasetType
