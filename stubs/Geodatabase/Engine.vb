@@ -9,6 +9,7 @@
 '   GdbFields.Make(shapeType or Nothing, spatialReference, ParamArray name, esriFieldType, ...)  OBJECTID (+ SHAPE) + the given fields
 '   table.AddRow(shape, ParamArray values)     stores a row: values fill the fields after OBJECTID/SHAPE in order
 '   table.Rows                                 the stored rows (GdbRow: Value(i), Shape, OID)
+'   ws.CategoryOf(dataset)                     a dataset's category, e.g. "File Geodatabase Feature Class", "SDE Table" (file workspaces override)
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports ESRI.ArcGIS.esriSystem
