@@ -84,6 +84,7 @@ End Interface
 Public MustInherit Class LayerBase
     Implements ILayer, IGeoDataset, IDataLayer2
     Private m_SourceName As IName
+    Private m_SourceData As Object
     ''' <summary>The layer-file record a layer was read with (see MapDocument.vb).</summary>
     Friend Record As String()
     Public Property Name As String Implements ILayer.Name
@@ -107,7 +108,11 @@ Public MustInherit Class LayerBase
     End Property
     Public Property DataSourceName As IName Implements IDataLayer.DataSourceName
         Get
-            If m_SourceName Is Nothing AndAlso TypeOf Data Is IDataset Then Return CType(Data, IDataset).FullName
+            ' One name object while the layer keeps its data: changing it in place repoints the layer in a saved document.
+            If (m_SourceName Is Nothing OrElse m_SourceData IsNot Data) AndAlso TypeOf Data Is IDataset Then
+                m_SourceName = CType(Data, IDataset).FullName
+                m_SourceData = Data
+            End If
             Return m_SourceName
         End Get
         Set(ByVal value As IName)
@@ -118,6 +123,7 @@ Public MustInherit Class LayerBase
             Catch
                 Data = Nothing
             End Try
+            m_SourceData = Data
         End Set
     End Property
     Public Sub Disconnect() Implements IDataLayer2.Disconnect
@@ -148,7 +154,7 @@ Public MustInherit Class DatasetLayerBase
             Return Dataset.Category
         End Get
     End Property
-    Private Function DatasetCopy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
+    Private Function DatasetCopy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IDataset Implements IDataset.Copy
         Return Dataset.Copy(copyName, copyWorkspace)
     End Function
     Private ReadOnly Property DatasetFullName As IName Implements IDataset.FullName

@@ -1,7 +1,8 @@
 ' Stand-in for the feature workspaces of ESRI.ArcGIS.DataSourcesFile (shapefile, CAD, coverage, VPF, SDC): a plain replacement,
 ' not the real library. Each open reads the folder (rules in FileRules.vb) into a fresh in-memory workspace of the geodatabase
 ' engine. A class is opened by its name, a shapefile also with ".shp", a class of a drawing, coverage or library also as
-' "dataset:class" (e.g. "site.dxf:Polyline", "streams:arc"). SDC classes are empty polygon classes (the format is not read).
+' "dataset:class" (e.g. "site.dxf:Polyline", "streams:arc"). An SDC file is a feature dataset named with its file name holding
+' one empty polygon class named after the file without extension (the format is not read).
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -31,6 +32,13 @@ Friend Class FileFeatureWorkspace
         Return MyBase.OpenFeatureClass(name)
     End Function
 
+    ''' <summary>"Shapefile/CAD/SDC/VPF Feature Class" (or "... Feature Dataset"); a coverage is "Coverage".</summary>
+    Friend Overrides Function CategoryOf(ByVal d As GdbDataset) As String
+        Dim prefix As String = Factory.GetType().Name.Replace("WorkspaceFactory", "").Replace("ArcInfo", "Coverage").Replace("Cad", "CAD")
+        If d.Type = esriDatasetType.esriDTFeatureDataset Then Return If(prefix = "Coverage", prefix, prefix & " Feature Dataset")
+        Return prefix & " Feature Class"
+    End Function
+
     Public Function OpenCadDrawingDataset(ByVal name As String) As ICadDrawingDataset Implements ICadDrawingWorkspace.OpenCadDrawingDataset
         If FileRules.FindFile(Path, name, FileRules.CadExtensions) Is Nothing Then Throw Fail("The drawing " & name & " was not found.")
         Return New CadDrawingFileDataset(Me, name)
@@ -54,10 +62,10 @@ Friend Class FileFeatureWorkspace
     End Function
 
     ''' <summary>Copies the dataset's files into a folder of the same kind and reopens the copy there.</summary>
-    Friend Shared Function CopyFiles(ByVal source As String, ByVal copyName As String, ByVal copyWorkspace As IWorkspace, ByVal featureClass As Boolean) As ESRI.ArcGIS.esriSystem.IName
+    Friend Shared Function CopyFiles(ByVal source As String, ByVal copyName As String, ByVal copyWorkspace As IWorkspace, ByVal featureClass As Boolean) As IDataset
         FileRules.CopyDataset(source, copyWorkspace.PathName, copyName)
         Dim reopened As IFeatureWorkspace = copyWorkspace.WorkspaceFactory.OpenFromFile(copyWorkspace.PathName, 0)
-        Return CType(If(featureClass, CType(reopened.OpenFeatureClass(copyName), IDataset), reopened.OpenFeatureDataset(copyName)), IDataset).FullName
+        Return CType(If(featureClass, CType(reopened.OpenFeatureClass(copyName), IDataset), reopened.OpenFeatureDataset(copyName)), IDataset)
     End Function
 End Class
 
@@ -65,7 +73,7 @@ End Class
 Friend Class FileTable
     Inherits GdbTable
     Friend Source As String
-    Public Overrides Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As ESRI.ArcGIS.esriSystem.IName
+    Public Overrides Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IDataset
         If Source IsNot Nothing AndAlso TypeOf copyWorkspace Is FileFeatureWorkspace Then Return FileFeatureWorkspace.CopyFiles(Source, copyName, copyWorkspace, True)
         Return MyBase.Copy(copyName, copyWorkspace)
     End Function
@@ -75,7 +83,7 @@ End Class
 Friend Class FileFeatureDataset
     Inherits GdbFeatureDataset
     Friend Source As String
-    Public Overrides Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As ESRI.ArcGIS.esriSystem.IName
+    Public Overrides Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IDataset
         If TypeOf copyWorkspace Is FileFeatureWorkspace Then Return FileFeatureWorkspace.CopyFiles(Source, copyName, copyWorkspace, False)
         Return MyBase.Copy(copyName, copyWorkspace)
     End Function
@@ -182,7 +190,7 @@ Friend Module FeatureReaders
 
     Friend Sub ReadSdc(ByVal ws As FileFeatureWorkspace)
         For Each sdc As String In FileRules.FilesWith(ws.PathName, ".sdc")
-            ws.AddFileClass(Nothing, System.IO.Path.GetFileNameWithoutExtension(sdc), GdbFields.Make(esriGeometryType.esriGeometryPolygon, Nothing), sdc)
+            ws.AddMember(ws.AddFileDataset(System.IO.Path.GetFileName(sdc), sdc), System.IO.Path.GetFileNameWithoutExtension(sdc), esriGeometryType.esriGeometryPolygon)
         Next
     End Sub
 End Module

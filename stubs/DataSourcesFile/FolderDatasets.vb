@@ -183,14 +183,14 @@ Friend MustInherit Class FileDataset
         Return True
     End Function
     ''' <summary>Copies the files; a raster copied into a geodatabase of the engine joins its datasets.</summary>
-    Public Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
+    Public Function Copy(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IDataset Implements IDataset.Copy
         FileRules.CopyDataset(FilePath, FolderOf(copyWorkspace), copyName)
         If TypeOf copyWorkspace Is GdbWorkspace AndAlso TypeOf Me Is RasterFileDataset Then
             Dim copied As New RasterFileDataset(copyWorkspace, copyName)
             CType(copyWorkspace, GdbWorkspace).All.Add(copied)
-            Return copied.FullName
+            Return copied
         End If
-        Return CType(Reopen(copyWorkspace, copyName), IDataset).FullName
+        Return Reopen(copyWorkspace, copyName)
     End Function
     Protected MustOverride Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
 End Class
@@ -223,7 +223,7 @@ End Class
 Friend Class RasterFileDataset
     Inherits FileDataset
     Implements IRasterDataset, IGeoDataset, IRasterProps
-    Private Function CopyRaster(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IName Implements IRasterDataset.Copy
+    Private Function CopyRaster(ByVal copyName As String, ByVal copyWorkspace As IWorkspace) As IDataset Implements IRasterDataset.Copy
         Return Copy(copyName, copyWorkspace)
     End Function
     Private m_Read As Boolean

@@ -9,6 +9,7 @@
 '   GdbFields.Make(shapeType or Nothing, spatialReference, ParamArray name, esriFieldType, ...)  OBJECTID (+ SHAPE) + the given fields
 '   table.AddRow(shape, ParamArray values)     stores a row: values fill the fields after OBJECTID/SHAPE in order
 '   table.Rows                                 the stored rows (GdbRow: Value(i), Shape, OID)
+'   ws.CategoryOf(dataset)                     a dataset's category, e.g. "File Geodatabase Feature Class", "SDE Table" (file workspaces override)
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports ESRI.ArcGIS.esriSystem
@@ -49,6 +50,12 @@ Public Class GdbWorkspace
             End If
             Return ws
         End SyncLock
+    End Function
+
+    ' The category of a dataset, e.g. "File Geodatabase Feature Class", "SDE Feature Class".
+    Friend Overridable Function CategoryOf(d As GdbDataset) As String
+        Dim prefix As String = If(Kind = esriWorkspaceType.esriRemoteDatabaseWorkspace OrElse Factory Is Nothing, "SDE", Factory.WorkspaceDescription(False))
+        Return prefix & " " & Regex.Replace(d.Kind.ToString().Substring(5), "(?<=[a-z])(?=[A-Z])", " ")
     End Function
 
     Friend Shared Function Fail(message As String) As Exception
@@ -178,7 +185,7 @@ Public Class GdbWorkspace
             Return ""
         End Get
     End Property
-    Public Function Copy(copyName As String, copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
+    Public Function Copy(copyName As String, copyWorkspace As IWorkspace) As IDataset Implements IDataset.Copy
         Throw Fail("A workspace cannot be copied.")
     End Function
     Public ReadOnly Property FullName As IName Implements IDataset.FullName
@@ -286,15 +293,15 @@ Public MustInherit Class GdbDataset
     End Function
     Public ReadOnly Property Category As String Implements IDataset.Category
         Get
-            Return ""
+            Return Ws.CategoryOf(Me)
         End Get
     End Property
     ' Copies the dataset with its rows into another workspace of the engine.
-    Public Overridable Function Copy(copyName As String, copyWorkspace As IWorkspace) As IName Implements IDataset.Copy
+    Public Overridable Function Copy(copyName As String, copyWorkspace As IWorkspace) As IDataset Implements IDataset.Copy
         Dim target As GdbWorkspace = TryCast(copyWorkspace, GdbWorkspace)
         If target Is Nothing OrElse Not CanCopy() Then Throw GdbWorkspace.Fail("The dataset cannot be copied there.")
         CopyInto(target, copyName, Nothing)
-        Return CType(target.Item(copyName), IDataset).FullName
+        Return CType(target.Item(copyName), IDataset)
     End Function
     Friend MustOverride Sub CopyInto(target As GdbWorkspace, name As String, fd As GdbFeatureDataset)
     Public ReadOnly Property FullName As IName Implements IDataset.FullName

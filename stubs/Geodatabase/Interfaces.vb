@@ -51,7 +51,7 @@ Public Interface IDataset
     ReadOnly Property BrowseName As String
     Function CanCopy() As Boolean
     ReadOnly Property Category As String
-    Function Copy(copyName As String, copyWorkspace As IWorkspace) As IName
+    Function Copy(copyName As String, copyWorkspace As IWorkspace) As IDataset
     ReadOnly Property FullName As IName
     ReadOnly Property Name As String
     ReadOnly Property Subsets As IEnumDataset

@@ -8,7 +8,7 @@ End Interface
 
 Public Interface IRasterDataset
     ReadOnly Property CompleteName As String
-    Function Copy(copyName As String, copyWorkspace As IWorkspace) As ESRI.ArcGIS.esriSystem.IName
+    Function Copy(copyName As String, copyWorkspace As IWorkspace) As IDataset
     ReadOnly Property Format As String
 End Interface
 

@@ -102,7 +102,7 @@ Public Class GdbRasterDataset
             Return RasterFormat
         End Get
     End Property
-    Private Function CopyRaster(copyName As String, copyWorkspace As IWorkspace) As IName Implements IRasterDataset.Copy
+    Private Function CopyRaster(copyName As String, copyWorkspace As IWorkspace) As IDataset Implements IRasterDataset.Copy
         Return Copy(copyName, copyWorkspace)
     End Function
     Public Function CreateFullRaster() As IRaster Implements IRasterDataset2.CreateFullRaster

@@ -319,10 +319,13 @@ Public MustInherit Class GdbName
             Case esriDatasetType.esriDTFeatureDataset : n = New FeatureDatasetName
             Case esriDatasetType.esriDTRelationshipClass : n = New RelationshipClassName
             Case esriDatasetType.esriDTRasterDataset : n = New GdbRasterDatasetName
+            Case esriDatasetType.esriDTRasterCatalog : n = New RasterCatalogName
             Case Else : n = New TableName
         End Select
         n.Name = d.Name
+        n.Category = d.Category
         n.WorkspaceName = OfWorkspace(d.Workspace)
+        If TypeOf n Is FeatureClassName AndAlso CType(d, IFeatureClass).FeatureDataset IsNot Nothing Then CType(n, FeatureClassName).FeatureDatasetName = CType(d, IFeatureClass).FeatureDataset.FullName
         Return n
     End Function
 End Class
@@ -354,6 +357,15 @@ Public Class FeatureDatasetName
     Public Overrides ReadOnly Property Type As esriDatasetType
         Get
             Return esriDatasetType.esriDTFeatureDataset
+        End Get
+    End Property
+End Class
+
+Public Class RasterCatalogName
+    Inherits GdbName
+    Public Overrides ReadOnly Property Type As esriDatasetType
+        Get
+            Return esriDatasetType.esriDTRasterCatalog
         End Get
     End Property
 End Class
