@@ -78,40 +78,6 @@ Public Interface IMapFrame
     Property Map As IMap
 End Interface
 
-Public Class EnumElement
-    Implements IEnumElement
-    Private ReadOnly items As List(Of IElement)
-    Private pos As Integer
-    Public Sub New(items As IEnumerable(Of IElement))
-        Me.items = items.ToList()
-    End Sub
-    Public Function [Next]() As IElement Implements IEnumElement.Next
-        If pos >= items.Count Then Return Nothing
-        pos += 1
-        Return items(pos - 1)
-    End Function
-    Public Sub Reset() Implements IEnumElement.Reset
-        pos = 0
-    End Sub
-End Class
-
-Public Class EnumLayer
-    Implements IEnumLayer
-    Private ReadOnly items As List(Of ILayer)
-    Private pos As Integer
-    Public Sub New(items As IEnumerable(Of ILayer))
-        Me.items = items.ToList()
-    End Sub
-    Public Function [Next]() As ILayer Implements IEnumLayer.Next
-        If pos >= items.Count Then Return Nothing
-        pos += 1
-        Return items(pos - 1)
-    End Function
-    Public Sub Reset() Implements IEnumLayer.Reset
-        pos = 0
-    End Sub
-End Class
-
 ''' <summary>What a map and a page layout share: extent, display, graphics with their selection, refreshes.</summary>
 Public MustInherit Class GraphicsView
     Implements IActiveView, IGraphicsContainer, IGraphicsContainerSelect
@@ -174,7 +140,7 @@ Public MustInherit Class GraphicsView
     End Property
     Public ReadOnly Property SelectedElements As IEnumElement Implements IGraphicsContainerSelect.SelectedElements
         Get
-            Return New EnumElement(selection)
+            Return New ESRI.ArcGIS.Geodatabase.ListEnum(selection)
         End Get
     End Property
     Public Sub SelectElement(element As IElement) Implements IGraphicsContainerSelect.SelectElement
@@ -243,7 +209,7 @@ Public Class MapClass
             For Each l In items
                 Collect(l, recursive, all)
             Next
-            Return New EnumLayer(all)
+            Return New ESRI.ArcGIS.Geodatabase.ListEnum(all)
         End Get
     End Property
     Private Shared Sub Collect(l As ILayer, recursive As Boolean, all As List(Of ILayer))

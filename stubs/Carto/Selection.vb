@@ -27,40 +27,7 @@ Public Class SelectionSetClass
         End Get
     End Property
     Public Sub Search(queryFilter As IQueryFilter, recycling As Boolean, ByRef cursor As ICursor) Implements ISelectionSet.Search
-        Dim found As New List(Of IFeature)
-        Dim all = Owner.Search(queryFilter, False)
-        Dim f = all.NextFeature()
-        While f IsNot Nothing
-            If Ids.Contains(f.OID) Then found.Add(f)
-            f = all.NextFeature()
-        End While
-        cursor = New SelectedFeatureCursor(found)
-    End Sub
-End Class
-
-''' <summary>A read-only cursor over selected features.</summary>
-Friend Class SelectedFeatureCursor
-    Implements ICursor, IFeatureCursor
-    Private ReadOnly items As List(Of IFeature)
-    Private pos As Integer
-    Friend Sub New(items As List(Of IFeature))
-        Me.items = items
-    End Sub
-    Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
-        If pos >= items.Count Then Return Nothing
-        pos += 1
-        Return items(pos - 1)
-    End Function
-    Public Function NextRow() As IRow Implements ICursor.NextRow
-        Return NextFeature()
-    End Function
-    Public Function InsertRow(buffer As IRowBuffer) As Object Implements ICursor.InsertRow
-        Throw New InvalidOperationException("A selection cursor cannot insert.")
-    End Function
-    Public Function InsertFeature(buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
-        Throw New InvalidOperationException("A selection cursor cannot insert.")
-    End Function
-    Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
+        cursor = New GdbCursor With {.Found = CType(Owner, GdbTable).Query(queryFilter).Where(Function(r) Ids.Contains(r.OID)).ToList()}
     End Sub
 End Class
 

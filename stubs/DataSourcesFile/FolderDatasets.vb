@@ -57,13 +57,13 @@ Friend Class FolderWorkspace
 
     Public ReadOnly Property DatasetNames(ByVal type As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
         Get
-            Return New DatasetEnum(Datasets(type).Select(Function(d) CType(d.FullName, Object)))
+            Return New ListEnum(Datasets(type).Select(Function(d) CType(d.FullName, Object)))
         End Get
     End Property
 
     Public ReadOnly Property AllDatasets(ByVal type As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
         Get
-            Return New DatasetEnum(Datasets(type))
+            Return New ListEnum(Datasets(type))
         End Get
     End Property
 
@@ -103,29 +103,6 @@ Public Class FileDatasetName
             Case Else : Return If(TypeOf ws Is IRasterWorkspace, CType(ws, IRasterWorkspace).OpenRasterDataset(Name), CType(ws, IRasterWorkspaceEx).OpenRasterDataset(Name))
         End Select
     End Function
-End Class
-
-''' <summary>Next/Reset over a fixed list, as IEnumDataset and IEnumDatasetName.</summary>
-Friend Class DatasetEnum
-    Implements IEnumDataset, IEnumDatasetName
-    Private ReadOnly m_Items As List(Of Object)
-    Private m_Index As Integer
-    Friend Sub New(ByVal items As IEnumerable(Of Object))
-        m_Items = items.ToList()
-    End Sub
-    Private Function NextItem() As Object
-        m_Index += 1
-        Return If(m_Index <= m_Items.Count, m_Items(m_Index - 1), Nothing)
-    End Function
-    Public Function NextDataset() As IDataset Implements IEnumDataset.Next
-        Return NextItem()
-    End Function
-    Public Function NextName() As IDatasetName Implements IEnumDatasetName.Next
-        Return NextItem()
-    End Function
-    Public Sub Reset() Implements IEnumDataset.Reset, IEnumDatasetName.Reset
-        m_Index = 0
-    End Sub
 End Class
 
 ''' <summary>A dataset that is a file or folder in its workspace folder; copying copies it.</summary>
@@ -176,7 +153,7 @@ Friend MustInherit Class FileDataset
     End Property
     Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
         Get
-            Return New DatasetEnum(New Object() {})
+            Return New ListEnum(New Object() {})
         End Get
     End Property
     Public Function CanCopy() As Boolean Implements IDataset.CanCopy

@@ -75,30 +75,6 @@ Public Interface IGeoDatabaseBridge
     Function GetFeatures(FeatureClass As IFeatureClass, ByRef fids() As Integer, Recycling As Boolean) As IFeatureCursor
 End Interface
 
-' Next/Reset over a list, for the enumerations of this file.
-Friend Class GdbList(Of T As Class)
-    Implements IEnumFieldError, IEnumInvalidObject, IEnumNameMapping
-    Friend ReadOnly Items As New List(Of T)
-    Private Pos As Integer
-    Private Function Take() As Object
-        If Pos >= Items.Count Then Return Nothing
-        Pos += 1
-        Return Items(Pos - 1)
-    End Function
-    Public Function NextError() As IFieldError Implements IEnumFieldError.Next
-        Return Take()
-    End Function
-    Public Function NextInvalid() As IInvalidObjectInfo Implements IEnumInvalidObject.Next
-        Return Take()
-    End Function
-    Public Function NextMapping() As INameMapping Implements IEnumNameMapping.Next
-        Return Take()
-    End Function
-    Public Sub Reset() Implements IEnumFieldError.Reset, IEnumInvalidObject.Reset, IEnumNameMapping.Reset
-        Pos = 0
-    End Sub
-End Class
-
 Friend Class GdbFieldError
     Implements IFieldError
     Public Property FieldError As esriFieldNameErrorType Implements IFieldError.FieldError
@@ -119,7 +95,7 @@ Public Class FieldCheckerClass
         "SELECT", "SET", "TABLE", "UNION", "UPDATE", "VALUES", "WHERE"}
     Public Sub Validate(Fields As IFields, ByRef [Error] As IEnumFieldError, ByRef FixedFields As IFields) Implements IFieldChecker.Validate
         Dim fixedList As FieldsClass = GdbFields.Copy(Fields)
-        Dim errors As New GdbList(Of IFieldError)
+        Dim errors As New ListEnum
         For i As Integer = 0 To fixedList.FieldCount - 1
             Dim f As Field = CType(fixedList.Field(i), Field)
             Dim kind As esriFieldNameErrorType = esriFieldNameErrorType.esriNoFieldError
@@ -168,7 +144,7 @@ Public Class FeatureDataConverterClass
         If fd IsNot Nothing AndAlso fd.Ws IsNot ws Then Throw GdbWorkspace.Fail("The feature dataset is not in the output workspace.")
         Dim target As GdbTable = ws.AddClass(output.Name, fields, shapeField, fd)
         target.FType = source.FType
-        Dim invalid As New GdbList(Of IInvalidObjectInfo)
+        Dim invalid As New ListEnum
         For Each r As GdbRow In source.Query(filter)
             Dim copy As GdbRow = target.NewRow()
             Dim problem As String = Nothing
@@ -213,7 +189,7 @@ Public Class GeoDBDataTransferClass
     Public Function GenerateNameMapping(fromName As IEnumName, toName As IName, ByRef fromNameMapping As IEnumNameMapping) As Boolean Implements IGeoDBDataTransfer.GenerateNameMapping
         Dim target As GdbWorkspace = TryCast(toName.Open(), GdbWorkspace)
         If target Is Nothing Then Throw GdbWorkspace.Fail("The target is not a geodatabase.")
-        Dim list As New GdbList(Of INameMapping)
+        Dim list As New ListEnum
         fromName.Reset()
         Dim n As IName = fromName.Next()
         Do Until n Is Nothing
@@ -222,7 +198,7 @@ Public Class GeoDBDataTransferClass
             n = fromName.Next()
         Loop
         fromNameMapping = list
-        Return list.Items.Any(Function(m) m.NameConflicts)
+        Return list.Items.Cast(Of INameMapping).Any(Function(m) m.NameConflicts)
     End Function
 
     Public Sub Transfer(fromNameMapping As IEnumNameMapping, toName As IName) Implements IGeoDBDataTransfer.Transfer

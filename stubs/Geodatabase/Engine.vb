@@ -119,12 +119,12 @@ Public Class GdbWorkspace
     End Property
     Public ReadOnly Property DatasetNames(DatasetType As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
         Get
-            Return New GdbEnum(Walk(DatasetType).Select(Function(d) CType(d.FullName, Object)))
+            Return New ListEnum(Walk(DatasetType).Select(Function(d) CType(d.FullName, Object)))
         End Get
     End Property
     Public ReadOnly Property Datasets(DatasetType As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
         Get
-            Return New GdbEnum(Walk(DatasetType))
+            Return New ListEnum(Walk(DatasetType))
         End Get
     End Property
     Public ReadOnly Property PathName As String Implements IWorkspace.PathName
@@ -241,18 +241,18 @@ Public Class GdbWorkspace
     End Property
     Public ReadOnly Property Domains As IEnumDomain Implements IWorkspaceDomains.Domains
         Get
-            Return New GdbEnum(DomainList)
+            Return New ListEnum(DomainList)
         End Get
     End Property
 End Class
 
-' One enumerator for datasets, dataset names, domains and relationship classes.
-Friend Class GdbEnum
-    Implements IEnumDataset, IEnumDatasetName, IEnumDomain, IEnumRelationshipClass
-    Private ReadOnly Items As List(Of Object)
+' One Next/Reset enumerator over a list, for every such enumeration of the stand-in.
+Friend Class ListEnum
+    Implements IEnumDataset, IEnumDatasetName, IEnumDomain, IEnumRelationshipClass, IEnumFieldError, IEnumInvalidObject, IEnumNameMapping, Carto.IEnumElement, Carto.IEnumLayer
+    Friend ReadOnly Items As New List(Of Object)
     Private Pos As Integer
-    Sub New(items As IEnumerable)
-        Me.Items = items.Cast(Of Object).ToList()
+    Sub New(Optional items As IEnumerable = Nothing)
+        If items IsNot Nothing Then Me.Items.AddRange(items.Cast(Of Object))
     End Sub
     Private Function Take() As Object
         If Pos >= Items.Count Then Return Nothing
@@ -271,7 +271,22 @@ Friend Class GdbEnum
     Public Function NextRelationshipClass() As IRelationshipClass Implements IEnumRelationshipClass.Next
         Return Take()
     End Function
-    Public Sub Reset() Implements IEnumDataset.Reset, IEnumDatasetName.Reset, IEnumDomain.Reset, IEnumRelationshipClass.Reset
+    Public Function NextError() As IFieldError Implements IEnumFieldError.Next
+        Return Take()
+    End Function
+    Public Function NextInvalid() As IInvalidObjectInfo Implements IEnumInvalidObject.Next
+        Return Take()
+    End Function
+    Public Function NextMapping() As INameMapping Implements IEnumNameMapping.Next
+        Return Take()
+    End Function
+    Public Function NextElement() As Carto.IElement Implements Carto.IEnumElement.Next
+        Return Take()
+    End Function
+    Public Function NextLayer() As Carto.ILayer Implements Carto.IEnumLayer.Next
+        Return Take()
+    End Function
+    Public Sub Reset() Implements IEnumDataset.Reset, IEnumDatasetName.Reset, IEnumDomain.Reset, IEnumRelationshipClass.Reset, IEnumFieldError.Reset, IEnumInvalidObject.Reset, IEnumNameMapping.Reset, Carto.IEnumElement.Reset, Carto.IEnumLayer.Reset
         Pos = 0
     End Sub
 End Class
@@ -316,7 +331,7 @@ Public MustInherit Class GdbDataset
     End Property
     Public Overridable ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
         Get
-            Return New GdbEnum(New Object() {})
+            Return New ListEnum(New Object() {})
         End Get
     End Property
     Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
@@ -357,7 +372,7 @@ Public Class GdbFeatureDataset
     End Property
     Public Overrides ReadOnly Property Subsets As IEnumDataset
         Get
-            Return New GdbEnum(Children)
+            Return New ListEnum(Children)
         End Get
     End Property
     Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
@@ -446,7 +461,7 @@ Public Class GdbTable
     End Property
     Public ReadOnly Property RelationshipClasses(role As esriRelRole) As IEnumRelationshipClass Implements IObjectClass.RelationshipClasses
         Get
-            Return New GdbEnum(Ws.All.Concat(Ws.All.OfType(Of GdbFeatureDataset).SelectMany(Function(f) f.Children)).OfType(Of GdbRelationshipClass).Where(Function(r) (role <> esriRelRole.esriRelRoleDestination AndAlso r.OriginClass Is Me) OrElse (role <> esriRelRole.esriRelRoleOrigin AndAlso r.DestinationClass Is Me)))
+            Return New ListEnum(Ws.All.Concat(Ws.All.OfType(Of GdbFeatureDataset).SelectMany(Function(f) f.Children)).OfType(Of GdbRelationshipClass).Where(Function(r) (role <> esriRelRole.esriRelRoleDestination AndAlso r.OriginClass Is Me) OrElse (role <> esriRelRole.esriRelRoleOrigin AndAlso r.DestinationClass Is Me)))
         End Get
     End Property
     Public Function CreateRow() As IRow Implements ITable.CreateRow
