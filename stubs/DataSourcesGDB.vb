@@ -19,15 +19,24 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
 ' Shared by the file and personal geodatabase factories.
 Public MustInherit Class LocalGdbWorkspaceFactory
     Implements IWorkspaceFactory, IWorkspaceFactory2
-    Friend MustOverride ReadOnly Property Extension As String
-    Public MustOverride ReadOnly Property WorkspaceDescription(plural As Boolean) As String Implements IWorkspaceFactory.WorkspaceDescription
+    Private ReadOnly Extension As String, Description As String
+    Friend Sub New(extension As String, description As String)
+        Me.Extension = extension : Me.Description = description
+    End Sub
+    Public ReadOnly Property WorkspaceDescription(plural As Boolean) As String Implements IWorkspaceFactory.WorkspaceDescription
+        Get
+            Return Description & If(plural, "s", "")
+        End Get
+    End Property
     Public ReadOnly Property WorkspaceType As esriWorkspaceType Implements IWorkspaceFactory.WorkspaceType
         Get
             Return esriWorkspaceType.esriLocalDatabaseWorkspace
         End Get
     End Property
-    Friend MustOverride Function OnDisk(path As String) As Boolean
-    Friend MustOverride Sub Make(path As String)
+    ' A file geodatabase is a folder, a personal one a file.
+    Private Function OnDisk(path As String) As Boolean
+        Return If(Extension = ".gdb", Directory.Exists(path), File.Exists(path))
+    End Function
 
     Private Function Full(path As String) As String
         Return GdbWorkspace.Normal(path)
@@ -38,7 +47,7 @@ Public MustInherit Class LocalGdbWorkspaceFactory
         Dim p As String = Full(Path.Combine(WorkspaceDirectory, Name))
         If Not Directory.Exists(Full(WorkspaceDirectory)) Then Throw GdbWorkspace.Fail("The folder " & WorkspaceDirectory & " does not exist.")
         If OnDisk(p) Then Throw GdbWorkspace.Fail("The workspace " & p & " already exists.")
-        Make(p)
+        If Extension = ".gdb" Then Directory.CreateDirectory(p) Else File.WriteAllBytes(p, New Byte() {})
         Return GdbName.OfWorkspace(GdbWorkspace.ForPath(p, esriWorkspaceType.esriLocalDatabaseWorkspace, Me))
     End Function
     Public Function IsWorkspace(FileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
@@ -61,42 +70,16 @@ End Class
 <ProgId("esriDataSourcesGDB.FileGDBWorkspaceFactory")>
 Public Class FileGDBWorkspaceFactoryClass
     Inherits LocalGdbWorkspaceFactory
-    Friend Overrides ReadOnly Property Extension As String
-        Get
-            Return ".gdb"
-        End Get
-    End Property
-    Public Overrides ReadOnly Property WorkspaceDescription(plural As Boolean) As String
-        Get
-            Return "File Geodatabase" & If(plural, "s", "")
-        End Get
-    End Property
-    Friend Overrides Function OnDisk(path As String) As Boolean
-        Return Directory.Exists(path)
-    End Function
-    Friend Overrides Sub Make(path As String)
-        Directory.CreateDirectory(path)
+    Public Sub New()
+        MyBase.New(".gdb", "File Geodatabase")
     End Sub
 End Class
 
 <ProgId("esriDataSourcesGDB.AccessWorkspaceFactory")>
 Public Class AccessWorkspaceFactoryClass
     Inherits LocalGdbWorkspaceFactory
-    Friend Overrides ReadOnly Property Extension As String
-        Get
-            Return ".mdb"
-        End Get
-    End Property
-    Public Overrides ReadOnly Property WorkspaceDescription(plural As Boolean) As String
-        Get
-            Return "Personal Geodatabase" & If(plural, "s", "")
-        End Get
-    End Property
-    Friend Overrides Function OnDisk(path As String) As Boolean
-        Return File.Exists(path)
-    End Function
-    Friend Overrides Sub Make(path As String)
-        File.WriteAllBytes(path, New Byte() {})
+    Public Sub New()
+        MyBase.New(".mdb", "Personal Geodatabase")
     End Sub
 End Class
 
