@@ -6,18 +6,11 @@ Namespace ESRI.ArcGIS.Geodatabase
 
 Public Class Field
     Implements IField, IFieldEdit, IClone
-    Private F_Name As String, F_Alias As String, F_Type As esriFieldType, F_Def As IGeometryDef, F_Nullable As Boolean = True, F_Length As Integer, F_Editable As Boolean = True
+    Private F_Alias As String, F_Type As esriFieldType, F_Editable As Boolean = True
     Public Property Name As String Implements IField.Name, IFieldEdit.Name
-        Get
-            Return F_Name
-        End Get
-        Set(value As String)
-            F_Name = value
-        End Set
-    End Property
     Public Property AliasName As String Implements IField.AliasName, IFieldEdit.AliasName
         Get
-            Return If(F_Alias, F_Name)
+            Return If(F_Alias, Name)
         End Get
         Set(value As String)
             F_Alias = value
@@ -29,33 +22,12 @@ Public Class Field
         End Get
         Set(value As esriFieldType)
             F_Type = value
-            If value = esriFieldType.esriFieldTypeOID Then F_Editable = False : F_Nullable = False
+            If value = esriFieldType.esriFieldTypeOID Then F_Editable = False : IsNullable = False
         End Set
     End Property
     Public Property GeometryDef As IGeometryDef Implements IField.GeometryDef, IFieldEdit.GeometryDef
-        Get
-            Return F_Def
-        End Get
-        Set(value As IGeometryDef)
-            F_Def = value
-        End Set
-    End Property
-    Public Property IsNullable As Boolean Implements IField.IsNullable, IFieldEdit.IsNullable
-        Get
-            Return F_Nullable
-        End Get
-        Set(value As Boolean)
-            F_Nullable = value
-        End Set
-    End Property
+    Public Property IsNullable As Boolean = True Implements IField.IsNullable, IFieldEdit.IsNullable
     Public Property Length As Integer Implements IField.Length, IFieldEdit.Length
-        Get
-            Return F_Length
-        End Get
-        Set(value As Integer)
-            F_Length = value
-        End Set
-    End Property
     Public ReadOnly Property Editable As Boolean Implements IField.Editable
         Get
             Return F_Editable
@@ -68,7 +40,7 @@ Public Class Field
     End Property
     Public Function Clone() As IClone Implements IClone.Clone
         Dim c As Field = CType(MemberwiseClone(), Field)
-        If TypeOf F_Def Is GeometryDefClass Then c.F_Def = CType(F_Def, GeometryDefClass).Copy()
+        If TypeOf GeometryDef Is GeometryDefClass Then c.GeometryDef = CType(GeometryDef, GeometryDefClass).Copy()
         Return c
     End Function
 End Class
@@ -123,7 +95,6 @@ End Class
 Public Class GeometryDefClass
     Implements IGeometryDef, IGeometryDefEdit
     Private Grids As New List(Of Double)
-    Private G_Type As esriGeometryType, G_SR As ISpatialReference
     Friend Shared Function From(d As IGeometryDef) As GeometryDefClass
         Dim g As New GeometryDefClass With {.GeometryType = d.GeometryType, .SpatialReference = d.SpatialReference, .GridCount = d.GridCount}
         For i As Integer = 0 To d.GridCount - 1
@@ -135,13 +106,6 @@ Public Class GeometryDefClass
         Return From(Me)
     End Function
     Public Property GeometryType As esriGeometryType Implements IGeometryDef.GeometryType, IGeometryDefEdit.GeometryType
-        Get
-            Return G_Type
-        End Get
-        Set(value As esriGeometryType)
-            G_Type = value
-        End Set
-    End Property
     Public Property GridCount As Integer Implements IGeometryDef.GridCount, IGeometryDefEdit.GridCount
         Get
             Return Grids.Count
@@ -161,64 +125,20 @@ Public Class GeometryDefClass
         End Set
     End Property
     Public Property SpatialReference As ISpatialReference Implements IGeometryDef.SpatialReference, IGeometryDefEdit.SpatialReference
-        Get
-            Return G_SR
-        End Get
-        Set(value As ISpatialReference)
-            G_SR = value
-        End Set
-    End Property
 End Class
 
 Public Class QueryFilterClass
     Implements IQueryFilter
-    Private Q_Sub As String = "*", Q_Where As String = ""
-    Public Property SubFields As String Implements IQueryFilter.SubFields
-        Get
-            Return Q_Sub
-        End Get
-        Set(value As String)
-            Q_Sub = value
-        End Set
-    End Property
-    Public Property WhereClause As String Implements IQueryFilter.WhereClause
-        Get
-            Return Q_Where
-        End Get
-        Set(value As String)
-            Q_Where = value
-        End Set
-    End Property
+    Public Property SubFields As String = "*" Implements IQueryFilter.SubFields
+    Public Property WhereClause As String = "" Implements IQueryFilter.WhereClause
 End Class
 
 Public Class SpatialFilterClass
     Inherits QueryFilterClass
     Implements ISpatialFilter
-    Private S_Geometry As IGeometry, S_Field As String, S_Rel As esriSpatialRelEnum = esriSpatialRelEnum.esriSpatialRelIntersects
     Public Property Geometry As IGeometry Implements ISpatialFilter.Geometry
-        Get
-            Return S_Geometry
-        End Get
-        Set(value As IGeometry)
-            S_Geometry = value
-        End Set
-    End Property
     Public Property GeometryField As String Implements ISpatialFilter.GeometryField
-        Get
-            Return S_Field
-        End Get
-        Set(value As String)
-            S_Field = value
-        End Set
-    End Property
-    Public Property SpatialRel As esriSpatialRelEnum Implements ISpatialFilter.SpatialRel
-        Get
-            Return S_Rel
-        End Get
-        Set(value As esriSpatialRelEnum)
-            S_Rel = value
-        End Set
-    End Property
+    Public Property SpatialRel As esriSpatialRelEnum = esriSpatialRelEnum.esriSpatialRelIntersects Implements ISpatialFilter.SpatialRel
 End Class
 
 Public Class SpatialFilter
