@@ -536,18 +536,10 @@ Public Class GdbTable
     ' Subtypes: a class of the engine has none of its own; the copy code asks and finds none.
     Friend SubtypeList As New SortedDictionary(Of Integer, String)
     Friend SubtypeField As String
-    Friend DefaultCode As Integer
     Public Sub AddSubtype(SubtypeCode As Integer, SubtypeName As String) Implements ISubtypes.AddSubtype
         SubtypeList(SubtypeCode) = SubtypeName
     End Sub
     Public Property DefaultSubtypeCode As Integer Implements ISubtypes.DefaultSubtypeCode
-        Get
-            Return DefaultCode
-        End Get
-        Set(value As Integer)
-            DefaultCode = value
-        End Set
-    End Property
     Friend ReadOnly Defaults As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
     Friend ReadOnly FieldDomains As New Dictionary(Of String, IDomain)(StringComparer.OrdinalIgnoreCase)
     Public Property DefaultValue(SubtypeCode As Integer, FieldName As String) As Object Implements ISubtypes.DefaultValue

@@ -210,26 +210,10 @@ End Class
 Public Class PointClass
     Inherits GeometryBase
     Implements IPoint
-    Private XValue As Double = Double.NaN, YValue As Double = Double.NaN
-
-    Public Property X As Double Implements IPoint.X
-        Get
-            Return XValue
-        End Get
-        Set(value As Double)
-            XValue = value
-        End Set
-    End Property
-    Public Property Y As Double Implements IPoint.Y
-        Get
-            Return YValue
-        End Get
-        Set(value As Double)
-            YValue = value
-        End Set
-    End Property
+    Public Property X As Double = Double.NaN Implements IPoint.X
+    Public Property Y As Double = Double.NaN Implements IPoint.Y
     Public Sub PutCoords(x As Double, y As Double) Implements IPoint.PutCoords
-        XValue = x : YValue = y
+        Me.X = x : Me.Y = y
     End Sub
     Public Overrides ReadOnly Property GeometryType As esriGeometryType
         Get
@@ -238,7 +222,7 @@ Public Class PointClass
     End Property
     Public Overrides ReadOnly Property IsEmpty As Boolean
         Get
-            Return Double.IsNaN(XValue) OrElse Double.IsNaN(YValue)
+            Return Double.IsNaN(X) OrElse Double.IsNaN(Y)
         End Get
     End Property
     Public Overrides ReadOnly Property Envelope As IEnvelope
@@ -255,7 +239,7 @@ Public Class PointClass
         Return If(IsEmpty, NtsOf.Factory.CreatePoint(), NtsOf.Factory.CreatePoint(New Nts.Coordinate(X, Y)))
     End Function
     Friend Overrides Function Copy() As GeometryBase
-        Return New PointClass With {.XValue = XValue, .YValue = YValue}
+        Return New PointClass With {.X = X, .Y = Y}
     End Function
 End Class
 

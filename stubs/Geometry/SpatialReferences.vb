@@ -61,7 +61,7 @@ End Interface
 Public MustInherit Class SpatialReferenceBase
     Implements ISpatialReference, ESRI.ArcGIS.esriSystem.IClone, IControlPrecision2, ISpatialReferenceResolution, ISpatialReferenceTolerance
     Friend ReadOnly System As CoordinateSystem
-    Private Resolution, Tolerance As Double
+    Private Resolution As Double
 
     Friend Sub New(system As CoordinateSystem)
         Me.System = system
@@ -97,16 +97,9 @@ Public MustInherit Class SpatialReferenceBase
     End Property
     ''' <summary>Ten times the resolution, ArcGIS's default.</summary>
     Public Sub SetDefaultXYTolerance() Implements ISpatialReferenceTolerance.SetDefaultXYTolerance
-        Tolerance = 10 * Resolution
+        XYTolerance = 10 * Resolution
     End Sub
     Public Property XYTolerance As Double Implements ISpatialReferenceTolerance.XYTolerance
-        Get
-            Return Tolerance
-        End Get
-        Set(value As Double)
-            Tolerance = value
-        End Set
-    End Property
     Public Function Clone() As ESRI.ArcGIS.esriSystem.IClone Implements ESRI.ArcGIS.esriSystem.IClone.Clone
         Return CType(MemberwiseClone(), SpatialReferenceBase)
     End Function
