@@ -4,7 +4,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
 Public Interface IAoInitialize
     Function Initialize(ProductCode As esriLicenseProductCode) As esriLicenseStatus
-    Function InitializedProduct() As esriLicenseProductCode
     Function IsProductCodeAvailable(ProductCode As esriLicenseProductCode) As esriLicenseStatus
     Sub Shutdown()
 End Interface
@@ -15,9 +14,6 @@ Public Class AoInitializeClass
     ' Nothing can be checked out: not licensed, or not initialized once shut down.
     Public Function Initialize(ProductCode As esriLicenseProductCode) As esriLicenseStatus Implements IAoInitialize.Initialize
         Return If(IsShutDown, esriLicenseStatus.esriLicenseNotInitialized, esriLicenseStatus.esriLicenseNotLicensed)
-    End Function
-    Public Function InitializedProduct() As esriLicenseProductCode Implements IAoInitialize.InitializedProduct
-        Throw New Runtime.InteropServices.COMException("No product is initialized.", &H80040111)
     End Function
     Public Function IsProductCodeAvailable(ProductCode As esriLicenseProductCode) As esriLicenseStatus Implements IAoInitialize.IsProductCodeAvailable
         Return esriLicenseStatus.esriLicenseUnavailable

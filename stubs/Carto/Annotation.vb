@@ -12,7 +12,6 @@ Namespace ESRI.ArcGIS.Carto
 
 Public Interface IAnnoClass
     ReadOnly Property ReferenceScale As Double
-    ReadOnly Property ReferenceScaleUnits As esriUnits
     ReadOnly Property SymbolCollection As ISymbolCollection
 End Interface
 
@@ -39,7 +38,6 @@ End Class
 Friend Class AnnoClassExtension
     Implements IAnnoClass
     Public Property ReferenceScale As Double Implements IAnnoClass.ReferenceScale
-    Public Property ReferenceScaleUnits As esriUnits Implements IAnnoClass.ReferenceScaleUnits
     Public Property SymbolCollection As ISymbolCollection Implements IAnnoClass.SymbolCollection
 End Class
 
@@ -105,7 +103,7 @@ Partial Public Class GdbWorkspace
         Dim t As GdbTable = AddClass(Name, Fields, ShapeFieldName, CType(dstFeatureDataset, GdbFeatureDataset))
         If t.ShapeIndex < 0 Then All.Remove(t) : Throw Fail("An annotation class needs a shape field.")
         t.FType = esriFeatureType.esriFTAnnotation
-        t.ClassExtension = New ESRI.ArcGIS.Carto.AnnoClassExtension With {.ReferenceScale = ReferenceScale.ReferenceScale, .ReferenceScaleUnits = ReferenceScale.Units, .SymbolCollection = SymbolCollection}
+        t.ClassExtension = New ESRI.ArcGIS.Carto.AnnoClassExtension With {.ReferenceScale = ReferenceScale.ReferenceScale, .SymbolCollection = SymbolCollection}
         Return t
     End Function
 End Class

@@ -18,11 +18,6 @@ Public Interface IDataLayer
     Property DataSourceName As IName
 End Interface
 
-Public Interface IDataLayer2
-    Inherits IDataLayer
-    Sub Disconnect()
-End Interface
-
 Public Interface IFeatureLayer
     Inherits ILayer
     Property FeatureClass As IFeatureClass
@@ -82,7 +77,7 @@ End Interface
 
 ''' <summary>Shared part of every layer: its name, its data, the data's extent and spatial reference, and its source name.</summary>
 Public MustInherit Class LayerBase
-    Implements ILayer, IGeoDataset, IDataLayer2
+    Implements ILayer, IGeoDataset, IDataLayer
     Private m_SourceName As IName
     Private m_SourceData As Object
     ''' <summary>The layer-file record a layer was read with (see MapDocument.vb).</summary>
@@ -126,9 +121,6 @@ Public MustInherit Class LayerBase
             m_SourceData = Data
         End Set
     End Property
-    Public Sub Disconnect() Implements IDataLayer2.Disconnect
-        Data = Nothing
-    End Sub
 End Class
 
 ''' <summary>A layer that is also the dataset it draws (feature, raster and raster catalog layers), as in ArcObjects.</summary>

@@ -56,8 +56,6 @@ End Interface
 Public Interface IMap
     Property ActiveGraphicsLayer As ILayer
     Sub AddLayer(layer As ILayer)
-    Sub ClearLayers()
-    Sub DeleteLayer(layer As ILayer)
     ReadOnly Property Layer(index As Integer) As ILayer
     ReadOnly Property LayerCount As Integer
     ReadOnly Property Layers(uid As ESRI.ArcGIS.esriSystem.IUID, recursive As Boolean) As IEnumLayer
@@ -185,12 +183,6 @@ Public Class MapClass
             If SpatialReference Is Nothing Then SpatialReference = ds.SpatialReference
             If items.Count = 1 AndAlso ds.Extent IsNot Nothing Then Extent = ds.Extent
         End If
-    End Sub
-    Public Sub ClearLayers() Implements IMap.ClearLayers
-        items.Clear()
-    End Sub
-    Public Sub DeleteLayer(layer As ILayer) Implements IMap.DeleteLayer
-        items.Remove(layer)
     End Sub
     Public ReadOnly Property Layer(index As Integer) As ILayer Implements IMap.Layer
         Get

@@ -20,7 +20,6 @@ Public Interface IMapDocument
     Sub Open(ByVal sDocument As String, Optional ByVal sPassword As String = "")
     ReadOnly Property MapCount As Integer
     ReadOnly Property Map(ByVal mapIndex As Integer) As IMap
-    ReadOnly Property DocumentFilename As String
     Sub SaveAs(ByVal sDocument As String, Optional ByVal bUseRelativePaths As Boolean = True, Optional ByVal bCreateThumnbail As Boolean = True)
     Sub Close()
 End Interface
@@ -28,7 +27,6 @@ End Interface
 Public Class MapDocumentClass
     Implements IMapDocument
     Private m_Maps As New List(Of IMap)
-    Public ReadOnly Property DocumentFilename As String Implements IMapDocument.DocumentFilename
 
     Public Sub Open(ByVal sDocument As String, Optional ByVal sPassword As String = "") Implements IMapDocument.Open
         m_Maps.Clear()
@@ -41,7 +39,6 @@ Public Class MapDocumentClass
             Next
             m_Maps.Add(map)
         Next
-        _DocumentFilename = sDocument
     End Sub
 
     Public ReadOnly Property MapCount As Integer Implements IMapDocument.MapCount
@@ -62,12 +59,10 @@ Public Class MapDocumentClass
             maps.Add(New KeyValuePair(Of String, List(Of ILayer))(m.Name, Enumerable.Range(0, m.LayerCount).Select(Function(i) m.Layer(i)).ToList()))
         Next
         LayerFiles.WriteMaps(sDocument, maps, bUseRelativePaths)
-        _DocumentFilename = sDocument
     End Sub
 
     Public Sub Close() Implements IMapDocument.Close
         m_Maps.Clear()
-        _DocumentFilename = Nothing
     End Sub
 End Class
 

@@ -35,14 +35,8 @@ End Namespace
 
 Namespace ESRI.ArcGIS.Carto
 
-Public Enum esriSelectionResultEnum
-    esriSelectionResultNew = 0
-    esriSelectionResultAdd = 1
-End Enum
-
 Public Interface IFeatureSelection
     ReadOnly Property SelectionSet As ISelectionSet
-    Sub SelectFeatures(filter As IQueryFilter, method As esriSelectionResultEnum, justOne As Boolean)
 End Interface
 
 Partial Public Class FeatureLayerClass
@@ -55,17 +49,6 @@ Partial Public Class FeatureLayerClass
             Return selection
         End Get
     End Property
-    Public Sub SelectFeatures(filter As IQueryFilter, method As esriSelectionResultEnum, justOne As Boolean) Implements IFeatureSelection.SelectFeatures
-        Dim target = CType(SelectionSet, SelectionSetClass)
-        If method = esriSelectionResultEnum.esriSelectionResultNew Then target.Ids.Clear()
-        Dim c = FeatureClass.Search(filter, False)
-        Dim f = c.NextFeature()
-        While f IsNot Nothing
-            target.Add(f.OID)
-            If justOne Then Exit While
-            f = c.NextFeature()
-        End While
-    End Sub
 End Class
 
 End Namespace

@@ -74,12 +74,8 @@ Friend Class FolderWorkspace
     End Function
 
     Public Function OpenTin(ByVal name As String) As ITin Implements ITinWorkspace.OpenTin
-        If Not IsTin(name) Then Throw New COMException("No TIN " & name & " in " & m_Path)
+        If Not System.IO.File.Exists(Path.Combine(m_Path, name, "tdenv.adf")) Then Throw New COMException("No TIN " & name & " in " & m_Path)
         Return New TinDataset(Me, name)
-    End Function
-
-    Public Function IsTin(ByVal name As String) As Boolean Implements ITinWorkspace.IsTin
-        Return System.IO.File.Exists(Path.Combine(m_Path, name, "tdenv.adf"))
     End Function
 End Class
 

@@ -438,7 +438,7 @@ Public Class GdbTable
         Return r
     End Function
     Friend Function Query(filter As IQueryFilter) As List(Of GdbRow)
-        Return Rows.Where(Function(r) GdbFilter.Matches(Me, r, filter)).ToList()
+        Return Rows.Where(Function(r) GdbFilter.Matches(r, filter)).ToList()
     End Function
 
     Public ReadOnly Property Fields As IFields Implements IClass.Fields
@@ -682,7 +682,7 @@ Friend Class GdbCursor
     Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
         Return NextRow()
     End Function
-    Public Function InsertRow(buffer As IRowBuffer) As Object Implements ICursor.InsertRow
+    Public Function InsertFeature(buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
         Dim src As GdbRow = CType(buffer, GdbRow)
         Dim r As GdbRow = Owner.NewRow()
         If src.Owner Is Owner Then
@@ -695,51 +695,16 @@ Friend Class GdbCursor
         End If
         Return Owner.Save(r)
     End Function
-    Public Function InsertFeature(buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
-        Return InsertRow(buffer)
-    End Function
     Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
     End Sub
 End Class
 
-' Query and spatial filters: a WhereClause of "FIELD op value" terms joined by AND (op one of = <> < > <= >= LIKE),
-' and the spatial relation of the row's shape to the filter geometry.
+' Spatial filters: the spatial relation of the row's shape to the filter geometry.
 Friend Class GdbFilter
-    Friend Shared Function Matches(t As GdbTable, r As GdbRow, filter As IQueryFilter) As Boolean
-        If filter Is Nothing Then Return True
-        If Not String.IsNullOrWhiteSpace(filter.WhereClause) Then
-            For Each term As String In Regex.Split(filter.WhereClause, "\s+AND\s+", RegexOptions.IgnoreCase)
-                If Not Test(t, r, term.Trim()) Then Return False
-            Next
-        End If
+    Friend Shared Function Matches(r As GdbRow, filter As IQueryFilter) As Boolean
         Dim sf As ISpatialFilter = TryCast(filter, ISpatialFilter)
         If sf Is Nothing OrElse sf.Geometry Is Nothing Then Return True
         Return Relate(sf.Geometry, r.Shape, sf.SpatialRel)
-    End Function
-
-    Private Shared Function Test(t As GdbTable, r As GdbRow, text As String) As Boolean
-        Dim m = Regex.Match(text, "^\(?\s*""?\[?(\w+)\]?""?\s*(<>|<=|>=|=|<|>|\s+LIKE\s+)\s*(.+?)\s*\)?$", RegexOptions.IgnoreCase)
-        If Not m.Success Then Throw GdbWorkspace.Fail("An invalid SQL statement was used: " & text)
-        Dim i As Integer = t.FindField(m.Groups(1).Value)
-        If i < 0 Then Throw GdbWorkspace.Fail("A column was specified that does not exist: " & m.Groups(1).Value)
-        Dim lit As String = m.Groups(3).Value, v As Object = r.Values(i), op As String = m.Groups(2).Value.Trim().ToUpper()
-        If v Is Nothing OrElse v Is DBNull.Value Then Return False
-        Dim c As Integer
-        If lit.StartsWith("'") Then
-            lit = lit.Trim("'"c).Replace("''", "'")
-            If op = "LIKE" Then Return Regex.IsMatch(v.ToString(), "^" & Regex.Escape(lit).Replace("%", ".*").Replace("_", ".") & "$", RegexOptions.IgnoreCase)
-            c = String.Compare(v.ToString(), lit, StringComparison.Ordinal)
-        Else
-            c = Convert.ToDouble(v).CompareTo(Double.Parse(lit, Globalization.CultureInfo.InvariantCulture))
-        End If
-        Select Case op
-            Case "=" : Return c = 0
-            Case "<>" : Return c <> 0
-            Case "<" : Return c < 0
-            Case ">" : Return c > 0
-            Case "<=" : Return c <= 0
-            Case Else : Return c >= 0
-        End Select
     End Function
 
     ' The query geometry q against the row's shape s (NetTopologySuite through the geometry stand-in):

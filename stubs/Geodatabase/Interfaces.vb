@@ -166,7 +166,6 @@ End Interface
 
 Public Interface ICursor
     Function NextRow() As IRow
-    Function InsertRow(buffer As IRowBuffer) As Object
     Sub Flush()
 End Interface
 
@@ -178,7 +177,6 @@ End Interface
 
 Public Interface IQueryFilter
     Property SubFields As String
-    Property WhereClause As String
 End Interface
 
 Public Interface ISpatialFilter

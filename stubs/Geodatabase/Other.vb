@@ -31,7 +31,6 @@ End Interface
 
 Public Interface ITinWorkspace
     Function OpenTin(name As String) As ITin
-    Function IsTin(name As String) As Boolean
 End Interface
 
 ''' <summary>The name of a raster dataset of a folder (see DataSourcesFile/FolderDatasets.vb).</summary>

@@ -130,7 +130,6 @@ End Class
 Public Class QueryFilterClass
     Implements IQueryFilter
     Public Property SubFields As String = "*" Implements IQueryFilter.SubFields
-    Public Property WhereClause As String = "" Implements IQueryFilter.WhereClause
 End Class
 
 Public Class SpatialFilterClass
@@ -448,7 +447,6 @@ Public Interface IQueryDef
     Function Evaluate() As ICursor
     Property SubFields As String
     Property Tables As String
-    Property WhereClause As String
 End Interface
 
 ' A query definition over one table of the workspace (Tables names it).
@@ -457,7 +455,6 @@ Friend Class GdbQueryDef
     Friend Ws As GdbWorkspace
     Public Property SubFields As String = "*" Implements IQueryDef.SubFields
     Public Property Tables As String Implements IQueryDef.Tables
-    Public Property WhereClause As String = "" Implements IQueryDef.WhereClause
     Public Function Evaluate() As ICursor Implements IQueryDef.Evaluate
         Return Project(CType(Ws.OpenTable(Tables.Trim()), GdbTable))
     End Function
