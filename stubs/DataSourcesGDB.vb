@@ -200,11 +200,6 @@ Public NotInheritable Class SdeServer
         End SyncLock
         Return g
     End Function
-    Public Shared Sub Unregister(g As SdeGeodatabase)
-        SyncLock Known
-            Known.Remove(g.Key)
-        End SyncLock
-    End Sub
 
     Friend Shared Function Refused(message As String) As COMException
         Return New COMException(message, &H80041068)

@@ -151,13 +151,6 @@ Friend Module LayerFiles
         System.IO.File.WriteAllLines(fileName, lines)
     End Sub
 
-    ''' <summary>Writes a layer file holding the one layer (a group with its members).</summary>
-    Friend Sub WriteLayerFile(ByVal fileName As String, ByVal layer As ILayer, ByVal relative As Boolean)
-        Dim lines As New List(Of String)
-        WriteLayer(lines, layer, Path.GetDirectoryName(Path.GetFullPath(fileName)), relative)
-        System.IO.File.WriteAllLines(fileName, lines)
-    End Sub
-
     Private Sub WriteLayer(ByVal lines As List(Of String), ByVal layer As ILayer, ByVal folder As String, ByVal relative As Boolean)
         If TypeOf layer Is GroupLayerClass Then
             Dim g As GroupLayerClass = CType(layer, GroupLayerClass)
