@@ -69,9 +69,6 @@ Friend Class CadDrawingFileDataset
             Return esriDatasetType.esriDTCadDrawing
         End Get
     End Property
-    Protected Overrides Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
-        Return CType(workspace, ICadDrawingWorkspace).OpenCadDrawingDataset(name)
-    End Function
 End Class
 
 End Namespace

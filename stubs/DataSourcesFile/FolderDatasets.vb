@@ -92,11 +92,14 @@ Public Class FileDatasetName
         End Get
     End Property
     Public Function Open() As Object Implements IName.Open
-        Dim ws As Object = CType(WorkspaceName, IName).Open()
-        Select Case Kind
-            Case esriDatasetType.esriDTTin : Return CType(ws, ITinWorkspace).OpenTin(Name)
-            Case esriDatasetType.esriDTCadDrawing : Return CType(ws, ICadDrawingWorkspace).OpenCadDrawingDataset(Name)
-            Case Else : Return If(TypeOf ws Is IRasterWorkspace, CType(ws, IRasterWorkspace).OpenRasterDataset(Name), CType(ws, IRasterWorkspaceEx).OpenRasterDataset(Name))
+        Return OpenIn(CType(WorkspaceName, IName).Open(), Kind, Name)
+    End Function
+    ''' <summary>Opens the dataset of that kind and name in the workspace.</summary>
+    Friend Shared Function OpenIn(ByVal ws As Object, ByVal kind As esriDatasetType, ByVal name As String) As Object
+        Select Case kind
+            Case esriDatasetType.esriDTTin : Return CType(ws, ITinWorkspace).OpenTin(name)
+            Case esriDatasetType.esriDTCadDrawing : Return CType(ws, ICadDrawingWorkspace).OpenCadDrawingDataset(name)
+            Case Else : Return If(TypeOf ws Is IRasterWorkspace, CType(ws, IRasterWorkspace).OpenRasterDataset(name), CType(ws, IRasterWorkspaceEx).OpenRasterDataset(name))
         End Select
     End Function
 End Class
@@ -163,9 +166,8 @@ Friend MustInherit Class FileDataset
             CType(copyWorkspace, GdbWorkspace).All.Add(copied)
             Return copied
         End If
-        Return Reopen(copyWorkspace, copyName)
+        Return FileDatasetName.OpenIn(copyWorkspace, Type, copyName)
     End Function
-    Protected MustOverride Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
 End Class
 
 Friend Class TinDataset
@@ -179,9 +181,6 @@ Friend Class TinDataset
             Return esriDatasetType.esriDTTin
         End Get
     End Property
-    Protected Overrides Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
-        Return CType(workspace, ITinWorkspace).OpenTin(name)
-    End Function
     ''' <summary>Copies the TIN folder to newName (a full path); overwrite replaces a TIN already there.</summary>
     Public Sub SaveAs(ByVal newName As String, Optional ByVal overwrite As Object = Nothing) Implements ITin.SaveAs
         If System.IO.Directory.Exists(newName) Then
@@ -211,9 +210,6 @@ Friend Class RasterFileDataset
             Return esriDatasetType.esriDTRasterDataset
         End Get
     End Property
-    Protected Overrides Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
-        Return CType(workspace, IRasterWorkspace).OpenRasterDataset(name)
-    End Function
     Public ReadOnly Property CompleteName As String Implements IRasterDataset.CompleteName
         Get
             Return FilePath
