@@ -62,13 +62,8 @@ Friend Class CadDrawingFileDataset
     Inherits FileDataset
     Implements ICadDrawingDataset
     Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
-        MyBase.New(workspace, name)
+        MyBase.New(workspace, name, esriDatasetType.esriDTCadDrawing)
     End Sub
-    Public Overrides ReadOnly Property Type As esriDatasetType
-        Get
-            Return esriDatasetType.esriDTCadDrawing
-        End Get
-    End Property
 End Class
 
 End Namespace

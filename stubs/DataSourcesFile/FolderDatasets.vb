@@ -109,10 +109,11 @@ Friend MustInherit Class FileDataset
     Implements IDataset
     Protected ReadOnly m_Workspace As IWorkspace
     Private ReadOnly m_Name As String
-    Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
+    Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String, ByVal kind As esriDatasetType)
         m_Workspace = workspace
         m_Name = name
         _BrowseName = name
+        _Type = kind
     End Sub
     ''' <summary>The folder holding the dataset's files: the workspace folder, or beside a geodatabase that is a file.</summary>
     Friend ReadOnly Property Folder As String
@@ -139,7 +140,7 @@ Friend MustInherit Class FileDataset
             Return m_Workspace
         End Get
     End Property
-    Public MustOverride ReadOnly Property Type As esriDatasetType Implements IDataset.Type
+    Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
     Public ReadOnly Property Category As String Implements IDataset.Category
         Get
             Return Me.GetType().Name
@@ -174,13 +175,8 @@ Friend Class TinDataset
     Inherits FileDataset
     Implements ITin
     Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
-        MyBase.New(workspace, name)
+        MyBase.New(workspace, name, esriDatasetType.esriDTTin)
     End Sub
-    Public Overrides ReadOnly Property Type As esriDatasetType
-        Get
-            Return esriDatasetType.esriDTTin
-        End Get
-    End Property
     ''' <summary>Copies the TIN folder to newName (a full path); overwrite replaces a TIN already there.</summary>
     Public Sub SaveAs(ByVal newName As String, Optional ByVal overwrite As Object = Nothing) Implements ITin.SaveAs
         If System.IO.Directory.Exists(newName) Then
@@ -203,13 +199,8 @@ Friend Class RasterFileDataset
     Private m_Extent As IEnvelope
 
     Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
-        MyBase.New(workspace, name)
+        MyBase.New(workspace, name, esriDatasetType.esriDTRasterDataset)
     End Sub
-    Public Overrides ReadOnly Property Type As esriDatasetType
-        Get
-            Return esriDatasetType.esriDTRasterDataset
-        End Get
-    End Property
     Public ReadOnly Property CompleteName As String Implements IRasterDataset.CompleteName
         Get
             Return FilePath
