@@ -116,17 +116,12 @@ Friend MustInherit Class FileDataset
         _Type = kind
     End Sub
     ''' <summary>The folder holding the dataset's files: the workspace folder, or beside a geodatabase that is a file.</summary>
-    Friend ReadOnly Property Folder As String
-        Get
-            Return FolderOf(m_Workspace)
-        End Get
-    End Property
     Friend Shared Function FolderOf(ByVal ws As IWorkspace) As String
         Return If(TypeOf ws Is GdbWorkspace AndAlso Not System.IO.Directory.Exists(ws.PathName), ws.PathName & ".rasters", ws.PathName)
     End Function
     Friend ReadOnly Property FilePath As String
         Get
-            Return Path.Combine(Folder, m_Name)
+            Return Path.Combine(FolderOf(m_Workspace), m_Name)
         End Get
     End Property
     Public ReadOnly Property Name As String Implements IDataset.Name

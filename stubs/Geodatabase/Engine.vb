@@ -699,28 +699,24 @@ Friend Class GdbCursor
     End Sub
 End Class
 
-' Spatial filters: the spatial relation of the row's shape to the filter geometry.
+' Spatial filters: the filter geometry q against the row's shape s (NetTopologySuite through the geometry stand-in):
+' Contains means q contains s, Within means q lies within s.
 Friend Class GdbFilter
     Friend Shared Function Matches(r As GdbRow, filter As IQueryFilter) As Boolean
         Dim sf As ISpatialFilter = TryCast(filter, ISpatialFilter)
         If sf Is Nothing OrElse sf.Geometry Is Nothing Then Return True
-        Return Relate(sf.Geometry, r.Shape, sf.SpatialRel)
-    End Function
-
-    ' The query geometry q against the row's shape s (NetTopologySuite through the geometry stand-in):
-    ' Contains means q contains s, Within means q lies within s.
-    Friend Shared Function Relate(q As IGeometry, s As IGeometry, rel As esriSpatialRelEnum) As Boolean
+        Dim q As IGeometry = sf.Geometry, s As IGeometry = r.Shape
         If s Is Nothing OrElse s.IsEmpty OrElse q.IsEmpty Then Return False
         Dim a As IEnvelope = q.Envelope, b As IEnvelope = s.Envelope
         If a.XMax < b.XMin OrElse b.XMax < a.XMin OrElse a.YMax < b.YMin OrElse b.YMax < a.YMin Then Return False
         Dim qn = CType(q, GeometryBase).ToNts(), sn = CType(s, GeometryBase).ToNts()
-        Select Case rel
+        Select Case sf.SpatialRel
             Case esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects : Return True
             Case esriSpatialRelEnum.esriSpatialRelIntersects : Return qn.Intersects(sn)
             Case esriSpatialRelEnum.esriSpatialRelContains : Return qn.Contains(sn)
             Case esriSpatialRelEnum.esriSpatialRelWithin : Return qn.Within(sn)
             Case esriSpatialRelEnum.esriSpatialRelTouches : Return qn.Touches(sn)
-            Case Else : Throw GdbWorkspace.Fail("The spatial relation " & rel.ToString() & " is not supported.")
+            Case Else : Throw GdbWorkspace.Fail("The spatial relation " & sf.SpatialRel.ToString() & " is not supported.")
         End Select
     End Function
 End Class

@@ -40,7 +40,7 @@ Public Class Field
     End Property
     Public Function Clone() As IClone Implements IClone.Clone
         Dim c As Field = CType(MemberwiseClone(), Field)
-        If TypeOf GeometryDef Is GeometryDefClass Then c.GeometryDef = CType(GeometryDef, GeometryDefClass).Copy()
+        If TypeOf GeometryDef Is GeometryDefClass Then c.GeometryDef = GeometryDefClass.From(GeometryDef)
         Return c
     End Function
 End Class
@@ -101,9 +101,6 @@ Public Class GeometryDefClass
             g.GridSize(i) = d.GridSize(i)
         Next
         Return g
-    End Function
-    Friend Function Copy() As GeometryDefClass
-        Return From(Me)
     End Function
     Public Property GeometryType As esriGeometryType Implements IGeometryDef.GeometryType, IGeometryDefEdit.GeometryType
     Public Property GridCount As Integer Implements IGeometryDef.GridCount, IGeometryDefEdit.GridCount
