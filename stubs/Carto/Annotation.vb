@@ -12,7 +12,6 @@ Namespace ESRI.ArcGIS.Carto
 
 Public Interface IAnnoClass
     ReadOnly Property ReferenceScale As Double
-    ReadOnly Property SymbolCollection As ISymbolCollection
 End Interface
 
 Public Interface IAnnotationFeature
@@ -38,7 +37,6 @@ End Class
 Friend Class AnnoClassExtension
     Implements IAnnoClass
     Public Property ReferenceScale As Double Implements IAnnoClass.ReferenceScale
-    Public Property SymbolCollection As ISymbolCollection Implements IAnnoClass.SymbolCollection
 End Class
 
 Public Class AnnotationFeatureClassDescription
@@ -103,7 +101,7 @@ Partial Public Class GdbWorkspace
         Dim t As GdbTable = AddClass(Name, Fields, ShapeFieldName, CType(dstFeatureDataset, GdbFeatureDataset))
         If t.ShapeIndex < 0 Then All.Remove(t) : Throw Fail("An annotation class needs a shape field.")
         t.FType = esriFeatureType.esriFTAnnotation
-        t.ClassExtension = New ESRI.ArcGIS.Carto.AnnoClassExtension With {.ReferenceScale = ReferenceScale.ReferenceScale, .SymbolCollection = SymbolCollection}
+        t.ClassExtension = New ESRI.ArcGIS.Carto.AnnoClassExtension With {.ReferenceScale = ReferenceScale.ReferenceScale}
         Return t
     End Function
 End Class

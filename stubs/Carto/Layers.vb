@@ -27,7 +27,6 @@ Public Interface IRasterLayer
     Inherits ILayer
     Sub CreateFromDataset(ByVal rasterDataset As IRasterDataset)
     Sub CreateFromFilePath(ByVal filePath As String)
-    ReadOnly Property FilePath As String
     ReadOnly Property RowCount As Integer
     ReadOnly Property ColumnCount As Integer
 End Interface
@@ -251,11 +250,6 @@ Public Class RasterLayerClass
         Dim ws As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace = New ESRI.ArcGIS.DataSourcesRaster.RasterWorkspaceFactory().OpenFromFile(file.DirectoryName, 0)
         CreateFromDataset(ws.OpenRasterDataset(file.Name))
     End Sub
-    Public ReadOnly Property FilePath As String Implements IRasterLayer.FilePath
-        Get
-            Return If(m_Dataset Is Nothing, Nothing, CType(m_Dataset, IDataset).Workspace.PathName & "\" & CType(m_Dataset, IDataset).Name)
-        End Get
-    End Property
     Public ReadOnly Property RowCount As Integer Implements IRasterLayer.RowCount
         Get
             Return CType(m_Dataset, ESRI.ArcGIS.DataSourcesRaster.IRasterProps).Height

@@ -61,12 +61,6 @@ Friend Class FolderWorkspace
         End Get
     End Property
 
-    Public ReadOnly Property AllDatasets(ByVal type As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
-        Get
-            Return New ListEnum(Datasets(type))
-        End Get
-    End Property
-
     Public Function OpenRasterDataset(ByVal name As String) As IRasterDataset Implements IRasterWorkspace.OpenRasterDataset
         Dim file As String = FileRules.FilesWith(m_Path, FileRules.RasterExtensions).FirstOrDefault(Function(f) String.Equals(Path.GetFileName(f), name, StringComparison.OrdinalIgnoreCase))
         If file Is Nothing AndAlso Not System.IO.File.Exists(Path.Combine(m_Path, name, "hdr.adf")) Then Throw New COMException("No raster dataset " & name & " in " & m_Path)

@@ -122,11 +122,6 @@ Public Class GdbWorkspace
             Return New ListEnum(Walk(DatasetType).Select(Function(d) CType(d.FullName, Object)))
         End Get
     End Property
-    Public ReadOnly Property Datasets(DatasetType As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
-        Get
-            Return New ListEnum(Walk(DatasetType))
-        End Get
-    End Property
     Public ReadOnly Property PathName As String Implements IWorkspace.PathName
         Get
             Return Path
@@ -200,7 +195,7 @@ Public Class GdbWorkspace
     End Property
     Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
         Get
-            Return Datasets(esriDatasetType.esriDTAny)
+            Return New ListEnum(Walk(esriDatasetType.esriDTAny))
         End Get
     End Property
     Public ReadOnly Property IDataset_Type As esriDatasetType Implements IDataset.Type
@@ -633,11 +628,6 @@ Public Class GdbRow
     Public ReadOnly Property OID As Integer Implements IRow.OID
         Get
             Return RowId
-        End Get
-    End Property
-    Public ReadOnly Property Table As ITable Implements IRow.Table
-        Get
-            Return Owner
         End Get
     End Property
     Public Sub Store() Implements IRow.Store

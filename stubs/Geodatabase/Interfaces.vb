@@ -6,7 +6,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 Public Interface IWorkspace
     ReadOnly Property ConnectionProperties As IPropertySet
     ReadOnly Property DatasetNames(DatasetType As esriDatasetType) As IEnumDatasetName
-    ReadOnly Property Datasets(DatasetType As esriDatasetType) As IEnumDataset
     ReadOnly Property PathName As String
     ReadOnly Property Type As esriWorkspaceType
     ReadOnly Property WorkspaceFactory As IWorkspaceFactory
@@ -147,7 +146,6 @@ End Interface
 Public Interface IRow
     Inherits IRowBuffer
     ReadOnly Property OID As Integer
-    ReadOnly Property Table As ITable
     Sub Store()
     Sub Delete()
 End Interface
