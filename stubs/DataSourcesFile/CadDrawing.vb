@@ -14,8 +14,6 @@ Friend Class CadEntity
 End Class
 
 Friend Module DxfReader
-    Friend ReadOnly ClassNames As String() = {"Point", "Polyline", "Polygon", "Annotation"}
-
     ''' <summary>The entities of a DXF drawing's ENTITIES section; nothing for other drawing formats.</summary>
     Friend Function Read(ByVal fileName As String) As List(Of CadEntity)
         Dim result As New List(Of CadEntity)
