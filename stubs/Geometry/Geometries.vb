@@ -87,10 +87,6 @@ Public Interface IGeometryBag
     Inherits IGeometry
 End Interface
 
-Public Interface IMultipoint
-    Inherits IGeometry
-End Interface
-
 Public Interface IPolyline
     Inherits IGeometry
 End Interface
@@ -425,7 +421,6 @@ End Class
 
 Public Class MultipointClass
     Inherits PointCollectionBase
-    Implements IMultipoint
     Public Overrides ReadOnly Property GeometryType As esriGeometryType
         Get
             Return esriGeometryType.esriGeometryMultipoint
