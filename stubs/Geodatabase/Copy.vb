@@ -218,7 +218,7 @@ End Class
 ' A query definition's rows hold its subfields only, in the order they are named ("*": every field).
 Partial Friend Class GdbQueryDef
     Private Function Project(t As GdbTable) As ICursor
-        Dim found As List(Of GdbRow) = t.Query(Nothing)
+        Dim found As List(Of GdbRow) = t.Rows.ToList()
         If SubFields.Trim() = "*" Then Return New GdbCursor With {.Owner = t, .Found = found}
         Dim idx As Integer() = SubFields.Split(","c).Select(Function(s) t.FindField(s.Trim())).ToArray()
         If idx.Contains(-1) Then Throw GdbWorkspace.Fail("A subfield of " & SubFields & " does not exist.")
