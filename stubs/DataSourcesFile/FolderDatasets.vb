@@ -142,7 +142,7 @@ Friend MustInherit Class FileDataset
     End Property
     Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
         Get
-            Return New ListEnum(New Object() {})
+            Return New ListEnum
         End Get
     End Property
     Public Function CanCopy() As Boolean Implements IDataset.CanCopy

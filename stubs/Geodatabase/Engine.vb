@@ -326,7 +326,7 @@ Public MustInherit Class GdbDataset
     End Property
     Public Overridable ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
         Get
-            Return New ListEnum(New Object() {})
+            Return New ListEnum
         End Get
     End Property
     Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
