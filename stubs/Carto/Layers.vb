@@ -18,11 +18,6 @@ Public Interface IDataLayer
     Property DataSourceName As IName
 End Interface
 
-Public Interface IDataLayer2
-    Inherits IDataLayer
-    Sub Disconnect()
-End Interface
-
 Public Interface IFeatureLayer
     Inherits ILayer
     Property FeatureClass As IFeatureClass
@@ -32,7 +27,6 @@ Public Interface IRasterLayer
     Inherits ILayer
     Sub CreateFromDataset(ByVal rasterDataset As IRasterDataset)
     Sub CreateFromFilePath(ByVal filePath As String)
-    ReadOnly Property FilePath As String
     ReadOnly Property RowCount As Integer
     ReadOnly Property ColumnCount As Integer
 End Interface
@@ -82,7 +76,7 @@ End Interface
 
 ''' <summary>Shared part of every layer: its name, its data, the data's extent and spatial reference, and its source name.</summary>
 Public MustInherit Class LayerBase
-    Implements ILayer, IGeoDataset, IDataLayer2
+    Implements ILayer, IGeoDataset, IDataLayer
     Private m_SourceName As IName
     Private m_SourceData As Object
     ''' <summary>The layer-file record a layer was read with (see MapDocument.vb).</summary>
@@ -126,9 +120,6 @@ Public MustInherit Class LayerBase
             m_SourceData = Data
         End Set
     End Property
-    Public Sub Disconnect() Implements IDataLayer2.Disconnect
-        Data = Nothing
-    End Sub
 End Class
 
 ''' <summary>A layer that is also the dataset it draws (feature, raster and raster catalog layers), as in ArcObjects.</summary>
@@ -259,11 +250,6 @@ Public Class RasterLayerClass
         Dim ws As ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace = New ESRI.ArcGIS.DataSourcesRaster.RasterWorkspaceFactory().OpenFromFile(file.DirectoryName, 0)
         CreateFromDataset(ws.OpenRasterDataset(file.Name))
     End Sub
-    Public ReadOnly Property FilePath As String Implements IRasterLayer.FilePath
-        Get
-            Return If(m_Dataset Is Nothing, Nothing, CType(m_Dataset, IDataset).Workspace.PathName & "\" & CType(m_Dataset, IDataset).Name)
-        End Get
-    End Property
     Public ReadOnly Property RowCount As Integer Implements IRasterLayer.RowCount
         Get
             Return CType(m_Dataset, ESRI.ArcGIS.DataSourcesRaster.IRasterProps).Height

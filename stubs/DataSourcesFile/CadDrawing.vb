@@ -14,8 +14,6 @@ Friend Class CadEntity
 End Class
 
 Friend Module DxfReader
-    Friend ReadOnly ClassNames As String() = {"Point", "Polyline", "Polygon", "Annotation"}
-
     ''' <summary>The entities of a DXF drawing's ENTITIES section; nothing for other drawing formats.</summary>
     Friend Function Read(ByVal fileName As String) As List(Of CadEntity)
         Dim result As New List(Of CadEntity)
@@ -62,16 +60,8 @@ Friend Class CadDrawingFileDataset
     Inherits FileDataset
     Implements ICadDrawingDataset
     Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
-        MyBase.New(workspace, name)
+        MyBase.New(workspace, name, esriDatasetType.esriDTCadDrawing)
     End Sub
-    Public Overrides ReadOnly Property Type As esriDatasetType
-        Get
-            Return esriDatasetType.esriDTCadDrawing
-        End Get
-    End Property
-    Protected Overrides Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
-        Return CType(workspace, ICadDrawingWorkspace).OpenCadDrawingDataset(name)
-    End Function
 End Class
 
 End Namespace

@@ -57,13 +57,7 @@ Friend Class FolderWorkspace
 
     Public ReadOnly Property DatasetNames(ByVal type As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
         Get
-            Return New DatasetEnum(Datasets(type).Select(Function(d) CType(d.FullName, Object)))
-        End Get
-    End Property
-
-    Public ReadOnly Property AllDatasets(ByVal type As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
-        Get
-            Return New DatasetEnum(Datasets(type))
+            Return New ListEnum(Datasets(type).Select(Function(d) CType(d.FullName, Object)))
         End Get
     End Property
 
@@ -74,12 +68,8 @@ Friend Class FolderWorkspace
     End Function
 
     Public Function OpenTin(ByVal name As String) As ITin Implements ITinWorkspace.OpenTin
-        If Not IsTin(name) Then Throw New COMException("No TIN " & name & " in " & m_Path)
+        If Not System.IO.File.Exists(Path.Combine(m_Path, name, "tdenv.adf")) Then Throw New COMException("No TIN " & name & " in " & m_Path)
         Return New TinDataset(Me, name)
-    End Function
-
-    Public Function IsTin(ByVal name As String) As Boolean Implements ITinWorkspace.IsTin
-        Return System.IO.File.Exists(Path.Combine(m_Path, name, "tdenv.adf"))
     End Function
 End Class
 
@@ -96,36 +86,16 @@ Public Class FileDatasetName
         End Get
     End Property
     Public Function Open() As Object Implements IName.Open
-        Dim ws As Object = CType(WorkspaceName, IName).Open()
-        Select Case Kind
-            Case esriDatasetType.esriDTTin : Return CType(ws, ITinWorkspace).OpenTin(Name)
-            Case esriDatasetType.esriDTCadDrawing : Return CType(ws, ICadDrawingWorkspace).OpenCadDrawingDataset(Name)
-            Case Else : Return If(TypeOf ws Is IRasterWorkspace, CType(ws, IRasterWorkspace).OpenRasterDataset(Name), CType(ws, IRasterWorkspaceEx).OpenRasterDataset(Name))
+        Return OpenIn(CType(WorkspaceName, IName).Open(), Kind, Name)
+    End Function
+    ''' <summary>Opens the dataset of that kind and name in the workspace.</summary>
+    Friend Shared Function OpenIn(ByVal ws As Object, ByVal kind As esriDatasetType, ByVal name As String) As Object
+        Select Case kind
+            Case esriDatasetType.esriDTTin : Return CType(ws, ITinWorkspace).OpenTin(name)
+            Case esriDatasetType.esriDTCadDrawing : Return CType(ws, ICadDrawingWorkspace).OpenCadDrawingDataset(name)
+            Case Else : Return If(TypeOf ws Is IRasterWorkspace, CType(ws, IRasterWorkspace).OpenRasterDataset(name), CType(ws, IRasterWorkspaceEx).OpenRasterDataset(name))
         End Select
     End Function
-End Class
-
-''' <summary>Next/Reset over a fixed list, as IEnumDataset and IEnumDatasetName.</summary>
-Friend Class DatasetEnum
-    Implements IEnumDataset, IEnumDatasetName
-    Private ReadOnly m_Items As List(Of Object)
-    Private m_Index As Integer
-    Friend Sub New(ByVal items As IEnumerable(Of Object))
-        m_Items = items.ToList()
-    End Sub
-    Private Function NextItem() As Object
-        m_Index += 1
-        Return If(m_Index <= m_Items.Count, m_Items(m_Index - 1), Nothing)
-    End Function
-    Public Function NextDataset() As IDataset Implements IEnumDataset.Next
-        Return NextItem()
-    End Function
-    Public Function NextName() As IDatasetName Implements IEnumDatasetName.Next
-        Return NextItem()
-    End Function
-    Public Sub Reset() Implements IEnumDataset.Reset, IEnumDatasetName.Reset
-        m_Index = 0
-    End Sub
 End Class
 
 ''' <summary>A dataset that is a file or folder in its workspace folder; copying copies it.</summary>
@@ -133,23 +103,19 @@ Friend MustInherit Class FileDataset
     Implements IDataset
     Protected ReadOnly m_Workspace As IWorkspace
     Private ReadOnly m_Name As String
-    Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
+    Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String, ByVal kind As esriDatasetType)
         m_Workspace = workspace
         m_Name = name
         _BrowseName = name
+        _Type = kind
     End Sub
     ''' <summary>The folder holding the dataset's files: the workspace folder, or beside a geodatabase that is a file.</summary>
-    Friend ReadOnly Property Folder As String
-        Get
-            Return FolderOf(m_Workspace)
-        End Get
-    End Property
     Friend Shared Function FolderOf(ByVal ws As IWorkspace) As String
         Return If(TypeOf ws Is GdbWorkspace AndAlso Not System.IO.Directory.Exists(ws.PathName), ws.PathName & ".rasters", ws.PathName)
     End Function
     Friend ReadOnly Property FilePath As String
         Get
-            Return Path.Combine(Folder, m_Name)
+            Return Path.Combine(FolderOf(m_Workspace), m_Name)
         End Get
     End Property
     Public ReadOnly Property Name As String Implements IDataset.Name
@@ -163,7 +129,7 @@ Friend MustInherit Class FileDataset
             Return m_Workspace
         End Get
     End Property
-    Public MustOverride ReadOnly Property Type As esriDatasetType Implements IDataset.Type
+    Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
     Public ReadOnly Property Category As String Implements IDataset.Category
         Get
             Return Me.GetType().Name
@@ -176,7 +142,7 @@ Friend MustInherit Class FileDataset
     End Property
     Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
         Get
-            Return New DatasetEnum(New Object() {})
+            Return New ListEnum
         End Get
     End Property
     Public Function CanCopy() As Boolean Implements IDataset.CanCopy
@@ -190,25 +156,16 @@ Friend MustInherit Class FileDataset
             CType(copyWorkspace, GdbWorkspace).All.Add(copied)
             Return copied
         End If
-        Return Reopen(copyWorkspace, copyName)
+        Return FileDatasetName.OpenIn(copyWorkspace, Type, copyName)
     End Function
-    Protected MustOverride Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
 End Class
 
 Friend Class TinDataset
     Inherits FileDataset
     Implements ITin
     Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
-        MyBase.New(workspace, name)
+        MyBase.New(workspace, name, esriDatasetType.esriDTTin)
     End Sub
-    Public Overrides ReadOnly Property Type As esriDatasetType
-        Get
-            Return esriDatasetType.esriDTTin
-        End Get
-    End Property
-    Protected Overrides Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
-        Return CType(workspace, ITinWorkspace).OpenTin(name)
-    End Function
     ''' <summary>Copies the TIN folder to newName (a full path); overwrite replaces a TIN already there.</summary>
     Public Sub SaveAs(ByVal newName As String, Optional ByVal overwrite As Object = Nothing) Implements ITin.SaveAs
         If System.IO.Directory.Exists(newName) Then
@@ -231,16 +188,8 @@ Friend Class RasterFileDataset
     Private m_Extent As IEnvelope
 
     Friend Sub New(ByVal workspace As IWorkspace, ByVal name As String)
-        MyBase.New(workspace, name)
+        MyBase.New(workspace, name, esriDatasetType.esriDTRasterDataset)
     End Sub
-    Public Overrides ReadOnly Property Type As esriDatasetType
-        Get
-            Return esriDatasetType.esriDTRasterDataset
-        End Get
-    End Property
-    Protected Overrides Function Reopen(ByVal workspace As IWorkspace, ByVal name As String) As IDataset
-        Return CType(workspace, IRasterWorkspace).OpenRasterDataset(name)
-    End Function
     Public ReadOnly Property CompleteName As String Implements IRasterDataset.CompleteName
         Get
             Return FilePath

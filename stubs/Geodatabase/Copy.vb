@@ -4,9 +4,9 @@
 '
 ' Rules of the stand-in:
 '   FieldChecker.Validate returns a copy of the fields (geometry definitions copied too) with each name made valid:
-'   characters other than letters, digits and "_" become "_" and a name not starting with a letter gets "F" in front
-'   (esriInvalidCharacter); an SQL reserved word gets "_" appended (esriSQLReservedWord); a name that repeats one before
-'   it (case ignored) gets "_1", "_2", ... (esriDuplicatedFieldName). The error enumeration is Nothing when no name changed.
+'   characters other than letters, digits and "_" become "_" and a name not starting with a letter gets "F" in front;
+'   an SQL reserved word gets "_" appended; a name that repeats one before it (case ignored) gets "_1", "_2", ...
+'   The error enumeration holds one error per changed name and is Nothing when no name changed.
 '   FeatureDataConverter creates the output class in the workspace of the output name (in the feature dataset of the
 '   output feature dataset name when one is given, taking that dataset's spatial reference) with the output fields,
 '   the output geometry definition on its geometry field, and copies every row matching the filter, fields matched by
@@ -18,17 +18,7 @@ Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geometry
 Namespace ESRI.ArcGIS.Geodatabase
 
-Public Enum esriFieldNameErrorType
-    esriNoFieldError = 0
-    esriSQLReservedWord = 1
-    esriDuplicatedFieldName = 2
-    esriInvalidCharacter = 3
-    esriInvalidFieldNameLength = 4
-End Enum
-
 Public Interface IFieldError
-    ReadOnly Property FieldError As esriFieldNameErrorType
-    ReadOnly Property FieldIndex As Integer
 End Interface
 
 Public Interface IEnumFieldError
@@ -41,8 +31,6 @@ Public Interface IFieldChecker
 End Interface
 
 Public Interface IInvalidObjectInfo
-    ReadOnly Property InvalidObjectID As Integer
-    ReadOnly Property ErrorDescription As String
 End Interface
 
 Public Interface IEnumInvalidObject
@@ -75,40 +63,12 @@ Public Interface IGeoDatabaseBridge
     Function GetFeatures(FeatureClass As IFeatureClass, ByRef fids() As Integer, Recycling As Boolean) As IFeatureCursor
 End Interface
 
-' Next/Reset over a list, for the enumerations of this file.
-Friend Class GdbList(Of T As Class)
-    Implements IEnumFieldError, IEnumInvalidObject, IEnumNameMapping
-    Friend ReadOnly Items As New List(Of T)
-    Private Pos As Integer
-    Private Function Take() As Object
-        If Pos >= Items.Count Then Return Nothing
-        Pos += 1
-        Return Items(Pos - 1)
-    End Function
-    Public Function NextError() As IFieldError Implements IEnumFieldError.Next
-        Return Take()
-    End Function
-    Public Function NextInvalid() As IInvalidObjectInfo Implements IEnumInvalidObject.Next
-        Return Take()
-    End Function
-    Public Function NextMapping() As INameMapping Implements IEnumNameMapping.Next
-        Return Take()
-    End Function
-    Public Sub Reset() Implements IEnumFieldError.Reset, IEnumInvalidObject.Reset, IEnumNameMapping.Reset
-        Pos = 0
-    End Sub
-End Class
-
 Friend Class GdbFieldError
     Implements IFieldError
-    Public Property FieldError As esriFieldNameErrorType Implements IFieldError.FieldError
-    Public Property FieldIndex As Integer Implements IFieldError.FieldIndex
 End Class
 
 Friend Class GdbInvalidObject
     Implements IInvalidObjectInfo
-    Public Property InvalidObjectID As Integer Implements IInvalidObjectInfo.InvalidObjectID
-    Public Property ErrorDescription As String Implements IInvalidObjectInfo.ErrorDescription
 End Class
 
 Public Class FieldCheckerClass
@@ -119,20 +79,18 @@ Public Class FieldCheckerClass
         "SELECT", "SET", "TABLE", "UNION", "UPDATE", "VALUES", "WHERE"}
     Public Sub Validate(Fields As IFields, ByRef [Error] As IEnumFieldError, ByRef FixedFields As IFields) Implements IFieldChecker.Validate
         Dim fixedList As FieldsClass = GdbFields.Copy(Fields)
-        Dim errors As New GdbList(Of IFieldError)
+        Dim errors As New ListEnum
         For i As Integer = 0 To fixedList.FieldCount - 1
             Dim f As Field = CType(fixedList.Field(i), Field)
-            Dim kind As esriFieldNameErrorType = esriFieldNameErrorType.esriNoFieldError
             Dim n As String = Text.RegularExpressions.Regex.Replace(If(f.Name, ""), "[^A-Za-z0-9_]", "_")
             If n.Length = 0 OrElse Not Char.IsLetter(n(0)) Then n = "F" & n
-            If n <> f.Name Then kind = esriFieldNameErrorType.esriInvalidCharacter
-            If Reserved.Contains(n) Then n &= "_" : kind = esriFieldNameErrorType.esriSQLReservedWord
+            If Reserved.Contains(n) Then n &= "_"
             Dim stem As String = n, k As Integer = 0
             Do While fixedList.List.Take(i).Any(Function(o) String.Equals(o.Name, n, StringComparison.OrdinalIgnoreCase))
-                k += 1 : n = stem & "_" & k : kind = esriFieldNameErrorType.esriDuplicatedFieldName
+                k += 1 : n = stem & "_" & k
             Loop
+            If n <> f.Name Then errors.Items.Add(New GdbFieldError)
             f.Name = n
-            If kind <> esriFieldNameErrorType.esriNoFieldError Then errors.Items.Add(New GdbFieldError With {.FieldError = kind, .FieldIndex = i})
         Next
         FixedFields = fixedList
         [Error] = If(errors.Items.Count = 0, Nothing, errors)
@@ -168,20 +126,20 @@ Public Class FeatureDataConverterClass
         If fd IsNot Nothing AndAlso fd.Ws IsNot ws Then Throw GdbWorkspace.Fail("The feature dataset is not in the output workspace.")
         Dim target As GdbTable = ws.AddClass(output.Name, fields, shapeField, fd)
         target.FType = source.FType
-        Dim invalid As New GdbList(Of IInvalidObjectInfo)
+        Dim invalid As New ListEnum
         For Each r As GdbRow In source.Query(filter)
             Dim copy As GdbRow = target.NewRow()
-            Dim problem As String = Nothing
+            Dim bad As Boolean = False
             For i As Integer = 0 To copy.Values.Length - 1
                 If i = target.OidIndex Then Continue For
                 Dim f As IField = target.FieldList.Field(i)
                 Dim k As Integer = If(i = target.ShapeIndex AndAlso source.ShapeIndex >= 0, source.ShapeIndex, source.FindField(f.Name))
                 Dim v As Object = If(k >= 0, r.Values(k), Nothing)
-                If i = target.ShapeIndex AndAlso v IsNot Nothing AndAlso CType(v, IGeometry).GeometryType <> f.GeometryDef.GeometryType Then problem = "The geometry type does not match the output class."
-                If (v Is Nothing OrElse v Is DBNull.Value) AndAlso Not f.IsNullable Then problem = "The field " & f.Name & " may not be null."
+                If i = target.ShapeIndex AndAlso v IsNot Nothing AndAlso CType(v, IGeometry).GeometryType <> f.GeometryDef.GeometryType Then bad = True
+                If (v Is Nothing OrElse v Is DBNull.Value) AndAlso Not f.IsNullable Then bad = True
                 copy.Values(i) = v
             Next
-            If problem Is Nothing Then target.Save(copy) Else invalid.Items.Add(New GdbInvalidObject With {.InvalidObjectID = r.RowId, .ErrorDescription = problem})
+            If Not bad Then target.Save(copy) Else invalid.Items.Add(New GdbInvalidObject)
         Next
         Return invalid
     End Function
@@ -213,7 +171,7 @@ Public Class GeoDBDataTransferClass
     Public Function GenerateNameMapping(fromName As IEnumName, toName As IName, ByRef fromNameMapping As IEnumNameMapping) As Boolean Implements IGeoDBDataTransfer.GenerateNameMapping
         Dim target As GdbWorkspace = TryCast(toName.Open(), GdbWorkspace)
         If target Is Nothing Then Throw GdbWorkspace.Fail("The target is not a geodatabase.")
-        Dim list As New GdbList(Of INameMapping)
+        Dim list As New ListEnum
         fromName.Reset()
         Dim n As IName = fromName.Next()
         Do Until n Is Nothing
@@ -222,7 +180,7 @@ Public Class GeoDBDataTransferClass
             n = fromName.Next()
         Loop
         fromNameMapping = list
-        Return list.Items.Any(Function(m) m.NameConflicts)
+        Return list.Items.Cast(Of INameMapping).Any(Function(m) m.NameConflicts)
     End Function
 
     Public Sub Transfer(fromNameMapping As IEnumNameMapping, toName As IName) Implements IGeoDBDataTransfer.Transfer
@@ -260,7 +218,7 @@ End Class
 ' A query definition's rows hold its subfields only, in the order they are named ("*": every field).
 Partial Friend Class GdbQueryDef
     Private Function Project(t As GdbTable) As ICursor
-        Dim found As List(Of GdbRow) = t.Query(New QueryFilterClass With {.WhereClause = WhereClause})
+        Dim found As List(Of GdbRow) = t.Rows.ToList()
         If SubFields.Trim() = "*" Then Return New GdbCursor With {.Owner = t, .Found = found}
         Dim idx As Integer() = SubFields.Split(","c).Select(Function(s) t.FindField(s.Trim())).ToArray()
         If idx.Contains(-1) Then Throw GdbWorkspace.Fail("A subfield of " & SubFields & " does not exist.")

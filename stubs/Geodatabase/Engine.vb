@@ -119,12 +119,7 @@ Public Class GdbWorkspace
     End Property
     Public ReadOnly Property DatasetNames(DatasetType As esriDatasetType) As IEnumDatasetName Implements IWorkspace.DatasetNames
         Get
-            Return New GdbEnum(Walk(DatasetType).Select(Function(d) CType(d.FullName, Object)))
-        End Get
-    End Property
-    Public ReadOnly Property Datasets(DatasetType As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
-        Get
-            Return New GdbEnum(Walk(DatasetType))
+            Return New ListEnum(Walk(DatasetType).Select(Function(d) CType(d.FullName, Object)))
         End Get
     End Property
     Public ReadOnly Property PathName As String Implements IWorkspace.PathName
@@ -200,7 +195,7 @@ Public Class GdbWorkspace
     End Property
     Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
         Get
-            Return Datasets(esriDatasetType.esriDTAny)
+            Return New ListEnum(Walk(esriDatasetType.esriDTAny))
         End Get
     End Property
     Public ReadOnly Property IDataset_Type As esriDatasetType Implements IDataset.Type
@@ -241,18 +236,18 @@ Public Class GdbWorkspace
     End Property
     Public ReadOnly Property Domains As IEnumDomain Implements IWorkspaceDomains.Domains
         Get
-            Return New GdbEnum(DomainList)
+            Return New ListEnum(DomainList)
         End Get
     End Property
 End Class
 
-' One enumerator for datasets, dataset names, domains and relationship classes.
-Friend Class GdbEnum
-    Implements IEnumDataset, IEnumDatasetName, IEnumDomain, IEnumRelationshipClass
-    Private ReadOnly Items As List(Of Object)
+' One Next/Reset enumerator over a list, for every such enumeration of the stand-in.
+Friend Class ListEnum
+    Implements IEnumDataset, IEnumDatasetName, IEnumDomain, IEnumRelationshipClass, IEnumFieldError, IEnumInvalidObject, IEnumNameMapping, Carto.IEnumElement, Carto.IEnumLayer
+    Friend ReadOnly Items As New List(Of Object)
     Private Pos As Integer
-    Sub New(items As IEnumerable)
-        Me.Items = items.Cast(Of Object).ToList()
+    Sub New(Optional items As IEnumerable = Nothing)
+        If items IsNot Nothing Then Me.Items.AddRange(items.Cast(Of Object))
     End Sub
     Private Function Take() As Object
         If Pos >= Items.Count Then Return Nothing
@@ -271,7 +266,22 @@ Friend Class GdbEnum
     Public Function NextRelationshipClass() As IRelationshipClass Implements IEnumRelationshipClass.Next
         Return Take()
     End Function
-    Public Sub Reset() Implements IEnumDataset.Reset, IEnumDatasetName.Reset, IEnumDomain.Reset, IEnumRelationshipClass.Reset
+    Public Function NextError() As IFieldError Implements IEnumFieldError.Next
+        Return Take()
+    End Function
+    Public Function NextInvalid() As IInvalidObjectInfo Implements IEnumInvalidObject.Next
+        Return Take()
+    End Function
+    Public Function NextMapping() As INameMapping Implements IEnumNameMapping.Next
+        Return Take()
+    End Function
+    Public Function NextElement() As Carto.IElement Implements Carto.IEnumElement.Next
+        Return Take()
+    End Function
+    Public Function NextLayer() As Carto.ILayer Implements Carto.IEnumLayer.Next
+        Return Take()
+    End Function
+    Public Sub Reset() Implements IEnumDataset.Reset, IEnumDatasetName.Reset, IEnumDomain.Reset, IEnumRelationshipClass.Reset, IEnumFieldError.Reset, IEnumInvalidObject.Reset, IEnumNameMapping.Reset, Carto.IEnumElement.Reset, Carto.IEnumLayer.Reset
         Pos = 0
     End Sub
 End Class
@@ -316,7 +326,7 @@ Public MustInherit Class GdbDataset
     End Property
     Public Overridable ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
         Get
-            Return New GdbEnum(New Object() {})
+            Return New ListEnum
         End Get
     End Property
     Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
@@ -357,7 +367,7 @@ Public Class GdbFeatureDataset
     End Property
     Public Overrides ReadOnly Property Subsets As IEnumDataset
         Get
-            Return New GdbEnum(Children)
+            Return New ListEnum(Children)
         End Get
     End Property
     Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
@@ -423,7 +433,7 @@ Public Class GdbTable
         Return r
     End Function
     Friend Function Query(filter As IQueryFilter) As List(Of GdbRow)
-        Return Rows.Where(Function(r) GdbFilter.Matches(Me, r, filter)).ToList()
+        Return Rows.Where(Function(r) GdbFilter.Matches(r, filter)).ToList()
     End Function
 
     Public ReadOnly Property Fields As IFields Implements IClass.Fields
@@ -446,7 +456,7 @@ Public Class GdbTable
     End Property
     Public ReadOnly Property RelationshipClasses(role As esriRelRole) As IEnumRelationshipClass Implements IObjectClass.RelationshipClasses
         Get
-            Return New GdbEnum(Ws.All.Concat(Ws.All.OfType(Of GdbFeatureDataset).SelectMany(Function(f) f.Children)).OfType(Of GdbRelationshipClass).Where(Function(r) (role <> esriRelRole.esriRelRoleDestination AndAlso r.OriginClass Is Me) OrElse (role <> esriRelRole.esriRelRoleOrigin AndAlso r.DestinationClass Is Me)))
+            Return New ListEnum(Ws.All.Concat(Ws.All.OfType(Of GdbFeatureDataset).SelectMany(Function(f) f.Children)).OfType(Of GdbRelationshipClass).Where(Function(r) (role <> esriRelRole.esriRelRoleDestination AndAlso r.OriginClass Is Me) OrElse (role <> esriRelRole.esriRelRoleOrigin AndAlso r.DestinationClass Is Me)))
         End Get
     End Property
     Public Function CreateRow() As IRow Implements ITable.CreateRow
@@ -521,18 +531,10 @@ Public Class GdbTable
     ' Subtypes: a class of the engine has none of its own; the copy code asks and finds none.
     Friend SubtypeList As New SortedDictionary(Of Integer, String)
     Friend SubtypeField As String
-    Friend DefaultCode As Integer
     Public Sub AddSubtype(SubtypeCode As Integer, SubtypeName As String) Implements ISubtypes.AddSubtype
         SubtypeList(SubtypeCode) = SubtypeName
     End Sub
     Public Property DefaultSubtypeCode As Integer Implements ISubtypes.DefaultSubtypeCode
-        Get
-            Return DefaultCode
-        End Get
-        Set(value As Integer)
-            DefaultCode = value
-        End Set
-    End Property
     Friend ReadOnly Defaults As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
     Friend ReadOnly FieldDomains As New Dictionary(Of String, IDomain)(StringComparer.OrdinalIgnoreCase)
     Public Property DefaultValue(SubtypeCode As Integer, FieldName As String) As Object Implements ISubtypes.DefaultValue
@@ -628,11 +630,6 @@ Public Class GdbRow
             Return RowId
         End Get
     End Property
-    Public ReadOnly Property Table As ITable Implements IRow.Table
-        Get
-            Return Owner
-        End Get
-    End Property
     Public Sub Store() Implements IRow.Store
         Owner.Save(Me)
     End Sub
@@ -675,7 +672,7 @@ Friend Class GdbCursor
     Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
         Return NextRow()
     End Function
-    Public Function InsertRow(buffer As IRowBuffer) As Object Implements ICursor.InsertRow
+    Public Function InsertFeature(buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
         Dim src As GdbRow = CType(buffer, GdbRow)
         Dim r As GdbRow = Owner.NewRow()
         If src.Owner Is Owner Then
@@ -688,67 +685,28 @@ Friend Class GdbCursor
         End If
         Return Owner.Save(r)
     End Function
-    Public Function InsertFeature(buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
-        Return InsertRow(buffer)
-    End Function
     Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
     End Sub
 End Class
 
-' Query and spatial filters: a WhereClause of "FIELD op value" terms joined by AND (op one of = <> < > <= >= LIKE),
-' and the spatial relation of the row's shape to the filter geometry.
+' Spatial filters: the filter geometry q against the row's shape s (NetTopologySuite through the geometry stand-in):
+' Contains means q contains s, Within means q lies within s.
 Friend Class GdbFilter
-    Friend Shared Function Matches(t As GdbTable, r As GdbRow, filter As IQueryFilter) As Boolean
-        If filter Is Nothing Then Return True
-        If Not String.IsNullOrWhiteSpace(filter.WhereClause) Then
-            For Each term As String In Regex.Split(filter.WhereClause, "\s+AND\s+", RegexOptions.IgnoreCase)
-                If Not Test(t, r, term.Trim()) Then Return False
-            Next
-        End If
+    Friend Shared Function Matches(r As GdbRow, filter As IQueryFilter) As Boolean
         Dim sf As ISpatialFilter = TryCast(filter, ISpatialFilter)
         If sf Is Nothing OrElse sf.Geometry Is Nothing Then Return True
-        Return Relate(sf.Geometry, r.Shape, sf.SpatialRel)
-    End Function
-
-    Private Shared Function Test(t As GdbTable, r As GdbRow, text As String) As Boolean
-        Dim m = Regex.Match(text, "^\(?\s*""?\[?(\w+)\]?""?\s*(<>|<=|>=|=|<|>|\s+LIKE\s+)\s*(.+?)\s*\)?$", RegexOptions.IgnoreCase)
-        If Not m.Success Then Throw GdbWorkspace.Fail("An invalid SQL statement was used: " & text)
-        Dim i As Integer = t.FindField(m.Groups(1).Value)
-        If i < 0 Then Throw GdbWorkspace.Fail("A column was specified that does not exist: " & m.Groups(1).Value)
-        Dim lit As String = m.Groups(3).Value, v As Object = r.Values(i), op As String = m.Groups(2).Value.Trim().ToUpper()
-        If v Is Nothing OrElse v Is DBNull.Value Then Return False
-        Dim c As Integer
-        If lit.StartsWith("'") Then
-            lit = lit.Trim("'"c).Replace("''", "'")
-            If op = "LIKE" Then Return Regex.IsMatch(v.ToString(), "^" & Regex.Escape(lit).Replace("%", ".*").Replace("_", ".") & "$", RegexOptions.IgnoreCase)
-            c = String.Compare(v.ToString(), lit, StringComparison.Ordinal)
-        Else
-            c = Convert.ToDouble(v).CompareTo(Double.Parse(lit, Globalization.CultureInfo.InvariantCulture))
-        End If
-        Select Case op
-            Case "=" : Return c = 0
-            Case "<>" : Return c <> 0
-            Case "<" : Return c < 0
-            Case ">" : Return c > 0
-            Case "<=" : Return c <= 0
-            Case Else : Return c >= 0
-        End Select
-    End Function
-
-    ' The query geometry q against the row's shape s (NetTopologySuite through the geometry stand-in):
-    ' Contains means q contains s, Within means q lies within s.
-    Friend Shared Function Relate(q As IGeometry, s As IGeometry, rel As esriSpatialRelEnum) As Boolean
+        Dim q As IGeometry = sf.Geometry, s As IGeometry = r.Shape
         If s Is Nothing OrElse s.IsEmpty OrElse q.IsEmpty Then Return False
         Dim a As IEnvelope = q.Envelope, b As IEnvelope = s.Envelope
         If a.XMax < b.XMin OrElse b.XMax < a.XMin OrElse a.YMax < b.YMin OrElse b.YMax < a.YMin Then Return False
         Dim qn = CType(q, GeometryBase).ToNts(), sn = CType(s, GeometryBase).ToNts()
-        Select Case rel
+        Select Case sf.SpatialRel
             Case esriSpatialRelEnum.esriSpatialRelEnvelopeIntersects : Return True
             Case esriSpatialRelEnum.esriSpatialRelIntersects : Return qn.Intersects(sn)
             Case esriSpatialRelEnum.esriSpatialRelContains : Return qn.Contains(sn)
             Case esriSpatialRelEnum.esriSpatialRelWithin : Return qn.Within(sn)
             Case esriSpatialRelEnum.esriSpatialRelTouches : Return qn.Touches(sn)
-            Case Else : Throw GdbWorkspace.Fail("The spatial relation " & rel.ToString() & " is not supported.")
+            Case Else : Throw GdbWorkspace.Fail("The spatial relation " & sf.SpatialRel.ToString() & " is not supported.")
         End Select
     End Function
 End Class
