@@ -49,9 +49,8 @@ Public Class Search
 
 		Try
 			If searchGeometry IsNot Nothing Then
-				' The transformation runs from the search geometry's reference to that same
-				' reference.
-				transformations = New ESRITransformations(searchGeometry.SpatialReference, searchGeometry.SpatialReference)
+				' The transformation runs from the search geometry's reference to the dataset's.
+				transformations = New ESRITransformations(searchGeometry.SpatialReference, geoDataset.SpatialReference)
 				defaultTransformation = transformations.DefaultTransformation
 			End If
 

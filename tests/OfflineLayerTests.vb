@@ -50,9 +50,8 @@ Public Class OfflineLayerTests
 
         Call New OfflineLayer(offline).Repath(layer, Nothing)
 
-        Dim copy As String = Path.Combine(Target(folder.FullName, offline), "towns.shp")
-        Assert.True(File.Exists(copy))
-        Assert.Equal(copy, Source(layer)(0))
+        Assert.True(File.Exists(Path.Combine(Target(folder.FullName, offline), "towns.shp")))
+        Assert.Equal(Target(folder.FullName, offline), Source(layer)(0))
     End Sub
 
     <Fact>

@@ -49,12 +49,17 @@ Public Class OfflineMapDocumentTests
         Assert.Equal(saved, offlinePath.Replace("\"c, Path.DirectorySeparatorChar))
         Assert.Equal(text, File.ReadAllLines(document))
         Dim sources As Dictionary(Of String, String()) = SavedSources(saved)
-        Assert.Equal({Path.Combine(OfflineFileSystemTests.Target(towns, offline), "towns.shp"), "towns"}, sources("towns"))
+        Assert.Equal({OfflineFileSystemTests.Target(towns, offline), "towns"}, sources("towns"))
         Assert.Equal({OfflineFileSystemTests.Target(images, offline), "dem.asc"}, sources("dem"))
         Assert.Equal({OfflineFileSystemTests.Target(cad, offline), "site.dwg"}, sources("site"))
         Assert.Equal({gone, "lost"}, sources("lost"))
         Assert.True(File.Exists(Path.Combine(OfflineFileSystemTests.Target(images, offline), "dem.asc")))
         Assert.True(File.Exists(Path.Combine(OfflineFileSystemTests.Target(cad, offline), "site.dwg")))
+        Directory.Delete(towns, True)
+        Dim reopened As IMapDocument = New MapDocument()
+        reopened.Open(saved)
+        Assert.True(reopened.Map(0).Layer(0).Valid)
+        Assert.Equal(3, LayerData.Count(reopened.Map(0).Layer(0)))
     End Sub
 
     <Fact>
@@ -66,23 +71,18 @@ Public Class OfflineMapDocumentTests
 
     <Fact>
     Public Sub RepathWithAReferenceCopiesOnlyTheFeaturesMeetingItsGeographicArea()
-        Dim wgs84 As Geo.ISpatialReference = New Geo.SpatialReferenceEnvironment().CreateGeographicCoordinateSystem(4326)
         Dim folder As String = OfflineFileSystemTests.NewFolder().FullName
         Dim gdb As IWorkspace = CType(CType(New FileGDBWorkspaceFactoryClass().Create(folder, "data", Nothing, 0), IName).Open(), IWorkspace)
-        Dim fields As New FieldsClass()
-        fields.AddField(GdbData.Field("OBJECTID", esriFieldType.esriFieldTypeOID))
-        fields.AddField(GdbData.Field("SHAPE", esriFieldType.esriFieldTypeGeometry, Geo.esriGeometryType.esriGeometryPolyline, wgs84))
-        fields.AddField(GdbData.Field("NAME", esriFieldType.esriFieldTypeString))
-        Dim roads As ITable = CType(gdb, IFeatureWorkspace).CreateFeatureClass("roads", fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
-        For Each road In {New Object() {"inside", 0.2, 0.4}, New Object() {"outside", 5.0, 6.0}}
-            Dim line As Geo.IGeometry = GdbData.Line(road(1), road(1), road(2), road(2))
-            line.SpatialReference = wgs84
-            GdbData.AddRow(roads, line, "NAME", road(0))
+        ' The roads are in British National Grid and the reference in WGS 84.
+        Dim roads As ITable = CType(CType(gdb, IFeatureWorkspace).CreateFeatureClass("roads", GdbData.MakeFields(Geo.esriGeometryType.esriGeometryPolyline, "NAME", esriFieldType.esriFieldTypeString), Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", ""), ITable)
+        For Each road In {New Object() {"inside", 530000, 180000}, New Object() {"also inside", 530300, 180300}, New Object() {"outside", 540000, 190000}}
+            GdbData.AddRow(roads, GdbData.Line(road(1), road(2), road(1) + 100, road(2) + 100), "NAME", road(0))
         Next
         Dim document As String = Path.Combine(folder, "plan.mxd")
         File.WriteAllLines(document, {"map" & Tab & "Main", String.Join(Tab, "feature", "roads", "esriDataSourcesGDB.FileGDBWorkspaceFactory", gdb.PathName, "roads")})
         Dim reference As New Galrono.Compass.BusinessLayer.Spatial.Reference()
-        reference.GeometryCollection.Add(SpatialReferenceTests.Square(0, 0, 1))
+        Dim centre As Double() = SpatialReferenceTests.BngToWgs84(530200, 180200)
+        reference.GeometryCollection.Add(SpatialReferenceTests.Square(centre(0) - 0.01, centre(1) - 0.01, 0.02))
         Dim offline As DirectoryInfo = OfflineFileSystemTests.NewFolder()
         Dim offlinePath As String = Nothing
 
@@ -90,7 +90,7 @@ Public Class OfflineMapDocumentTests
 
         Dim target As String = OfflineFileSystemTests.Target(gdb.PathName, offline)
         Dim copy As ITable = CType(New FileGDBWorkspaceFactoryClass().OpenFromFile(target, 0), IFeatureWorkspace).OpenTable("roads")
-        Assert.Equal({"inside"}, GdbData.Column(copy, "NAME"))
+        Assert.Equal({"inside", "also inside"}, GdbData.Column(copy, "NAME"))
         Assert.Equal({target, "roads"}, SavedSources(offlinePath.Replace("\"c, Path.DirectorySeparatorChar))("roads"))
     End Sub
 

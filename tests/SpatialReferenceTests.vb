@@ -124,6 +124,9 @@ Public Class SpatialReferenceTests
         Assert.Equal({540000.0, 190000.0}, {result(4).CoordinateCollection(0).X, result(4).CoordinateCollection(0).Y})
         Assert.Equal(4, result(2).CoordinateCollection.Select(Function(c) c.X & "," & c.Y).Distinct().Count())
         Assert.Contains(result(2).CoordinateCollection, Function(c) c.X = 521000 AndAlso c.Y = 171000)
+        Dim back = CType(New SpatialReferenceToAOGeometries(result, CType(features, IGeoDataset).SpatialReference).GeometryCollection(0), IPointCollection)
+        Assert.Equal(esriGeometryType.esriGeometryPolyline, CType(back, IGeometry).GeometryType)
+        Assert.Equal({530000.0, 180000.0, 530500.0, 180500.0}, Enumerable.Range(0, back.PointCount).SelectMany(Function(i) {back.Point(i).X, back.Point(i).Y}))
     End Sub
 
     Private Class TextLikeElement
@@ -232,15 +235,17 @@ Public Class SpatialReferenceTests
 
     <Fact>
     Public Sub DatabaseSearchProjectsTheAreaIntoTheLayersReference()
-        Dim parcel = Multipart(Of PolygonClass)(Part(Of RingClass)(530000, 180000, 530000, 181000, 531000, 181000, 531000, 180000, 530000, 180000))
+        ' A 1 m parcel and a search box of some 1 by 1.5 m around it: the datum shift (over 100 m) must be applied.
+        Dim parcel = Multipart(Of PolygonClass)(Part(Of RingClass)(530499.5, 180499.5, 530499.5, 180500.5, 530500.5, 180500.5, 530500.5, 180499.5, 530499.5, 180499.5))
         Dim features = NewFeatureClass(esriGeometryType.esriGeometryPolygon, Factory.CreateProjectedCoordinateSystem(27700), parcel)
-        Dim bngWkt = BngWithShift.Replace("]],PROJECTION", "],AUTHORITY[""EPSG"",""4277""]],PROJECTION").Replace("UNIT[""metre"",1]]", "UNIT[""metre"",1],AUTHORITY[""EPSG"",""27700""]]")
+        ' The layer's WKT carries no shift of its own: only the predefined transformation moves the area.
+        Dim bngWkt = BngWithShift.Replace("]],PROJECTION", "],AUTHORITY[""EPSG"",""4277""]],PROJECTION").Replace("UNIT[""metre"",1]]", "UNIT[""metre"",1],AUTHORITY[""EPSG"",""27700""]]").Replace(",TOWGS84[446.448,-125.157,542.06,0.15,0.247,0.842,-20.489]", "")
         Dim source As New FakeSearchSource With {.Workspace = CType(CType(features, IDataset).Workspace, IFeatureWorkspace), .Wkt = bngWkt}
         Dim centre = BngToWgs84(530500, 180500)
         Dim search As New SpatialSearch.DatabaseSearch With {.Name = "features", .DisplayName = "features", .DatasetType = esriDatasetType.esriDTFeatureClass}
         Dim settings As New Biz.Search With {.SearchType = Biz.SearchType.OuterBounds}
         Dim near As New Biz.Reference(), far As New Biz.Reference()
-        near.GeometryCollection.Add(Square(centre(0) - 0.001, centre(1) - 0.001, 0.002))
+        near.GeometryCollection.Add(Square(centre(0) - 0.000007, centre(1) - 0.000007, 0.000014))
         far.GeometryCollection.Add(Square(centre(0) + 0.1, centre(1), 0.002))
 
         Assert.True(search.Search(source, near, settings))
@@ -260,13 +265,14 @@ Public Class SpatialReferenceTests
 
         Dim result As AOGeometryCollection = New SpatialReferenceToAOGeometries(input).GeometryCollection
 
-        Assert.Equal({esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryPolygon, esriGeometryType.esriGeometryPolyline},
+        Assert.Equal({esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryPolygon, esriGeometryType.esriGeometryPolyline, esriGeometryType.esriGeometryPolyline},
                      Enumerable.Range(0, result.Count).Select(Function(i) result(i).GeometryType).ToArray())
         Assert.Equal({3.0, 4.0}, {CType(result(1), IPoint).X, CType(result(1), IPoint).Y})
         Dim ring = CType(result(2), IPointCollection)
         Assert.Equal(5, ring.PointCount)
         Assert.Equal({0.0, 0.0}, {ring.Point(4).X, ring.Point(4).Y})
-        Assert.Equal(7.0, CType(result(3), IPointCollection).Point(1).Y)
+        Dim line = CType(result(3), IPointCollection)
+        Assert.Equal({5.0, 5.0, 6.0, 7.0}, Enumerable.Range(0, line.PointCount).SelectMany(Function(i) {line.Point(i).X, line.Point(i).Y}))
         For i = 0 To result.Count - 1
             Assert.Equal(4326, result(i).SpatialReference.FactoryCode)
             Assert.IsAssignableFrom(Of IGeographicCoordinateSystem)(result(i).SpatialReference)
@@ -413,13 +419,16 @@ Public Class SpatialReferenceTests
     End Sub
 
     <Fact>
-    Public Sub DatasetSearchGeometryKeepsAnAreaInItsOwnReference()
-        Dim area = Search.GetSearchArea(New Biz.Reference With {.GeometryCollection = New Biz.GeometryCollection From {Square(1, 2, 3)}})
+    Public Sub DatasetSearchGeometryProjectsTheAreaIntoTheDatasetsReference()
+        Dim utm = Factory.CreateProjectedCoordinateSystem(32630)
+        Dim area = Search.GetSearchArea(New Biz.Reference With {.GeometryCollection = New Biz.GeometryCollection From {Square(-2, 51, 1)}})
 
-        Dim result = Search.DatasetSearchGeometry(Nothing, area)
+        Dim result = Search.DatasetSearchGeometry(CType(NewFeatureClass(esriGeometryType.esriGeometryPoint, utm), IDataset), area)
 
-        Assert.Same(area, result)
-        Assert.Equal({1.0, 2.0, 4.0, 5.0}, {result.Envelope.XMin, result.Envelope.YMin, result.Envelope.XMax, result.Envelope.YMax})
+        Dim expected = New CoordinateTransformationFactory().CreateFromCoordinateSystems(GeographicCoordinateSystem.WGS84, ProjectedCoordinateSystem.WGS84_UTM(30, True)).MathTransform.Transform(New Double() {-2, 51})
+        Assert.Same(utm, result.SpatialReference)
+        Assert.Equal(expected(0), CType(result, IPointCollection).Point(0).X, 2)
+        Assert.Equal(expected(1), CType(result, IPointCollection).Point(0).Y, 2)
         Assert.Null(Search.DatasetSearchGeometry(Nothing, Nothing))
     End Sub
 

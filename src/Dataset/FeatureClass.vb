@@ -234,7 +234,6 @@ Public Class FeatureClass
                         iSet(iCount) = iSourceFieldIndex
                         jSet(iCount) = iTargetFieldIndex
                         iCount = iCount + 1
-                        Exit For
                     End If
                 Next i
                 ' Create a cursor to step through the features

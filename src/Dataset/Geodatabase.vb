@@ -271,9 +271,10 @@ Public Class Geodatabase
                         targetDomain.FieldType = domain.FieldType
 
                     End If
-                    ' An exception from AddDomain ends the whole method through the outer catch,
-                    ' before any subtype work.
-                    targetWorkspaceDomains.AddDomain(targetDomain)
+                    ' A domain the target already holds, e.g. from a class copied before, is not
+                    ' added again. An exception from AddDomain ends the whole method through the
+                    ' outer catch, before any subtype work.
+                    If targetWorkspaceDomains.DomainByName(domain.Name) Is Nothing Then targetWorkspaceDomains.AddDomain(targetDomain)
                     domain = domainEnum.[Next]
                 Loop
 

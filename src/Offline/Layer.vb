@@ -377,13 +377,13 @@ Namespace Offline
 			Dim _fileSystem As New Galrono.Compass.Map.Arccommon.Offline.FileSystem(Me.ToDirectory)
 			Dim exportPath As String = String.Empty
 			' The source is found as BrowseName plus ".shp" in the workspace folder. The layer is
-			' repointed to whatever path CopyFiles leaves in exportPath.
+			' repointed to the folder CopyFiles copies into, as a shapefile workspace is its folder.
 			_fileSystem.CopyFiles(New System.IO.FileInfo( _
 					dataset.Workspace.PathName & "\" & _
 					dataset.BrowseName & ".shp" _
 				), exportPath)
 
-			RepathDatasetWorkspace.SetDatasetWorkspaceName(dataset, exportPath)
+			RepathDatasetWorkspace.SetDatasetWorkspaceName(dataset, _toDirectory.FullName)
 		End Sub
 #End Region
 	End Class

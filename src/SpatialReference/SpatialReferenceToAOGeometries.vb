@@ -17,7 +17,7 @@ Public Class SpatialReferenceToAOGeometries
 
     ''' <summary>
     ''' The output does not line up index-for-index with the input. A point geometry adds one point
-    ''' per coordinate, and types other than Polygon and Linestring add nothing.
+    ''' per coordinate, a Line or Linestring becomes a polyline, and a Polygon a polygon.
     ''' </summary>
     Public Sub New(ByVal galronoGeometries As Spatial.GeometryCollection, Optional ByVal esriSpatialRef As esriGeometry.ISpatialReference = Nothing)
 
@@ -85,8 +85,8 @@ Public Class SpatialReferenceToAOGeometries
     End Sub
 
     ''' <summary>
-    ''' Each polygon or linestring becomes one single-part geometry that holds all of its
-    ''' coordinates in order.
+    ''' Each polygon, line or linestring becomes one single-part geometry that holds all of its
+    ''' coordinates in order; a polygon is closed by its first point.
     ''' </summary>
     Private Sub GeneratePolyGeometry(ByVal geometry As Spatial.IGeometry)
         ' A geometry Is made up of a collection of coordinates
@@ -96,7 +96,7 @@ Public Class SpatialReferenceToAOGeometries
         If geometry.Type = Spatial.SpatialReferenceType.Polygon Then
             ' Create a new esrigeometry polygon
             esriPointCollection = New esriGeometry.PolygonClass
-        ElseIf geometry.Type = Spatial.SpatialReferenceType.Linestring Then
+        ElseIf geometry.Type = Spatial.SpatialReferenceType.Linestring OrElse geometry.Type = Spatial.SpatialReferenceType.Line Then
             ' Create a new esrigeometry Polyline
             esriPointCollection = New esriGeometry.PolylineClass
         End If
@@ -120,7 +120,7 @@ Public Class SpatialReferenceToAOGeometries
             Next
 
             ' Add the last point again to close the polygon
-            esriPointCollection.AddPoint(esriPointCollection.Point(0))
+            If geometry.Type = Spatial.SpatialReferenceType.Polygon Then esriPointCollection.AddPoint(esriPointCollection.Point(0))
             GeomCollection.Add(esriPointCollection)
         End If
     End Sub

@@ -56,6 +56,7 @@ Namespace Workspace
                     factory.Create(directory.Parent.FullName, directory.Name, Nothing, 0)
 
                 End If
+                sdeWorkspace = factory.OpenFromFile(directory.FullName, 0)
                 arcFactory = Nothing
             Catch ex As Exception
                 sdeWorkspace = Nothing

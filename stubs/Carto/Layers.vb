@@ -359,7 +359,8 @@ Public Class FDOGraphicsLayerFactory
     Inherits FDOGraphicsLayerFactoryClass
 End Class
 
-''' <summary>A graphics layer over an annotation class: each added element becomes a feature of the class.</summary>
+''' <summary>A graphics layer over an annotation class: each added element becomes a feature of the class, with the
+''' attributes of the conversion's field pairs (a pair whose target index is -1 is left alone).</summary>
 Public Class FDOGraphicsLayerClass
     Inherits FeatureLayerClass
     Implements IFDOGraphicsLayer2, IFDOAttributeConversion
@@ -378,7 +379,7 @@ Public Class FDOGraphicsLayerClass
         Dim f As IFeature = FeatureClass.CreateFeature()
         f.Shape = element.Geometry
         For i As Integer = 0 To m_Source.Length - 1
-            f.Value(m_Target(i)) = feature.Value(m_Source(i))
+            If m_Target(i) >= 0 Then f.Value(m_Target(i)) = feature.Value(m_Source(i))
         Next
         If TypeOf f Is IAnnotationFeature Then CType(f, IAnnotationFeature).Annotation = element
         f.Store()

@@ -432,7 +432,14 @@ Public Class GdbTable
         Save(r)
         Return r
     End Function
+    ''' <summary>A spatial filter's geometry is compared as a copy projected into the class's spatial reference.</summary>
     Friend Function Query(filter As IQueryFilter) As List(Of GdbRow)
+        Dim sf As ISpatialFilter = TryCast(filter, ISpatialFilter)
+        If sf IsNot Nothing AndAlso sf.Geometry IsNot Nothing Then
+            Dim q As IGeometry = CType(CType(sf.Geometry, IClone).Clone(), IGeometry)
+            q.Project(SpatialReference)
+            filter = New SpatialFilterClass With {.Geometry = q, .SpatialRel = sf.SpatialRel}
+        End If
         Return Rows.Where(Function(r) GdbFilter.Matches(r, filter)).ToList()
     End Function
 

@@ -221,7 +221,8 @@ Friend Module Projection
             sg = WithShift(sg, datum) : tg = WithShift(tg, datum)
             steps.Add(Factory.CreateFromCoordinateSystems(sg, tg).MathTransform)
         End If
-        If TypeOf t Is ProjectedCoordinateSystem Then steps.Add(Factory.CreateFromCoordinateSystems(tg, t).MathTransform)
+        ' From the target's own geographic system, as a shifted copy would undo the shift.
+        If TypeOf t Is ProjectedCoordinateSystem Then steps.Add(Factory.CreateFromCoordinateSystems(Geographic(t), t).MathTransform)
         Return Function(p) steps.Aggregate(p, Function(q, m) m.Transform(q))
     End Function
 
