@@ -69,7 +69,7 @@ Public Class OfflineFileSystemTests
     End Sub
 
     <Fact>
-    Public Sub TinDirectorySkipsATinAlreadyOfflineWithoutReportingItsPath()
+    Public Sub TinDirectorySkipsATinAlreadyOfflineAndReportsItsPath()
         Dim root As DirectoryInfo = NewFolder()
         Dim tin As String = Path.GetDirectoryName(Touch(root, "tins/ground/tdenv.adf", "new"))
         Dim offline As DirectoryInfo = NewFolder()
@@ -78,7 +78,7 @@ Public Class OfflineFileSystemTests
 
         Assert.True(New FileSystem(offline).TinDirectory(New DirectoryInfo(tin), offlinePath))
 
-        Assert.Equal("before", offlinePath)
+        Assert.Equal(Target(tin, offline), offlinePath.Replace("\"c, Path.DirectorySeparatorChar))
         Assert.Empty(IO.Directory.GetFiles(Target(tin, offline)))
     End Sub
 
@@ -199,9 +199,9 @@ Public Class OfflineFileSystemTests
         Dim kept As String = Touch(workspace, "streams/arc.adf", "old")
         Dim offlinePath As String = "before"
 
-        Assert.False(New Coverage(offline).CopyCovererage(New DirectoryInfo(coverage), offlinePath))
+        Assert.True(New Coverage(offline).CopyCovererage(New DirectoryInfo(coverage), offlinePath))
 
-        Assert.Equal("before", offlinePath)
+        Assert.Equal(workspace.FullName, offlinePath)
         Assert.Equal("old", File.ReadAllText(kept))
     End Sub
 

@@ -323,6 +323,7 @@ Public Class OfflineLayerTests
         Dim copyPath As String = Target(sourceWs.PathName, offline)
         Assert.Equal(1, CType(CType(Open(Fgdb, copyPath), IRasterWorkspaceEx).OpenRasterCatalog("scans"), IFeatureClass).FeatureCount(Nothing))
         Assert.Equal({copyPath, "scans"}, Source(layer))
+        Assert.True(New FileGeodatabase(sourceWs, "scans", NewFolder()).CopyRasterCatalog())
     End Sub
 
     ' Geodatabase copies called directly.
@@ -337,7 +338,7 @@ Public Class OfflineLayerTests
         Dim offline As DirectoryInfo = NewFolder()
 
         Dim copier As New FileGeodatabase(New DirectoryInfo(sourceWs.PathName), "network", offline) With {.SearchGeometry = GdbData.Box(-1, -1, 5, 5)}
-        Assert.False(copier.CopyFeaturedataset())
+        Assert.True(copier.CopyFeaturedataset())
 
         Assert.Equal(Target(sourceWs.PathName, offline), copier.TargetPath)
         Dim copy As IFeatureClass = CType(Open(Fgdb, copier.TargetPath), IFeatureWorkspace).OpenFeatureClass("mains")
@@ -352,7 +353,8 @@ Public Class OfflineLayerTests
         GdbData.MakeRoads(sourceWs, "tracks")
         Dim offline As DirectoryInfo = NewFolder()
 
-        Assert.False(New FileGeodatabase(sourceWs, "roads", offline).CopyFeatureClass())
+        Assert.True(New FileGeodatabase(sourceWs, "roads", offline).CopyFeatureClass())
+        Assert.False(New FileGeodatabase(sourceWs, "gone", offline).CopyFeatureClass())
         Dim second As New FileGeodatabase(sourceWs, "tracks", offline)
         second.CopyFeatureClass()
 
@@ -382,7 +384,7 @@ Public Class OfflineLayerTests
         Dim offline As DirectoryInfo = NewFolder()
 
         Dim first As New PersonalGeodatabase(sourceWs.PathName, offline, "roads") With {.SearchGeometry = GdbData.Box(20, 1, 29, 5)}
-        first.CopyFeatureClass()
+        Assert.True(first.CopyFeatureClass())
         Dim second As New PersonalGeodatabase(sourceWs.PathName, offline, "tracks")
         second.CopyFeatureClass()
 

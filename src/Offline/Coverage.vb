@@ -60,8 +60,11 @@ Namespace Offline
                     toFeatureWorkspace = factory.OpenFromFile(toDirectoryInfo.FullName, 0)
                 End If
 
-                ' Already exists, skip.
-                If dw.Geodatabase.DatasetExists(toFeatureWorkspace, fromDirectoryInfo.Name, esriDatasetType.esriDTFeatureDataset) Then Return Nothing
+                ' Already exists, skip: the copy already there is reported.
+                If dw.Geodatabase.DatasetExists(toFeatureWorkspace, fromDirectoryInfo.Name, esriDatasetType.esriDTFeatureDataset) Then
+                    offlinePath = CType(toFeatureWorkspace, IWorkspace).PathName
+                    Return True
+                End If
 
                 Dim fromFeatureDataset As IDataset = fromFeatureWorkspace.OpenFeatureDataset(fromDirectoryInfo.Name)
 
@@ -70,7 +73,7 @@ Namespace Offline
 
                 Dim toFeatureDataset As IDataset = fromFeatureDataset.Copy(fromDirectoryInfo.Name, toFeatureWorkspace)
 
-                If Not toFeatureDataset Is Nothing Then success = True
+                success = Not toFeatureDataset Is Nothing
                 ' offlinePath is the target workspace folder, not the coverage folder.
                 offlinePath = CType(toFeatureWorkspace, IWorkspace).PathName
 

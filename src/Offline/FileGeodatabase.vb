@@ -205,33 +205,25 @@ Namespace Offline
 
 
         ''' <summary>
-        ''' The base result is discarded, so these always return False. As Shadows members, they are
-        ''' reached only through a FileGeodatabase-typed reference.
+        ''' These return the base result, for a raster dataset whether a copy came back. As Shadows
+        ''' members, they are reached only through a FileGeodatabase-typed reference.
         ''' </summary>
         Public Shadows Function CopyRasterDataset() As Boolean
-            MyBase.CopyRasterDataset()
-
-            Return False
+            Return Not MyBase.CopyRasterDataset() Is Nothing
         End Function
 
         Public Shadows Function CopyFeatureClass() As Boolean
 
-            MyBase.CopyFeatureClass()
-
-            Return False
+            Return MyBase.CopyFeatureClass()
         End Function
 
         Public Shadows Function CopyRasterCatalog() As Boolean
-            MyBase.CopyRasterCatalog()
-
-            Return False
+            Return MyBase.CopyRasterCatalog()
         End Function
 
 
         Public Shadows Function CopyFeaturedataset() As Boolean
-            MyBase.CopyFeaturedataset()
-
-            Return False
+            Return MyBase.CopyFeaturedataset()
         End Function
     End Class
 #End Region

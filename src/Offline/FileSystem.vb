@@ -148,12 +148,11 @@ Namespace Offline
 
                 ' SaveAs writes the TIN folder itself, so only its parent has to exist beforehand.
                 If Not tinDirectoryInfo.Parent.Exists Then tinDirectoryInfo.Parent.Create()
-                ' An existing target TIN is skipped. The result is still True, but offlinePath is
-                ' left unchanged in that case.
+                ' An existing target TIN is skipped, and offlinePath still names it.
                 If Not tinDirectoryInfo.Exists Then
                     itinIn.SaveAs(combinedPath)
-                    offlinePath = combinedPath
                 End If
+                offlinePath = combinedPath
             Catch ex As Exception
                 success = False
             Finally
@@ -164,7 +163,7 @@ Namespace Offline
         End Function
 
         ''' <summary>
-        ''' A grid is a folder inside a raster workspace, which is its parent folder. Unlike
+        ''' A grid is a folder inside a raster workspace, which is its parent folder. Like
         ''' TinDirectory, this method reports offlinePath even when the grid is already there.
         ''' </summary>
         Public Function Grid(ByVal sourceDirectory As DirectoryInfo, ByRef offlinePath As String) As Boolean

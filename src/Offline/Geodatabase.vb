@@ -169,9 +169,10 @@ Namespace Offline
         ' Copy the specified feature class from the database connection
         ' to the database target.
         Public Function CopyFeatureClass() As Boolean Implements IGeodatabase.CopyFeatureClass
-            ' Exceptions are swallowed, and there is no Return, so the result is always False.
+            ' True once the class is copied. Exceptions are caught and reported as False.
             Dim ifdToDataset As IFeatureDataset = Nothing
             Dim ifcToClass As IFeatureClass = Nothing
+            Dim result As Boolean = False
 
             Try
                 ifcToClass = FeatureClass.GetFeatureClass(FromWorkspace, DatasetNameString)
@@ -179,17 +180,21 @@ Namespace Offline
                 ' first gets a matching feature dataset, named with StripSDE, in the target.
                 If ifcToClass.FeatureDataset Is Nothing Then
                     FeatureClass.CopyFeatureClass(ifcToClass, FromWorkspaceName, DatasetNameString, ToWorkspace, ToWorkspaceName, ToDatasetNameString, SearchGeometry)
+                    result = True
                 Else
                     ifdToDataset = FeatureDataSet.CreateFeatureDataSet(ifcToClass.FeatureDataset, StringFunctions.StripSDE(ifcToClass.FeatureDataset.BrowseName, "."c), ToWorkspace)
 
                     ' If the target feature dataset could not be created, the class is not copied.
                     If Not (ifdToDataset Is Nothing) Then
                         FeatureClass.CopyFeatureClass(ifcToClass, FromWorkspaceName, DatasetNameString, ifdToDataset, ToWorkspace, ToWorkspaceName, ToDatasetNameString, SearchGeometry)
+                        result = True
                     End If
                 End If
             Catch ex As Exception
-
+                result = False
             End Try
+
+            Return result
         End Function
 
         ' Copy the specified raster dataset from the database connection to the database target
@@ -224,11 +229,12 @@ Namespace Offline
             Me.Dataset = idsDataset
             idlSDE.DataSourceName = idsDataset.FullName
             RepathDatasetWorkspace.SetDatasetWorkspaceName(Me.DatasetName, Me.Dataset, Me.TargetPath, Me.ToDatasetNameString, Me.ToWorkspaceName.WorkspaceFactoryProgID)
+            Return True
         End Function
 
         ''' <summary>
-        ''' No feature classes are copied if the target feature dataset comes back Nothing. The
-        ''' result is always False.
+        ''' No feature classes are copied, and False is returned, if the target feature dataset
+        ''' comes back Nothing. Exceptions reach the caller.
         ''' </summary>
         Public Function CopyFeaturedataset() As Boolean Implements IGeodatabase.CopyFeaturedataset
             Dim ifdFromDataset As IFeatureDataset = FeatureDataset.GetFeatureDataset(FromWorkspace, DatasetNameString)
@@ -237,10 +243,11 @@ Namespace Offline
             If Not (iftToDataset Is Nothing) Then
                 FeatureDataset.CopyFeatureClasses(ifdFromDataset, Me.FromWorkspaceName, Me.ToWorkspace, Me.ToWorkspaceName, iftToDataset, SearchGeometry)
             End If
+            Return Not (iftToDataset Is Nothing)
         End Function
 
         Public Function CopyRasterCatalog() As Boolean Implements IGeodatabase.CopyRasterCatalog
-            RasterCatalogue.CreateRasterCatalogDatasets(DatasetNameString, FromWorkspace, ToDatasetNameString, Me.ToWorkspace)
+            Return RasterCatalogue.CreateRasterCatalogDatasets(DatasetNameString, FromWorkspace, ToDatasetNameString, Me.ToWorkspace)
         End Function
 
     End Class

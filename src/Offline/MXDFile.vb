@@ -45,7 +45,7 @@ Namespace Offline
 			Dim offlineFolder As String
 			Dim currentLayer As ILayer = Nothing
 
-			Dim newMXD As IMapDocument
+			Dim newMXD As IMapDocument = Nothing
 			Dim RepathLayer As Offline.Layer
 
 			Dim result As Boolean = True
@@ -89,6 +89,8 @@ Namespace Offline
 				offlinePath = offlineFolder & "\" & mxdFileName.Name
 
 			Catch ex As Exception
+				' The document opened above is closed on the error path too.
+				If newMXD IsNot Nothing Then newMXD.Close()
 				result = False
 			End Try
 

@@ -95,19 +95,19 @@ Namespace Offline
 #Region "Copy Datasets"
 
 		Public Overloads Function CopyRasterDataset() As Boolean
-			MyBase.CopyRasterDataset()
+			Return Not MyBase.CopyRasterDataset() Is Nothing
 		End Function
 
 		Public Overloads Function CopyFeatureClass() As Boolean
-			MyBase.CopyFeatureClass()
+			Return MyBase.CopyFeatureClass()
 		End Function
 
 		Public Overloads Function CopyRasterCatalog() As Boolean
-			MyBase.CopyRasterCatalog()
+			Return MyBase.CopyRasterCatalog()
 		End Function
 
 		Public Overloads Function CopyFeaturedataset() As Boolean
-			MyBase.CopyFeaturedataset()
+			Return MyBase.CopyFeaturedataset()
 		End Function
 
 #End Region
