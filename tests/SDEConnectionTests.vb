@@ -108,6 +108,7 @@ Public Class SDEConnectionTests
 
         Assert.Equal("sde", sde.WorkspaceProperties(ws, SDEWorkspace.WorkspacePropertyEnum.Instance))
         Assert.Equal(server, sde.WorkspaceProperties(ws, SDEWorkspace.WorkspacePropertyEnum.Server))
+        Assert.Null(sde.WorkspaceProperties(ws, SDEWorkspace.WorkspacePropertyEnum.Service))
         Assert.Null(sde.WorkspaceProperties(gdb.GetWorkspace(fileGdb), SDEWorkspace.WorkspacePropertyEnum.Database))
     End Sub
 

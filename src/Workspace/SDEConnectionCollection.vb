@@ -251,6 +251,7 @@ Namespace Workspace
                     ' If it does not exist lets create it (on the assumption
                     ' that we have not destroyed the collection.
                     Dim sdeLogin As New SDELoginChecker(fInfo)
+                    sdeLogin.ArcFactory = ArcFactory
                     If sdeLogin.Workspace Is Nothing Then
                         ' We will get asked for the username and password here
                         ' This method cleans up the CREATE WORKSPACE method

@@ -132,9 +132,10 @@ Namespace Workspace
 
                 Dim workspaceStatus As IWorkspaceStatus = skinnyStatus.PingWorkspaceStatus(Workspace)
 
-                ' A lost connection gets one reconnect attempt before the Up check.
+                ' A lost connection gets one reconnect attempt, and is pinged again before the Up check.
                 If workspaceStatus.ConnectionStatus = esriWorkspaceConnectionStatus.esriWCSLost Then
                     skinnyStatus.OpenAvailableWorkspace(workspaceStatus)
+                    workspaceStatus = skinnyStatus.PingWorkspaceStatus(Workspace)
                 End If
 
                 If workspaceStatus.ConnectionStatus = esriWorkspaceConnectionStatus.esriWCSUp Then
@@ -167,7 +168,7 @@ Namespace Workspace
                 If TypeOf workspace Is ESRI.ArcGIS.DataSourcesGDB.Sde3Workspace Then
 
                     PropValue = WorkspaceProperties(workspace.ConnectionProperties, property_Renamed)
-                    Dim Instance As Integer = PropValue.IndexOf(":")
+                    Dim Instance As Integer = If(PropValue, String.Empty).IndexOf(":")
                     If Instance >= 0 Then
                         PropValue = PropValue.Substring(0, Instance)
                     End If

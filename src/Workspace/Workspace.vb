@@ -40,7 +40,7 @@ Namespace Workspace
             Dim sourceWorkspaceDomains As IWorkspaceDomains
             Dim targetWorkspaceDomains As IWorkspaceDomains
 
-            If fromWorkspace Is Nothing And toWorkspace Is Nothing Then Exit Sub
+            If fromWorkspace Is Nothing Or toWorkspace Is Nothing Then Exit Sub
 
             sourceWorkspaceDomains = CType(fromWorkspace, IWorkspaceDomains)
             targetWorkspaceDomains = CType(toWorkspace, IWorkspaceDomains)
