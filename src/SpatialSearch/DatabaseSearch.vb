@@ -490,6 +490,7 @@ Namespace SpatialSearch
                             ' test.
                             Dim searchCursor As IFeatureCursor = featureClass.Search(spatialFilterClass, False)
                             Dim searchFeature As IFeature = searchCursor.NextFeature
+                            Galrono.Compass.BusinessLayer.Common.Memory.Memory.ReleaseComObjects(searchCursor)
 
                             If Not searchFeature Is Nothing Then
                                 FoundLayers.Add(displayName)

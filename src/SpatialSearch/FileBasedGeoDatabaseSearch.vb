@@ -66,7 +66,7 @@ Namespace SpatialSearch
 
             Try
 
-                Dim quickSearchQuery As String = " select fid from " & Prefix & tableName & " where ( eminx <= " & LocalSettings.LocalDoubleToUSString(selectGeometry.Envelope.XMax) & " And eminy <= " & _
+                Dim quickSearchQuery As String = "SELECT FID FROM ( select fid from " & Prefix & tableName & " where ( eminx <= " & LocalSettings.LocalDoubleToUSString(selectGeometry.Envelope.XMax) & " And eminy <= " & _
                                                  LocalSettings.LocalDoubleToUSString(selectGeometry.Envelope.YMax) & " And emaxx >= " & LocalSettings.LocalDoubleToUSString(selectGeometry.Envelope.XMin) & " And emaxy >= " & _
                                                  LocalSettings.LocalDoubleToUSString(selectGeometry.Envelope.YMin) & " )) where (rownum < 2)"
 
@@ -143,12 +143,13 @@ Namespace SpatialSearch
             Dim tableNameAndGeometry As TableNameAndGeometry = Nothing
 
             Using command As New OleDbCommand(query, Me.Connection)
-                Dim reader As OleDbDataReader = command.ExecuteReader
+                Using reader As OleDbDataReader = command.ExecuteReader
 
-                If reader.HasRows Then
-                    reader.Read()
-                    tableNameAndGeometry = New TableNameAndGeometry(reader.Item(0).ToString.ToLower, CInt(reader.Item(1).ToString))
-                End If
+                    If reader.HasRows Then
+                        reader.Read()
+                        tableNameAndGeometry = New TableNameAndGeometry(reader.Item(0).ToString.ToLower, CInt(reader.Item(1).ToString))
+                    End If
+                End Using
 
             End Using
 

@@ -51,7 +51,8 @@ Namespace SpatialSearch
 
         ''' <summary>
         ''' Scans every feature of tableName and stops at the first match. It returns False when the
-        ''' class cannot be opened, or when the selection geometry is null or empty.
+        ''' class cannot be opened, or when the selection geometry is null or empty. An error while
+        ''' scanning the features reaches the caller.
         ''' </summary>
         Protected Function QuickSearch(ByVal selectGeometry As ESRI.ArcGIS.Geometry.IGeometry, ByVal tableName As String, ByVal displayName As String, ByVal searchMethod As SearchOperator) As Boolean Implements IGeoDatabaseSearch.QuickSearch
 
@@ -83,11 +84,11 @@ Namespace SpatialSearch
                     While Not newFeature Is Nothing
                         newGeo = newFeature.ShapeCopy
                         relOp = newGeo
-                        ' In Intersect mode only features lying within or touching the selection
-                        ' match. Any other searchMethod value never matches, but the whole class
+                        ' In Intersect mode every feature that is not disjoint from the selection
+                        ' matches. Any other searchMethod value never matches, but the whole class
                         ' is still scanned.
                         If searchMethod = SearchOperator.Intersect Then
-                            If relOp.Within(selectGeometry) Or relOp.Touches(selectGeometry) Then
+                            If Not relOp.Disjoint(selectGeometry) Then
                                 foundNodes = True
                                 Exit While
                             End If
@@ -101,7 +102,7 @@ Namespace SpatialSearch
                     End While
                 End If
             Catch ex As Exception
-
+                Throw
             Finally
                 ' Runs on every exit, including the early return after the spatial reference
                 ' check.

@@ -290,9 +290,9 @@ Namespace SpatialSearch
                 Case esriDatasetType.esriDTFeatureDataset
                     sqlstmnt = "select * from " & GetTableNamePrefixOwner("GDB_featuredataset") & " where name = @name"
                 Case esriDatasetType.esriDTFeatureClass
-                    sqlstmnt = "select * from " & GetTableNamePrefixOwner("SDE_geometry_columns") & " where TableName = @name"
+                    sqlstmnt = "select * from " & GetTableNamePrefixOwner("SDE_geometry_columns") & " where f_table_name = @name"
                 Case esriDatasetType.esriDTRasterCatalog, esriDatasetType.esriDTRasterDataset
-                    sqlstmnt = "select * from " & GetTableNamePrefixOwner("SDE_raster_columns") & " where TableName = @name"
+                    sqlstmnt = "select * from " & GetTableNamePrefixOwner("SDE_raster_columns") & " where table_name = @name"
             End Select
 
 

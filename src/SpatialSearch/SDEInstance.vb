@@ -71,7 +71,7 @@ Public Class SDEInstance
             key.DatabaseName = database
 
             ' does the SDE workspace key exist ?
-            esriWorkspace = m_SDEConnections(key)
+            m_SDEConnections.TryGetValue(key, esriWorkspace)
             ' An already open workspace is reused, so no login prompt is shown.
             If Not esriWorkspace Is Nothing Then
 
@@ -118,9 +118,10 @@ Public Class SDEInstance
     ''' <remarks></remarks>
     Public Function InstanceName(ByVal workspace As IWorkspace) As String
         Dim strInstanceName As String = String.Empty
-        Dim instanceKey As EsriGeodatabaseConnection
+        Dim instanceKey As String
 
         If Not workspace Is Nothing Then
+            ' Keyed by the connection's ID text, as the entries read from the settings are.
             instanceKey = SDEConnectionCollection.Connections.GetWorkspaceKey(workspace)
 
             ' try and get the instance name from the connection cache
@@ -298,11 +299,11 @@ Public Class SDEInstance
                         ' Starting from Date.MinValue, this keeps the row with the latest
                         ' start_time; on equal times the first row read wins. With no rows, t
                         ' keeps its defaults and MachineName stays Nothing.
-                        If DateTime.Parse(rs.Fields("start_time").Value.ToString()) > t.START_TIME Then
+                        If CDate(rs.Fields("start_time").Value) > t.START_TIME Then
                             t.SDE_ID = Double.Parse(rs.Fields("sde_id").Value.ToString())
                             t.SERVER_ID = Double.Parse(rs.Fields("server_id").Value.ToString())
                             t.SPID = Double.Parse(rs.Fields("spid").Value.ToString())
-                            t.START_TIME = DateTime.Parse(rs.Fields("start_time").Value.ToString())
+                            t.START_TIME = CDate(rs.Fields("start_time").Value)
                             t.MachineName = System.Environment.MachineName
 
                         End If
@@ -318,6 +319,11 @@ Public Class SDEInstance
             End If
         Catch ex As Exception
             strVersionName = Nothing
+        Finally
+            ' Closing the connection also closes its recordset.
+            If connection IsNot Nothing AndAlso connection.State = ADODB.ObjectStateEnum.adStateOpen Then
+                connection.Close()
+            End If
         End Try
         Return strVersionName
     End Function
@@ -358,7 +364,10 @@ Public Class SDEInstance
                 Catch e As Exception
                     SQL_CONNECT_SUCCESSFUL = False
                 End Try
+                ' An instance is kept only when its process query matches; otherwise the search
+                ' goes on with the next server.
                 If Not SQL_CONNECT_SUCCESSFUL Then
+                    str_InstanceName = Nothing
                 Else
                     myCommand = myConnection.CreateCommand()
                     myCommand.CommandText = "SELECT sde_id, start_time from sde.sde_process_information where nodename = @nodename and sde_id = @sde_id and spid = @spid and  server_id = @server_id and start_time = @start_time"
@@ -368,16 +377,20 @@ Public Class SDEInstance
                     myCommand.Parameters.AddWithValue("@sde_id", SDEProcess.SDE_ID)
                     myCommand.Parameters.AddWithValue("@spid", SDEProcess.SPID)
                     myCommand.Parameters.AddWithValue("@server_id", SDEProcess.SERVER_ID)
-                    ' Sent as a string with whole seconds, e.g. "MM/dd/yyyy HH:mm:ss"; sub-second
-                    ' parts are not included.
-                    myCommand.Parameters.AddWithValue("@start_time", SDEProcess.START_TIME.ToString("MM/dd/yyyy HH:mm:ss"))
+                    ' Sent as a date value, so sub-second parts are kept and the server's date
+                    ' language plays no part.
+                    myCommand.Parameters.AddWithValue("@start_time", SDEProcess.START_TIME)
 
                     Dim r As SqlClient.SqlDataReader = myCommand.ExecuteReader()
-                    If Not r.HasRows Then
+                    If r.HasRows Then
+                        myConnection.Close()
                         Exit For
                     End If
+                    str_InstanceName = Nothing
 
                 End If
+                ' Closing the connection also closes its reader.
+                myConnection.Close()
             End If
         Next
 

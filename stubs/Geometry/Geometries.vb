@@ -109,6 +109,7 @@ Public Interface ITopologicalOperator
 End Interface
 
 Public Interface IRelationalOperator
+    Function Disjoint(other As IGeometry) As Boolean
     Function Touches(other As IGeometry) As Boolean
     Function Within(other As IGeometry) As Boolean
 End Interface
@@ -193,6 +194,10 @@ Public MustInherit Class GeometryBase
         End While
         CType(Me, PointCollectionBase).FromNts(union)
     End Sub
+
+    Public Function Disjoint(other As IGeometry) As Boolean Implements IRelationalOperator.Disjoint
+        Return ToNts().Disjoint(CType(other, GeometryBase).ToNts())
+    End Function
 
     Public Function Touches(other As IGeometry) As Boolean Implements IRelationalOperator.Touches
         Return ToNts().Touches(CType(other, GeometryBase).ToNts())
