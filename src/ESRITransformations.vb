@@ -323,7 +323,7 @@ Public Class Transformations
             Dim index As Integer
 
             For index = 0 To m_Collection.Count - 1
-                If m_Collection.Item(index).GeoTransformation.Name = name Then
+                If m_Collection.Item(index).GeoTransformation IsNot Nothing AndAlso m_Collection.Item(index).GeoTransformation.Name = name Then
                     result = m_Collection.Item(index)
                     Exit For
                 End If

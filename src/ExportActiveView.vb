@@ -160,38 +160,51 @@ Public Class ExportActiveView
             ' in to 10 in at 300 dpi gives 2400.
             envelope.XMax = uc.ConvertUnits(exportEnvelope.XMax, pPageLayout.Page.Units, esriUnits.esriInches) * exporter.Resolution - uc.ConvertUnits(exportEnvelope.XMin, pPageLayout.Page.Units, esriUnits.esriInches) * exporter.Resolution
             envelope.YMax = uc.ConvertUnits(exportEnvelope.YMax, pPageLayout.Page.Units, esriUnits.esriInches) * exporter.Resolution - uc.ConvertUnits(exportEnvelope.YMin, pPageLayout.Page.Units, esriUnits.esriInches) * exporter.Resolution
-            exportRECT.bottom = 150
+            exportRECT.bottom = CInt(Fix(envelope.YMax))
             exportRECT.left = CInt(Fix(envelope.XMin))
             exportRECT.top = CInt(Fix(envelope.YMin))
-            exportRECT.right = 150
+            exportRECT.right = CInt(Fix(envelope.XMax))
             ' The clip envelope is in page units and limits drawing to the bounds of the
             ' graphics.
             clipEnvelope = exportEnvelope
         Else
-            exportRECT.bottom = 150
+            exportRECT.bottom = CInt(exportRECT.bottom * (iOutputResolution / PixelsPerInchOnScreen))
             ' Screen pixels are scaled to output pixels. For example, 96 px on a 96 dpi screen
             ' at 300 dpi output becomes 300.
             exportRECT.left = CInt(exportRECT.left * (iOutputResolution / PixelsPerInchOnScreen))
             exportRECT.top = CInt(exportRECT.top * (iOutputResolution / PixelsPerInchOnScreen))
-            exportRECT.right = 150
+            exportRECT.right = CInt(exportRECT.right * (iOutputResolution / PixelsPerInchOnScreen))
             envelope.PutCoords(exportRECT.left, exportRECT.top, exportRECT.right, exportRECT.bottom)
         End If
 
         'Apply the results to the export object.   
         exporter.PixelBounds = envelope
 
-        ' Output draws into the DC returned by StartExporting. FinishExporting then completes
-        ' the file, so the file can only be read after this sequence.
-        hDC = exporter.StartExporting()
-        mapView.Output(hDC, CInt(exporter.Resolution), exportRECT, clipEnvelope, Nothing)
-        exporter.FinishExporting()
-
-        ' Read the image into a byte array
         Dim strExportFullPath As String = exporter.ExportFileName
-        Dim exportBytes As Byte() = Compression.ReadBytesFromFile(New FileInfo(strExportFullPath))
+        Dim exportBytes As Byte() = Nothing
+        ' The exporter is cleaned up and the ratio and font smoothing are restored also when the
+        ' export or the read throws.
+        Try
+            ' Output draws into the DC returned by StartExporting. FinishExporting then completes
+            ' the file, so the file can only be read after this sequence.
+            hDC = exporter.StartExporting()
+            mapView.Output(hDC, CInt(exporter.Resolution), exportRECT, clipEnvelope, Nothing)
+            exporter.FinishExporting()
 
-        ' Cleanup comes after the read, once the file is complete on disk.
-        exporter.Cleanup()
+            ' Read the image into a byte array
+            exportBytes = Compression.ReadBytesFromFile(New FileInfo(strExportFullPath))
+        Finally
+            ' Cleanup comes after the read, once the file is complete on disk.
+            exporter.Cleanup()
+
+            SetOutputQuality(mapView, iOriginalResolution)
+
+            If bAntiAliasingEnabled Then
+                ' We could only have enabled anti-aliasing here if we disabled it earlier to speed up the screen draws.  Therefore we need to enable it here again.
+                EnableFontSmoothing()
+                bAntiAliasingEnabled = False
+            End If
+        End Try
 
 
         'Delete the local image file, the dataset is now stored in the dataset table
@@ -202,16 +215,6 @@ Public Class ExportActiveView
         Catch ex As Exception
 
         End Try
-
-        ' The ratio and font smoothing are restored only when execution reaches this point. An
-        ' exception earlier propagates without restoring them.
-        SetOutputQuality(mapView, iOriginalResolution)
-
-        If bAntiAliasingEnabled Then
-            ' We could only have enabled anti-aliasing here if we disabled it earlier to speed up the screen draws.  Therefore we need to enable it here again.
-            EnableFontSmoothing()
-            bAntiAliasingEnabled = False
-        End If
 
         clipEnvelope = Nothing
         envelope = Nothing

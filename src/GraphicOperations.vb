@@ -118,8 +118,9 @@ Public Class GraphicOperations
     End Sub
 
     ''' <summary>
-    ''' Deletes matching elements while the container is being enumerated. DeleteGraphics2
-    ''' collects matches first and deletes them afterwards.
+    ''' Deletes matching elements while the container is being enumerated, starting the walk
+    ''' again after each deletion. DeleteGraphics2 collects matches first and deletes them
+    ''' afterwards.
     ''' </summary>
     Public Shared Sub DeleteGraphics(ByVal tag As String, ByVal activeView As ESRI.ArcGIS.Carto.IActiveView)
         ''//* Delete any Map Control's Graphics which have tag in their names
@@ -145,6 +146,7 @@ Public Class GraphicOperations
                     affectedAreaClone = CType(element.Geometry.Envelope, IClone)
                     affectedArea = affectedAreaClone.Clone
                     graphicsContainer.DeleteElement(element)
+                    graphicsContainer.Reset()
                     activeView.PartialRefresh(ESRI.ArcGIS.Carto.esriViewDrawPhase.esriViewGraphics Or ESRI.ArcGIS.Carto.esriViewDrawPhase.esriViewGraphicSelection Or ESRI.ArcGIS.Carto.esriViewDrawPhase.esriViewGeoSelection, Nothing, affectedArea)
                     activeView.PartialRefresh(ESRI.ArcGIS.Carto.esriViewDrawPhase.esriViewGraphics Or ESRI.ArcGIS.Carto.esriViewDrawPhase.esriViewGraphicSelection Or ESRI.ArcGIS.Carto.esriViewDrawPhase.esriViewGeoSelection, Nothing, affectedArea)
                 End If

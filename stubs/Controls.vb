@@ -20,11 +20,10 @@ Public Interface IMapControl2
 End Interface
 
 ''' <summary>
-''' The control object. It is also its map's active view, so a command holding the control can read
-''' the focus map from it.
+''' The control object. As in ArcObjects it is not itself an active view: its ActiveView is its map's.
 ''' </summary>
 Public Class MapControlClass
-    Implements IMapControl2, IActiveView
+    Implements IMapControl2
     Public Property Map As IMap = New MapClass() Implements IMapControl2.Map
     Public ReadOnly Property ActiveView As IActiveView Implements IMapControl2.ActiveView
         Get
@@ -56,7 +55,7 @@ Public Class MapControlClass
         moved.SpatialReference = e.SpatialReference
         Extent = moved
     End Sub
-    Public Property Extent As IEnvelope Implements IMapControl2.Extent, IActiveView.Extent
+    Public Property Extent As IEnvelope Implements IMapControl2.Extent
         Get
             Return ActiveView.Extent
         End Get
@@ -64,7 +63,7 @@ Public Class MapControlClass
             ActiveView.Extent = value
         End Set
     End Property
-    Public Property FullExtent As IEnvelope Implements IMapControl2.FullExtent, IActiveView.FullExtent
+    Public Property FullExtent As IEnvelope Implements IMapControl2.FullExtent
         Get
             Return ActiveView.FullExtent
         End Get
@@ -82,31 +81,6 @@ Public Class MapControlClass
         Set(value As ISpatialReference)
             Map.SpatialReference = value
         End Set
-    End Property
-
-    Private ReadOnly Property ExportFrame As ESRI.ArcGIS.esriSystem.tagRECT Implements IActiveView.ExportFrame
-        Get
-            Return ActiveView.ExportFrame
-        End Get
-    End Property
-    Private ReadOnly Property FocusMap As IMap Implements IActiveView.FocusMap
-        Get
-            Return Map
-        End Get
-    End Property
-    Private Sub Output(hDC As Integer, dpi As Integer, ByRef pixelBounds As ESRI.ArcGIS.esriSystem.tagRECT, visibleBounds As IEnvelope, trackCancel As Object) Implements IActiveView.Output
-        ActiveView.Output(hDC, dpi, pixelBounds, visibleBounds, trackCancel)
-    End Sub
-    Private Sub PartialRefresh(phase As esriViewDrawPhase, data As Object, envelope As IEnvelope) Implements IActiveView.PartialRefresh
-        ActiveView.PartialRefresh(phase, data, envelope)
-    End Sub
-    Private Sub ViewRefresh() Implements IActiveView.Refresh
-        ActiveView.Refresh()
-    End Sub
-    Private ReadOnly Property ScreenDisplay As ESRI.ArcGIS.Display.IScreenDisplay Implements IActiveView.ScreenDisplay
-        Get
-            Return ActiveView.ScreenDisplay
-        End Get
     End Property
 End Class
 

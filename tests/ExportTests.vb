@@ -35,7 +35,8 @@ Public Class ExportTests
             Dim bytes = New ExportActiveView().ExportMapToBytes("raster-" & code, view, code, 300, 2, False)
 
             Using img = Picture(bytes)
-                Assert.Equal(New Size(150, 150), img.Size)
+                ' The 400 by 300 pixel screen frame at 96 dpi, at 300 dpi.
+                Assert.Equal(New Size(1250, 938), img.Size)
                 Assert.InRange(CType(img, Bitmap).GetPixel(75, 75).GetBrightness(), 0.95F, 1.0F)
             End Using
         Next
@@ -53,17 +54,17 @@ Public Class ExportTests
         Dim svg = Encoding.UTF8.GetString(export("SVG"))
         Dim emf = export("EMF")
 
-        ' 150 pixels at 200 dpi are 0.75 in, 54 points.
+        ' The 400 by 300 pixel screen frame at 96 dpi is 833 by 625 pixels at 200 dpi, 299.88 by 225 points.
         Assert.StartsWith("%PDF-", pdf)
-        Assert.Contains("/MediaBox [0 0 54 54]", pdf)
+        Assert.Contains("/MediaBox [0 0 299.88 225]", pdf)
         Dim xref = pdf.Substring(pdf.LastIndexOf("startxref") + 10).Split(ChrW(10))(0)
         Assert.StartsWith("xref", pdf.Substring(CInt(xref)))
-        Assert.Contains("%%BoundingBox: 0 0 54 54", eps)
+        Assert.Contains("%%BoundingBox: 0 0 300 225", eps)
         Assert.StartsWith("%!PS-Adobe", ai)
         Assert.Contains("Illustrator", ai)
-        Assert.Contains("width=""150"" height=""150""", svg)
+        Assert.Contains("width=""833"" height=""625""", svg)
         ' EMF header: record type 1, inclusive device bounds, " EMF" signature, then the end record.
-        Assert.Equal({1, 0, 0, 149, 149}, Enumerable.Range(0, 5).Select(Function(i) BitConverter.ToInt32(emf, 4 * i + If(i = 0, 0, 4))))
+        Assert.Equal({1, 0, 0, 832, 624}, Enumerable.Range(0, 5).Select(Function(i) BitConverter.ToInt32(emf, 4 * i + If(i = 0, 0, 4))))
         Assert.Equal(" EMF", Encoding.ASCII.GetString(emf, 40, 4))
         Assert.Equal(14, BitConverter.ToInt32(emf, emf.Length - 20))
         Assert.False(File.Exists(ExportedFile("vector", "pdf")))
@@ -81,7 +82,7 @@ Public Class ExportTests
 
         ' 2 in by 1 in at 100 dpi.
         Assert.Equal(New Size(200, 100), Picture(clipped).Size)
-        Assert.Equal(New Size(150, 150), Picture(whole).Size)
+        Assert.Equal(New Size(417, 312), Picture(whole).Size)
     End Sub
 
     <Fact>
@@ -94,6 +95,13 @@ Public Class ExportTests
 
         Call New ExportActiveView().ExportMapToBytes("ratio", layout, "PDF", 300, 5, False)
 
+        Assert.Equal(1UI, FontSmoothing())
+        Assert.Equal({3, 3}, {Ratio(layout), Ratio(frameMap)})
+        ' Also when the export fails, here on a locked file.
+        Using locked As New FileStream(ExportedFile("ratio", "pdf"), FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+            Assert.Throws(Of IOException)(Function() New ExportActiveView().ExportMapToBytes("ratio", layout, "PDF", 300, 5, False))
+        End Using
+        File.Delete(ExportedFile("ratio", "pdf"))
         Assert.Equal(1UI, FontSmoothing())
         Assert.Equal({3, 3}, {Ratio(layout), Ratio(frameMap)})
     End Sub

@@ -79,7 +79,7 @@ Public Class GeodatabaseLayersTests
     <Fact>
     Public Sub FeatureLayerOpensAnnotationThroughTheGraphicsLayerFactory()
         Dim gdb As New Geodatabase()
-        Dim anno As IFeatureLayer = gdb.GetFeatureClassLayer(m_Gdb, "labels", "labels")
+        Dim anno As IFeatureLayer = gdb.GetFeatureClassLayer(m_Gdb, "labels", "Street labels")
         Dim plain As IFeatureLayer = gdb.GetFeatureLayer(m_Gdb, "roads", "Main roads")
         Assert.IsAssignableFrom(Of IFDOGraphicsLayer2)(anno)
         Assert.Equal("labels", CType(anno.FeatureClass, IDataset).Name)
@@ -147,7 +147,7 @@ Public Class GeodatabaseLayersTests
         props.SetProperty("DATABASE", m_GdbPath)
         Dim factory As IWorkspaceFactory = New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass()
         Dim roads As ILayer = New Loader().GetFeatureClassLayer(factory, props, "roads", "Roads")
-        Dim anno As ILayer = New Loader().GetFeatureClassLayer(factory, props, "labels", "labels")
+        Dim anno As ILayer = New Loader().GetFeatureClassLayer(factory, props, "labels", "Street labels")
         Assert.Equal("Roads", roads.Name)
         Assert.IsAssignableFrom(Of IFDOGraphicsLayer2)(anno)
         Assert.Null(New Loader().GetFeatureLayer(factory, m_Gdb, "rivers", "Rivers"))

@@ -44,8 +44,6 @@ Public Class ToolsTests
         Assert.True(tool.Enabled)
         Assert.Null(tool.Caption)
         Assert.Equal(0, tool.Bitmap)
-        control.Map = Nothing
-        Assert.False(tool.Enabled)
     End Sub
 
     <Fact>

@@ -52,6 +52,7 @@ Public Class TransformationTests
         Assert.True(transformations.OK)
         Assert.NotNull(transformations.DefaultTransformation)
         Assert.Null(transformations.DefaultTransformation.GeoTransformation)
+        Assert.Null(transformations.Transformations("OSGB_1936_To_WGS_1984_1"))
     End Sub
 
     <Fact>

@@ -38,6 +38,7 @@ Namespace Dialogs
             ckSubKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\ESRI\ArcCatalog\Settings", False)
             If ckSubKey IsNot Nothing Then
                 csPath = CStr(ckSubKey.GetValue("CoordinateSystemsDir", ""))
+                ckSubKey.Close()
             End If
             ' Without an existing directory the method returns silently and the map keeps its
             ' spatial reference.
@@ -64,7 +65,7 @@ Namespace Dialogs
                     End If
                 End If
             End If
-
+            oDlg.Dispose()
         End Sub
     End Class
 End Namespace

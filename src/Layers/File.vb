@@ -253,8 +253,8 @@ Namespace Layers
 
 
         ''' <summary>
-        ''' The layer is created before the file is read. If CreateFromFilePath throws, that layer
-        ''' is still returned, so a non-Nothing result does not prove the file loaded.
+        ''' The layer is created before the file is read. If CreateFromFilePath throws, Nothing is
+        ''' returned.
         ''' </summary>
         Public Function GetRasterLayer(ByVal file As FileInfo) As IRasterLayer
             Dim rasterLayer As IRasterLayer = Nothing
@@ -263,7 +263,7 @@ Namespace Layers
                 rasterLayer = ArcFactory.RasterLayer
                 rasterLayer.CreateFromFilePath(file.FullName)
             Catch ex As Exception
-
+                rasterLayer = Nothing
             End Try
 
             Return rasterLayer

@@ -182,7 +182,7 @@ Public Class Geodatabase
     End Function
 
     ''' <summary>
-    ''' Annotation classes are opened through the FDO graphics layer factory by graphicsLayerName
+    ''' Annotation classes are opened through the FDO graphics layer factory by featureClassName
     ''' rather than as plain feature layers. Other classes use graphicsLayerName as their display
     ''' name.
     ''' </summary>
@@ -205,7 +205,7 @@ Public Class Geodatabase
                 ' does not control this layer's type.
                 Dim GraphFac As IFDOGraphicsLayerFactory = New FDOGraphicsLayerFactoryClass
 
-                featureLayer = GraphFac.OpenGraphicsLayer(featureWorkspace, Nothing, graphicsLayerName)
+                featureLayer = GraphFac.OpenGraphicsLayer(featureWorkspace, Nothing, featureClassName)
             Else
                 With featureLayer
                     .Name = graphicsLayerName
@@ -235,7 +235,7 @@ Public Class Geodatabase
             End If
 
         Catch ex As System.Exception
-
+            rasterLayer = Nothing
             MessageBox.Show("Error opening raster dataset in Geodatabase:CreateRasterLayer: " & ex.Message)
         End Try
         Return rasterLayer

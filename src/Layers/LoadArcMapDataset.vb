@@ -25,7 +25,7 @@ Public MustInherit Class LoadArcMapDataset
 
     ''' <summary>
     ''' Returns Nothing silently when the class cannot be opened. Annotation classes are opened as
-    ''' graphics layers named graphicsLayerName.
+    ''' graphics layers by featureClassName; other classes get graphicsLayerName as display name.
     ''' </summary>
     Public Function GetFeatureLayer(ByVal factory As IWorkspaceFactory, ByVal workspace As IWorkspace, ByVal featureClassName As String, ByVal graphicsLayerName As String) As IFeatureLayer
         Dim featureClass As IFeatureClass
@@ -45,7 +45,7 @@ Public MustInherit Class LoadArcMapDataset
 
                 ' This replaces the layer from ArcObjectsFactory, so the subclass factory does not
                 ' control annotation layers.
-                featureLayer = GraphFac.OpenGraphicsLayer(featureWorkspace, Nothing, graphicsLayerName)
+                featureLayer = GraphFac.OpenGraphicsLayer(featureWorkspace, Nothing, featureClassName)
             Else
                 With featureLayer
                     .Name = graphicsLayerName

@@ -202,7 +202,8 @@ Public Class Preview
 
 
     ''' <summary>
-    ''' graphicsLayerName becomes the layer's display name, or the annotation graphics layer opened.
+    ''' graphicsLayerName becomes the display name of a plain feature layer; an annotation class
+    ''' opens as a graphics layer by datasetName.
     ''' </summary>
     Public Sub FeatureClass(ByVal workspace As IWorkspace, ByVal datasetName As String, ByVal graphicsLayerName As String)
 

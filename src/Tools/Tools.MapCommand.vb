@@ -45,9 +45,9 @@ Namespace Tools
         Public ReadOnly Property Enabled() As Boolean Implements ICommand.Enabled
             Get
                 ' OnCreate must have received a hook first; otherwise MapControl is Nothing and
-                ' FocusMap throws.
+                ' reading its ActiveView throws.
                 Dim vw As IActiveView
-                vw = MapControl
+                vw = MapControl.ActiveView
                 If vw.FocusMap Is Nothing Then
                     Return False
                 Else
@@ -131,8 +131,11 @@ Namespace Tools
             If arcassemblies.GetLength(0) > 0 Then
                 ' Both cursors load from the same resource; for example, a prefix "Tools." and
                 ' base "Zoom" give "Tools.Zoom.cur".
-                ActionCursor = New System.Windows.Forms.Cursor(MyClass.GetType().Assembly.GetManifestResourceStream(ArcAssemblyName & iconBaseName & ".cur"))
-                MoveCursor = New System.Windows.Forms.Cursor(MyClass.GetType().Assembly.GetManifestResourceStream(ArcAssemblyName & iconBaseName & ".cur"))
+                Using actionStream As IO.Stream = MyClass.GetType().Assembly.GetManifestResourceStream(ArcAssemblyName & iconBaseName & ".cur"),
+                      moveStream As IO.Stream = MyClass.GetType().Assembly.GetManifestResourceStream(ArcAssemblyName & iconBaseName & ".cur")
+                    ActionCursor = New System.Windows.Forms.Cursor(actionStream)
+                    MoveCursor = New System.Windows.Forms.Cursor(moveStream)
+                End Using
             End If
         End Sub
         Public ReadOnly Property Cursor() As Integer Implements ITool.Cursor
