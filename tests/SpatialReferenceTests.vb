@@ -159,6 +159,14 @@ Public Class SpatialReferenceTests
     End Sub
 
     <Fact>
+    Public Sub ElementThatFailsToConvertReachesTheCaller()
+        Dim square = Multipart(Of PolygonClass)(Part(Of RingClass)(0, 0, 0, 1, 1, 1, 1, 0, 0, 0))
+        Dim collection = Elements(New ESRI.ArcGIS.Carto.PolygonElementClass With {.Geometry = square}, New ESRI.ArcGIS.Carto.PolygonElementClass With {.Geometry = New PolygonClass()})
+
+        Assert.ThrowsAny(Of ArgumentException)(Function() New AOGeometriesToSpatialReference(collection))
+    End Sub
+
+    <Fact>
     Public Sub ElementsWithATransformationAreShiftedOnlyWhenAskedForWgs84()
         Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
         Dim marker = Function()
@@ -181,7 +189,7 @@ Public Class SpatialReferenceTests
     Public Sub MapTakesTheLayersReferenceAndItsExtentWidenedByATenth()
         Dim bng = Factory.CreateProjectedCoordinateSystem(27700)
         Dim layer As New ESRI.ArcGIS.Carto.FeatureLayerClass With {.FeatureClass = NewFeatureClass(esriGeometryType.esriGeometryPolygon, bng, Multipart(Of PolygonClass)(Part(Of RingClass)(0, 0, 0, 500, 1000, 500, 1000, 0, 0, 0)))}
-        Dim map As New ESRI.ArcGIS.Carto.MapClass()
+        Dim map As New ESRI.ArcGIS.Carto.MapClass() With {.FullExtent = GraphicOperationsTests.Env(-9000, -9000, 9000, 9000)}
 
         SpatialReferenceClass.SetSpatialReference(map, layer)
 
@@ -198,7 +206,7 @@ Public Class SpatialReferenceTests
         Dim group As New ESRI.ArcGIS.Carto.GroupLayerClass()
         group.Add(child)
         group.Add(other)
-        Dim map As New ESRI.ArcGIS.Carto.MapClass()
+        Dim map As New ESRI.ArcGIS.Carto.MapClass() With {.FullExtent = GraphicOperationsTests.Env(-90, -90, 90, 90)}
 
         SpatialReferenceClass.SetSpatialReference(map, group, child)
 

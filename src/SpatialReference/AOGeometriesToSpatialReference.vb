@@ -151,16 +151,20 @@ Namespace SpatialReference
             Dim feature As ESRI.ArcGIS.Geodatabase.IFeature
             ' A Nothing filter returns every feature in the class.
             Dim featureCursor As ESRI.ArcGIS.Geodatabase.IFeatureCursor = featureClass.Search(Nothing, False)
-            feature = featureCursor.NextFeature
-            While Not (feature Is Nothing)
-
-                ' ShapeCopy is used so the later Simplify calls work on a copy and leave the
-                ' stored feature shape unchanged.
-                Dim shape As ESRI.ArcGIS.Geometry.IGeometry = feature.ShapeCopy
-                ProcessShape(shape)
+            Try
                 feature = featureCursor.NextFeature
+                While Not (feature Is Nothing)
 
-            End While
+                    ' ShapeCopy is used so the later Simplify calls work on a copy and leave the
+                    ' stored feature shape unchanged.
+                    Dim shape As ESRI.ArcGIS.Geometry.IGeometry = feature.ShapeCopy
+                    ProcessShape(shape)
+                    feature = featureCursor.NextFeature
+
+                End While
+            Finally
+                BusinessLayer.Common.Memory.Memory.ReleaseComObjects(featureCursor)
+            End Try
 
         End Sub
 
@@ -224,8 +228,8 @@ Namespace SpatialReference
 
             Catch ex As Exception
 
-                'we have no geometries as the polyline explode failed for some reason
-                Geometries = New BusinessLayer.Spatial.GeometryCollection
+                'the polyline explode failed, so the caller gets the error rather than partial geometries
+                Throw
 
             End Try
 
@@ -294,8 +298,8 @@ Namespace SpatialReference
 
             Catch ex As Exception
 
-                'we have no geometries as the shape explode failed for some reason
-                Geometries = New BusinessLayer.Spatial.GeometryCollection
+                'the shape explode failed, so the caller gets the error rather than partial geometries
+                Throw
 
             End Try
 

@@ -231,8 +231,8 @@ Public Class Elements
                             If Not et Is Nothing Then
                                 pGeometry.ProjectEx(et.TargetSpatialReference, esriTransformDirection.esriTransformForward, et.GeoTransformation, False, 0, 0)
                             End If
-                            spatialReferenceElement.Geometry = pGeometry
                             If Not spatialReferenceElement Is Nothing Then
+                                spatialReferenceElement.Geometry = pGeometry
                                 selectedFeaturesCollection.Add(spatialReferenceElement)
                             End If
                             spatialReferenceElement = Nothing
@@ -242,6 +242,7 @@ Public Class Elements
                 End If
             End If
         Catch ex As Exception
+            Throw
         Finally
             ' Runs on success and failure so the cursor's COM reference is always released.
             Galrono.Compass.BusinessLayer.Common.Memory.Memory.ReleaseComObjects(pCursor)

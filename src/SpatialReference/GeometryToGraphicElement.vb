@@ -49,6 +49,8 @@ Public Class GeometryToGraphicElement
                     newElement = PolygonElement(geometry, fillSymbol)
                 Case esriGeometryType.esriGeometryEnvelope
                     newElement = EnvelopeElement(geometry, fillSymbol)
+                Case Else
+                    newElement = Nothing
             End Select
 
             If Not newElement Is Nothing Then

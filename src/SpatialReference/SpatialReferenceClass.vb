@@ -37,9 +37,9 @@ Public Class SpatialReferenceClass
         If TypeOf groupLayer Is IGeoDataset Then
             dataset = groupLayer
             If Not dataset.Extent Is Nothing Then
-                activeView.Extent = dataset.Extent
-                activeView.FullExtent.Expand(activeView.Extent.Width / 10, activeView.Extent.Height / 10, False)
-                activeView.Extent = activeView.FullExtent
+                Dim extent As IEnvelope = dataset.Extent
+                extent.Expand(extent.Width / 10, extent.Height / 10, False)
+                activeView.Extent = extent
             End If
             activeView.Refresh()
         End If
@@ -58,9 +58,9 @@ Public Class SpatialReferenceClass
                 map.SpatialReference = dataset.SpatialReference
             End If
             If Not dataset.Extent Is Nothing Then
-                activeView.Extent = dataset.Extent
-                activeView.FullExtent.Expand(activeView.Extent.Width / 10, activeView.Extent.Height / 10, False)
-                activeView.Extent = activeView.FullExtent
+                Dim extent As IEnvelope = dataset.Extent
+                extent.Expand(extent.Width / 10, extent.Height / 10, False)
+                activeView.Extent = extent
             End If
             activeView.Refresh()
         End If
