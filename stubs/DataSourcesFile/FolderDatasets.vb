@@ -253,7 +253,8 @@ Friend Class RasterFileDataset
     Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
         Get
             ReadProps()
-            Return m_Extent
+            ' A copy, as each read of a dataset's extent gives, so a caller may expand it.
+            Return CType(CType(m_Extent, IClone).Clone(), IEnvelope)
         End Get
     End Property
     ''' <summary>Read from the grid's prj.adf or the file's .prj, when there is one.</summary>
