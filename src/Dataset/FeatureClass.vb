@@ -76,8 +76,7 @@ Public Class FeatureClass
         Dim pEnumInvalidObject As IEnumInvalidObject = Nothing
 
         Dim fieldsHelper As New Fields
-        ' Any exception in the copy is caught and dropped, so a caller cannot tell a failed copy
-        ' from a successful one.
+        ' An exception in the copy reaches the caller, after the Finally block lets the names go.
         Try
             'Set up the name of the feature class
             Dim sourceDataset As IDataset = CType(sourceFeatureClass, IDataset)
@@ -159,7 +158,7 @@ Public Class FeatureClass
             End If
 
         Catch ex As Exception
-
+            Throw
         Finally
             targetWorkspaceName = Nothing
             pTarget_Featureclassname = Nothing
@@ -278,6 +277,7 @@ Public Class FeatureClass
 
                 ' Clean up
                 pFDOGraphicsLayer.EndAddElements()
+                Memory.ReleaseComObjects(pFeatureCursor)
 
                 ' True is reached only when every feature was added without an exception.
                 bReturnValue = True
@@ -362,6 +362,7 @@ Public Class FeatureClass
                 count += 1
             Loop
             pFeatureCursorInsert.Flush()
+            CopyFeaturesToFeatureClass = True
 
         Catch ex As Exception
 
@@ -471,7 +472,7 @@ Public Class FeatureClass
             End If
 
         Catch ex As Exception
-
+            Throw
         Finally
             targetWorkspaceName = Nothing
             pTarget_Featureclassname = Nothing

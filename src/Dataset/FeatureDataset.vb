@@ -39,9 +39,9 @@ Public Class FeatureDataset
             devDataSet = DirectCast(dataset, IDataset)
             geoDataset = DirectCast(dataset, IGeoDataset)
             toFeatureWorkspace = DirectCast(toWorkspace, IFeatureWorkspace)
-            ' The existence check uses the source dataset's browse name after StripSDE and ignores
-            ' case. The open and create calls below use datasetName.
-            datasetExists = Geodatabase.DatasetExists(toWorkspace, devDataSet.BrowseName.StripSDE("."c), esriDatasetType.esriDTFeatureDataset)
+            ' The existence check ignores case and uses datasetName, as the open and create calls
+            ' below do.
+            datasetExists = Geodatabase.DatasetExists(toWorkspace, datasetName, esriDatasetType.esriDTFeatureDataset)
 
             If datasetExists Then
                 resultDataset = toFeatureWorkspace.OpenFeatureDataset(datasetName)
@@ -130,7 +130,8 @@ Public Class FeatureDataset
     ''' <summary>
     ''' Copies only the feature classes inside the source dataset and skips other subset types. Each
     ''' target class is named by its source browse name after StripSDE, while the source is read by
-    ''' its full browse name.
+    ''' its full browse name. Returns True once every class is copied; a failed copy raises its
+    ''' exception.
     ''' </summary>
     Public Shared Function CopyFeatureClasses(sourceFeatureDataset As IFeatureDataset, sourceWorkspaceName As IWorkspaceName, targetWorkspace As IWorkspace, targetWorkspaceName As IWorkspaceName, targetFeatureDataset As IFeatureDataset, searchGeometry As IGeometry) As Boolean
         Dim datasetEnum As IEnumDataset = Nothing
@@ -149,7 +150,7 @@ Public Class FeatureDataset
             dataset = datasetEnum.Next
         Loop
 
-
+        Return True
     End Function
 
 #End Region

@@ -106,10 +106,11 @@ Public Class Fields
             pField = sourceFields.Field(i)
             ' Names are matched ignoring case. For OBJECTID, SHAPE, NAME, SHAPE_Length, SHAPESIZE
             ' the result is OBJECTID, SHAPE, NAME, SHAPE_Length. SHAPESIZE is dropped because it
-            ' contains "shape" without the underscore.
+            ' contains "shape" without the underscore, and so is a read-only SHAPE_Length or
+            ' SHAPE_Area, which the geodatabase maintains.
             If pField.Type <> esriFieldType.esriFieldTypeOID AndAlso pField.Type <> esriFieldType.esriFieldTypeGeometry AndAlso pField.Name.ToLower.IndexOf("shape") = -1 Then
                 pFieldsEdit.AddField(pField)
-            ElseIf pField.Name.ToLower.IndexOf("shape_") > -1 Then
+            ElseIf pField.Name.ToLower.IndexOf("shape_") > -1 AndAlso pField.Editable Then
                 pFieldsEdit.AddField(pField)
             End If
         Next

@@ -223,8 +223,8 @@ Public Class Geodatabase
 
     ''' <summary>
     ''' Copies every coded value domain of the source workspace into the target workspace, then
-    ''' rebuilds the target subtypes with their defaults and domains. Every exception is swallowed,
-    ''' so a failure can leave the target partly updated with no signal to the caller.
+    ''' rebuilds the target subtypes with their defaults and domains. An exception reaches the
+    ''' caller, and the target may then be partly updated.
     ''' </summary>
     Public Shared Sub CopySubTypes(sourceFeatureClass As IFeatureClass, sourceWorkspace As IWorkspace, targetFeatureClass As IFeatureClass, targetWorkspace As IWorkspace)
         Try
@@ -271,16 +271,18 @@ Public Class Geodatabase
                         targetDomain.FieldType = domain.FieldType
 
                     End If
-                    ' A domain the target already holds, e.g. from a class copied before, is not
-                    ' added again. An exception from AddDomain ends the whole method through the
-                    ' outer catch, before any subtype work.
-                    If targetWorkspaceDomains.DomainByName(domain.Name) Is Nothing Then targetWorkspaceDomains.AddDomain(targetDomain)
+                    ' Other domain types are not copied, and a domain the target already holds, e.g.
+                    ' from a class copied before, is not added again. An exception from AddDomain
+                    ' ends the whole method, before any subtype work.
+                    If domain.Type = esriDomainType.esriDTCodedValue AndAlso targetWorkspaceDomains.DomainByName(domain.Name) Is Nothing Then targetWorkspaceDomains.AddDomain(targetDomain)
                     domain = domainEnum.[Next]
                 Loop
 
-                ' First, delete the existing subtypes from the target subtypes stub.
-                While targetSubtypes.HasSubtype
-                    targetSubtypes.DeleteSubtype(0)
+                ' First, delete the existing subtypes from the target subtypes stub, each by its code.
+                Dim targetSubtypeEnum As IEnumSubtype = targetSubtypes.Subtypes
+                Dim targetSubtypeCode As Integer
+                While Len(targetSubtypeEnum.Next(targetSubtypeCode)) <> 0
+                    targetSubtypes.DeleteSubtype(targetSubtypeCode)
                 End While
 
                 ' An existing subtype field on the target is kept. The source field name is only
@@ -345,6 +347,7 @@ Public Class Geodatabase
             End If
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub

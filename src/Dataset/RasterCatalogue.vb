@@ -198,6 +198,9 @@ Public Class RasterCatalogue
 
                 Catch
 
+                Finally
+                    Galrono.Compass.BusinessLayer.Common.Memory.Memory.ReleaseComObjects(FCursor)
+                    FCursor = Nothing
                 End Try
             Next
 

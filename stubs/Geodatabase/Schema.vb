@@ -378,6 +378,28 @@ Public Class CodedValueDomain
     End Function
 End Class
 
+Public Interface IRangeDomain
+    Property MinValue As Object
+    Property MaxValue As Object
+End Interface
+
+' A range domain: the lowest and highest value its field may take.
+Public Class RangeDomain
+    Implements IRangeDomain, IDomain
+    Public Property Description As String Implements IDomain.Description
+    Public Property FieldType As esriFieldType Implements IDomain.FieldType
+    Public Property MergePolicy As esriMergePolicyType Implements IDomain.MergePolicy
+    Public Property Name As String Implements IDomain.Name
+    Public Property SplitPolicy As esriSplitPolicyType Implements IDomain.SplitPolicy
+    Public ReadOnly Property Type As esriDomainType Implements IDomain.Type
+        Get
+            Return esriDomainType.esriDTRange
+        End Get
+    End Property
+    Public Property MinValue As Object Implements IRangeDomain.MinValue
+    Public Property MaxValue As Object Implements IRangeDomain.MaxValue
+End Class
+
 Public Interface IEnumSubtype
     Function [Next](ByRef SubtypeCode As Integer) As String
     Sub Reset()
