@@ -339,15 +339,22 @@ Public Interface IWorkspaceDomains
     ReadOnly Property Domains As IEnumDomain
 End Interface
 
-Public Class CodedValueDomain
-    Implements ICodedValueDomain, IDomain, IClone
-    Private ReadOnly Codes As New List(Of KeyValuePair(Of Object, String))
+' What every kind of domain keeps; the kind itself is the subclass's.
+Public MustInherit Class DomainBase
+    Implements IDomain
     Public Property Description As String Implements IDomain.Description
     Public Property FieldType As esriFieldType Implements IDomain.FieldType
     Public Property MergePolicy As esriMergePolicyType Implements IDomain.MergePolicy
     Public Property Name As String Implements IDomain.Name
     Public Property SplitPolicy As esriSplitPolicyType Implements IDomain.SplitPolicy
-    Public ReadOnly Property Type As esriDomainType Implements IDomain.Type
+    Public MustOverride ReadOnly Property Type As esriDomainType Implements IDomain.Type
+End Class
+
+Public Class CodedValueDomain
+    Inherits DomainBase
+    Implements ICodedValueDomain, IClone
+    Private ReadOnly Codes As New List(Of KeyValuePair(Of Object, String))
+    Public Overrides ReadOnly Property Type As esriDomainType
         Get
             Return esriDomainType.esriDTCodedValue
         End Get
@@ -378,26 +385,14 @@ Public Class CodedValueDomain
     End Function
 End Class
 
-Public Interface IRangeDomain
-    Property MinValue As Object
-    Property MaxValue As Object
-End Interface
-
-' A range domain: the lowest and highest value its field may take.
+' A range domain; its bounds are not kept, as nothing reads them.
 Public Class RangeDomain
-    Implements IRangeDomain, IDomain
-    Public Property Description As String Implements IDomain.Description
-    Public Property FieldType As esriFieldType Implements IDomain.FieldType
-    Public Property MergePolicy As esriMergePolicyType Implements IDomain.MergePolicy
-    Public Property Name As String Implements IDomain.Name
-    Public Property SplitPolicy As esriSplitPolicyType Implements IDomain.SplitPolicy
-    Public ReadOnly Property Type As esriDomainType Implements IDomain.Type
+    Inherits DomainBase
+    Public Overrides ReadOnly Property Type As esriDomainType
         Get
             Return esriDomainType.esriDTRange
         End Get
     End Property
-    Public Property MinValue As Object Implements IRangeDomain.MinValue
-    Public Property MaxValue As Object Implements IRangeDomain.MaxValue
 End Class
 
 Public Interface IEnumSubtype
