@@ -12,7 +12,6 @@ Public Class Search
 	''' <returns></returns>
 	''' <remarks></remarks>
 	Public Shared Function GetSearchArea(ByVal reference As BusinessLayer.Spatial.IReference) As IGeometry
-		Dim sr As ISpatialReference = Nothing
 		Dim searchGeometry As IGeometry = Nothing
 		Dim compassGeometryCollection As AOGeometryCollection
 
@@ -22,7 +21,6 @@ Public Class Search
 		If reference IsNot Nothing AndAlso reference.GeometryCollection.Count > 0 AndAlso _
 		 reference.CoordinateSystem = BusinessLayer.Spatial.CoordinateSystemType.Geographic Then
 			With New SpatialReferenceToAOGeometries(reference.GeometryCollection, Nothing)
-				compassGeometryCollection = New AOGeometryCollection()
 				compassGeometryCollection = .GeometryCollection()
 			End With
 			searchGeometry = compassGeometryCollection(0)
@@ -38,14 +36,12 @@ Public Class Search
 	''' </summary>
 	Public Shared Function DatasetSearchGeometry(ByVal dataset As IDataset, ByVal searchGeometry As IGeometry) As IGeometry
 		Dim geoDataset As IGeoDataset
-		Dim geo22 As IGeometry2
+		Dim projectedGeometry As IGeometry2
 
 		Dim defaultTransformation As Transformation = Nothing
 		Dim transformations As ESRITransformations = Nothing
 
 		geoDataset = CType(dataset, IGeoDataset)
-		defaultTransformation = Nothing
-		transformations = Nothing
 
 		Try
 			If searchGeometry IsNot Nothing Then
@@ -55,17 +51,16 @@ Public Class Search
 			End If
 
 			'convert the search geometry spatial reference to that of the dataset.
-			geo22 = CType(searchGeometry, IGeometry2)
+			projectedGeometry = CType(searchGeometry, IGeometry2)
 			If defaultTransformation IsNot Nothing Then
 				' ProjectEx changes the geometry in place, so the caller's searchGeometry is
 				' altered too.
-				geo22.ProjectEx(defaultTransformation.TargetSpatialReference, esriTransformDirection.esriTransformForward, defaultTransformation.GeoTransformation, True, 0, 0)
+				projectedGeometry.ProjectEx(defaultTransformation.TargetSpatialReference, esriTransformDirection.esriTransformForward, defaultTransformation.GeoTransformation, True, 0, 0)
 			End If
 		Catch ex As Exception
-			geo22 = Nothing
+			projectedGeometry = Nothing
 		End Try
 
-		Dim result As IGeometry = TryCast(geo22, IGeometry)
-		Return result
+		Return projectedGeometry
 	End Function
 End Class

@@ -71,17 +71,13 @@ Public Class FeatureClass
         Dim pTarget_DatasetName As IDatasetName = Nothing
         Dim pFields As IFields = Nothing
         Dim pGeoDef As IGeometryDef = Nothing
-        Dim pName As IName = Nothing
         Dim pFeatureDataConverter As IFeatureDataConverter = Nothing
         Dim pEnumInvalidObject As IEnumInvalidObject = Nothing
 
-        Dim fieldsHelper As New Fields
         ' An exception in the copy reaches the caller, after the Finally block lets the names go.
         Try
             'Set up the name of the feature class
             Dim sourceDataset As IDataset = CType(sourceFeatureClass, IDataset)
-            pSource_FeatureClassName = sourceDataset.FullName
-
             pSource_FeatureClassName = New FeatureClassName
             pSource_DatasetName = pSource_FeatureClassName
             pSource_DatasetName.Name = sourceName
@@ -164,7 +160,6 @@ Public Class FeatureClass
             pTarget_Featureclassname = Nothing
             pSource_DatasetName = Nothing
             pSource_FeatureClassName = Nothing
-            pName = Nothing
             pTarget_DatasetName = Nothing
             pFields = Nothing
             pGeoDef = Nothing
@@ -393,16 +388,12 @@ Public Class FeatureClass
         Dim pTarget_DatasetName As IDatasetName = Nothing
         Dim pFields As IFields = Nothing
         Dim pGeoDef As IGeometryDef = Nothing
-        Dim pName As IName = Nothing
         Dim pFeatureDataConverter As IFeatureDataConverter = Nothing
         Dim pEnumInvalidObject As IEnumInvalidObject = Nothing
 
-        Dim fieldsHelper As New Fields
         Try
             'Set up the name of the feature class
             Dim sourceDataset As IDataset = CType(sourceFeatureClass, IDataset)
-            pSource_FeatureClassName = sourceDataset.FullName
-
             pSource_FeatureClassName = New FeatureClassName
             pSource_DatasetName = pSource_FeatureClassName
             pSource_DatasetName.Name = sourceName
@@ -478,7 +469,6 @@ Public Class FeatureClass
             pTarget_Featureclassname = Nothing
             pSource_DatasetName = Nothing
             pSource_FeatureClassName = Nothing
-            pName = Nothing
             pTarget_DatasetName = Nothing
             pFields = Nothing
             pGeoDef = Nothing
@@ -498,16 +488,11 @@ Public Class FeatureClass
         ' An exception on any relationship ends the loop, so the remaining relationships are not
         ' copied, and nothing is reported.
         Try
-            Dim fromDataset As IDataset
-            Dim fromName As IDatasetName
             Dim isDestination As Boolean
             Dim relationClassName As String = String.Empty
-            fromDataset = fromFeatureClass
-            fromName = fromDataset.FullName
 
             Dim relatedClass As IDataset
             Dim relatedName As IDatasetName
-            Dim relationName As String = String.Empty
             relatedClass = Nothing
             relatedName = Nothing
             isDestination = False

@@ -20,23 +20,14 @@ Public Class FeatureDataset
     ''' </summary>
     Public Shared Function CreateFeatureDataSet(dataset As IFeatureDataset, datasetName As String, toWorkspace As IWorkspace) As IFeatureDataset
 
-        Dim textOfOutputDataset As String = Nothing
-
         Dim toFeatureWorkspace As IFeatureWorkspace = Nothing
         Dim geoDataset As IGeoDataset = Nothing
         Dim resultDataset As IFeatureDataset = Nothing
         Dim datasetExists As Boolean = False
-        Dim featureWorkspace As IFeatureWorkspace = Nothing
         Dim spatialReference As ISpatialReference = Nothing
         Dim controlPrecision As IControlPrecision2 = Nothing
-        Dim objectFactory As New ArcObjectsFactory
 
         Try
-            Dim devDataSet As IDataset
-
-
-
-            devDataSet = DirectCast(dataset, IDataset)
             geoDataset = DirectCast(dataset, IGeoDataset)
             toFeatureWorkspace = DirectCast(toWorkspace, IFeatureWorkspace)
             ' The existence check ignores case and uses datasetName, as the open and create calls
@@ -48,12 +39,10 @@ Public Class FeatureDataset
             Else
                 Try
 
-                    spatialReference = Extents.HighPrecisionSpatialReference(geoDataset.SpatialReference)
                     ' Work on a clone so the precision, resolution and tolerance changes below
                     ' leave the source dataset's spatial reference untouched.
-                    Dim space1 As IClone = CType(geoDataset.SpatialReference, IClone)
-                    Dim space2 As ISpatialReference = CType(space1.Clone(), ISpatialReference)
-                    spatialReference = space2
+                    Dim sourceReference As IClone = CType(geoDataset.SpatialReference, IClone)
+                    spatialReference = CType(sourceReference.Clone(), ISpatialReference)
 
                     controlPrecision = CType(spatialReference, IControlPrecision2)
                     ' High precision must be set before ConstructFromHorizon, because the
@@ -67,7 +56,6 @@ Public Class FeatureDataset
                     Dim tolSpace As ISpatialReferenceTolerance = CType(spatialReference, ISpatialReferenceTolerance)
                     tolSpace.SetDefaultXYTolerance()
 
-                    controlPrecision = CType(spatialReference, IControlPrecision2)
                     controlPrecision.UsePrecision = True
 
                     resultDataset = toFeatureWorkspace.CreateFeatureDataset(datasetName, spatialReference)
@@ -80,8 +68,6 @@ Public Class FeatureDataset
         Catch ex As Exception
             Throw ex
         Finally
-
-            objectFactory = Nothing
 
             geoDataset = Nothing
 
@@ -100,8 +86,6 @@ Public Class FeatureDataset
         If TypeOf workspace Is IFeatureWorkspace Then
 
             Dim featureWorkspace As IFeatureWorkspace = DirectCast(workspace, IFeatureWorkspace)
-            Dim objectFactory As New ArcObjectsFactory
-            Dim featureLayer As IFeatureLayer = objectFactory.FeatureLayer
             Dim foundDataset As IFeatureDataset
 
             foundDataset = featureWorkspace.OpenFeatureDataset(featureDatasetName)
@@ -117,14 +101,9 @@ Public Class FeatureDataset
 
     Public Shared Function GetFeatureDataset(fromWorkspace As IWorkspace, datasetName As String) As IFeatureDataset
 
-
-        Dim openedDataset As IFeatureDataset
-
         Dim fromFeatureWorkspace As IFeatureWorkspace = DirectCast(fromWorkspace, IFeatureWorkspace)
 
-        openedDataset = fromFeatureWorkspace.OpenFeatureDataset(datasetName)
-
-        Return openedDataset
+        Return fromFeatureWorkspace.OpenFeatureDataset(datasetName)
     End Function
 
     ''' <summary>

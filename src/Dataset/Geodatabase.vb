@@ -102,24 +102,19 @@ Public Class Geodatabase
 
         Select Case ESRIObjectType
             Case esriDatasetType.esriDTFeatureDataset
-                Dim name1 As IFeatureDatasetName = New FeatureDatasetName
-                geoDatasetName = DirectCast(name1, IDatasetName)
+                geoDatasetName = New FeatureDatasetName
 
             Case esriDatasetType.esriDTFeatureClass
-                Dim name2 As IFeatureClassName = New FeatureClassName
-                geoDatasetName = DirectCast(name2, IDatasetName)
+                geoDatasetName = New FeatureClassName
 
             Case esriDatasetType.esriDTTable
-                Dim name3 As ITableName = New TableName
-                geoDatasetName = DirectCast(name3, IDatasetName)
+                geoDatasetName = New TableName
 
             Case esriDatasetType.esriDTGeometricNetwork
-                Dim name4 As IGeometricNetworkName = New GeometricNetworkName
-                geoDatasetName = DirectCast(name4, IDatasetName)
+                geoDatasetName = New GeometricNetworkName
 
             Case esriDatasetType.esriDTRelationshipClass
-                Dim name5 As IRelationshipClassName = New RelationshipClassName
-                geoDatasetName = DirectCast(name5, IDatasetName)
+                geoDatasetName = New RelationshipClassName
 
         End Select
 
@@ -176,12 +171,7 @@ Public Class Geodatabase
     End Sub
 
     Public Shared Function GetDatasets(workspace As IWorkspace) As IEnumDatasetName
-        Dim datasetEnum As IEnumDatasetName
-        Dim found As Boolean = False
-
-        datasetEnum = workspace.DatasetNames(esriDatasetType.esriDTAny)
-
-        Return datasetEnum
+        Return workspace.DatasetNames(esriDatasetType.esriDTAny)
 
     End Function
 
@@ -193,19 +183,19 @@ Public Class Geodatabase
     Public Shared Function DatasetExists(workspace As IWorkspace, datasetName As String, datasetType As esriDatasetType) As Boolean
         Dim datasetEnum As IEnumDatasetName
         Dim exists As Boolean = False
-        Dim datasetName1 As IDatasetName
+        Dim existingName As IDatasetName
 
         datasetEnum = workspace.DatasetNames(datasetType)
-        datasetName1 = datasetEnum.Next
+        existingName = datasetEnum.Next
 
-        Do Until datasetName1 Is Nothing
+        Do Until existingName Is Nothing
 
 
-            If datasetName1.Name.ToLower = datasetName.ToLower Then
+            If existingName.Name.ToLower = datasetName.ToLower Then
                 exists = True
                 Exit Do
             End If
-            datasetName1 = datasetEnum.Next
+            existingName = datasetEnum.Next
         Loop
 
         Return exists
@@ -327,14 +317,14 @@ Public Class Geodatabase
 
                         If Not sourceDomain Is Nothing Then
                             ' Set proper domains on target FC.
-                            Dim domain2 As IDomain = targetWorkspaceDomains.DomainByName(sourceDomain.Name)
-                            If (domain2 Is Nothing) Then
+                            Dim targetFieldDomain As IDomain = targetWorkspaceDomains.DomainByName(sourceDomain.Name)
+                            If (targetFieldDomain Is Nothing) Then
                                 ' A missing domain stops the whole copy. The remaining fields and
                                 ' subtypes are skipped, and so is DefaultSubtypeCode.
                                 Exit Sub
                             End If
 
-                            targetSubtypes.Domain(subtypeCode, sVal) = domain2
+                            targetSubtypes.Domain(subtypeCode, sVal) = targetFieldDomain
 
                         End If
                     Next

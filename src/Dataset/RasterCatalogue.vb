@@ -65,8 +65,8 @@ Public Class RasterCatalogue
 
             End Using
 
-            Dim catalog1 As IRasterCatalog = GetRasterCatalog(sourceDatasetName, fromWorkspace)
-            rasterList = GetRasterDatasets(catalog1, toWorkspace, arrayOfOIDs)
+            Dim sourceCatalog As IRasterCatalog = GetRasterCatalog(sourceDatasetName, fromWorkspace)
+            rasterList = GetRasterDatasets(sourceCatalog, toWorkspace, arrayOfOIDs)
 
             If Not rasterList Is Nothing AndAlso rasterList.Count > 0 Then
                 completeTransfer = True
@@ -74,7 +74,7 @@ Public Class RasterCatalogue
                 Dim rasterWorkSpace As IRasterWorkspaceEx = DirectCast(toWorkspace, IRasterWorkspaceEx)
                 ' The target catalog is only opened or created when rasters were found, so an
                 ' empty source leaves the target workspace unchanged.
-                targetRasterCatalog = GetTargetCatalog(toDatasetname, fromWorkspace, toWorkspace, catalog1)
+                targetRasterCatalog = GetTargetCatalog(toDatasetname, fromWorkspace, toWorkspace, sourceCatalog)
                 AddRasterDatasetToCatalog(targetRasterCatalog, rasterList)
             End If
         Catch ex As Exception
@@ -89,12 +89,9 @@ Public Class RasterCatalogue
 
 
     Public Shared Function GetRasterCatalog(datasetName As String, fromWorkspace As IWorkspace) As IRasterCatalog
-        Dim rCatalog As IRasterCatalog
-
         Dim rasterWorkspace As IRasterWorkspaceEx = DirectCast(fromWorkspace, IRasterWorkspaceEx)
-        rCatalog = rasterWorkspace.OpenRasterCatalog(datasetName)
 
-        Return rCatalog
+        Return rasterWorkspace.OpenRasterCatalog(datasetName)
 
     End Function
 
@@ -119,15 +116,6 @@ Public Class RasterCatalogue
     End Function
 
     Public Shared Function CreateRasterCatalog(datasetName As String, fromWorkspace As IWorkspace, toWorkspace As IWorkspace, fromRasterCatalog As IRasterCatalog) As IRasterCatalog
-        Dim targetRasterCatalog As IRasterCatalog
-
-        Dim transferOK As Boolean = False
-        Dim rasterList As IList(Of IRasterDataset)
-        Dim sourceRasterDatasetName As String
-
-        rasterList = New List(Of IRasterDataset)
-        sourceRasterDatasetName = "raster"
-
         Dim sourceFeatureClass As IFeatureClass = DirectCast(fromRasterCatalog, IFeatureClass)
         Dim shapeFieldName As String
         Dim rasterWorkSpace As IRasterWorkspaceEx = DirectCast(toWorkspace, IRasterWorkspaceEx)
@@ -135,10 +123,7 @@ Public Class RasterCatalogue
         shapeFieldName = sourceFeatureClass.ShapeFieldName
         ' The new catalog reuses the source fields, shape field and raster field names with the
         ' "defaults" configuration keyword.
-        targetRasterCatalog = rasterWorkSpace.CreateRasterCatalog(datasetName, sourceFeatureClass.Fields, shapeFieldName, fromRasterCatalog.RasterFieldName, "defaults")
-        transferOK = True
-
-        Return targetRasterCatalog
+        Return rasterWorkSpace.CreateRasterCatalog(datasetName, sourceFeatureClass.Fields, shapeFieldName, fromRasterCatalog.RasterFieldName, "defaults")
 
     End Function
 
@@ -151,7 +136,6 @@ Public Class RasterCatalogue
 
         Try
             Dim catalogFeatureClass As IFeatureClass = DirectCast(rasterCatalog, IFeatureClass)
-            Dim rasterDataset As IRasterDataset = Nothing
 
             Using comRel As New ComReleaser
                 Dim geodatabaseHelper As IGeoDatabaseBridge = New GeoDatabaseHelper
@@ -222,7 +206,6 @@ Public Class RasterCatalogue
 
         'Create raster storagedef for RasterValue
         Dim pRasterStorageDef As IRasterStorageDef = New RasterStorageDefClass
-        pRasterStorageDef = New RasterStorageDefClass
         ' Create a rastervalue for adding to featurebuffer
         Dim pCatRV As IRasterValue = New RasterValueClass
         pCatRV.RasterDataset = pRasterDs

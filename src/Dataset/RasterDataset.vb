@@ -30,21 +30,17 @@ Namespace Dataset
                                                  ByVal toDatasetName As String, _
                                                  ByVal rasterWorkspaceSource As IRasterWorkspaceEx, _
                                                  ByVal copyToWorkspace As IWorkspace) As IDataset
-            Dim name As String
-            Dim lRasterValue As ESRI.ArcGIS.Geodatabase.IRaster
+            Dim fullRaster As ESRI.ArcGIS.Geodatabase.IRaster
             Dim pRasterDatasetInput As IRasterDataset2
-            Dim arcObjectsFactory As New ArcObjectsFactory
-            CopyRasterDataset = CType(Nothing, IDataset)
             Dim strFormat As String = rasterDataset.Format
             pRasterDatasetInput = rasterDataset
             ' The full raster spans the whole dataset, so ISaveAs writes every band at full
             ' extent.
-            lRasterValue = pRasterDatasetInput.CreateFullRaster()
-            Dim saveAs As ISaveAs = lRasterValue
-            name = toDatasetName
+            fullRaster = pRasterDatasetInput.CreateFullRaster()
+            Dim saveAs As ISaveAs = fullRaster
             ' The source format name is uppercased before it is passed as the SaveAs format
             ' keyword.
-            CopyRasterDataset = saveAs.SaveAs(name, copyToWorkspace, strFormat.ToUpper)
+            CopyRasterDataset = saveAs.SaveAs(toDatasetName, copyToWorkspace, strFormat.ToUpper)
 
 
         End Function
