@@ -47,12 +47,12 @@ Namespace Layers
                     Return
                 ElseIf TypeOf layer Is IDataLayer Then
                     Dim dlayer As IDataLayer = layer
-                    Dim sr As IGeoDataset = dlayer
+                    Dim geoDataset As IGeoDataset = dlayer
 
-                    Dim pjName As ISpatialReference = sr.SpatialReference
+                    Dim spatialReference As ISpatialReference = geoDataset.SpatialReference
                     ' A factory code of 0 means the spatial reference is not one of ESRI's
                     ' predefined ones.
-                    If pjName.FactoryCode = 0 Then
+                    If spatialReference.FactoryCode = 0 Then
                         ' Concatenating onto Nothing treats it as empty text, so the first entry
                         ' needs no special case.
                         errorList += vbTab + layer.Name + vbNewLine

@@ -48,7 +48,6 @@ Namespace Layers
         ''' </summary>
         Public Function GetGridRasterLayer(ByVal sourceDirectory As DirectoryInfo) As IRasterLayer
 
-            Dim rasterWsName As New FileWorkspace
             Dim rasterWorkspace As IRasterWorkspace
             Dim rasterDataset As IRasterDataset
             Dim rasterLayer As IRasterLayer
@@ -164,12 +163,12 @@ Namespace Layers
         ''' not caught here.
         ''' </summary>
         Public Function GetDirectoryDatasets(ByVal sourceDirectory As DirectoryInfo, ByVal wsFactory As IWorkspaceFactory) As IEnumDatasetName
-            Dim enumTinnames As IEnumDatasetName = Nothing
+            Dim enumDatasetNames As IEnumDatasetName = Nothing
             Dim workspace As IWorkspace = GetDirectoryWorkspace(sourceDirectory, wsFactory)
             If workspace IsNot Nothing Then
-                enumTinnames = Dataset.Geodatabase.GetDatasets(workspace)
+                enumDatasetNames = Dataset.Geodatabase.GetDatasets(workspace)
             End If
-            Return enumTinnames
+            Return enumDatasetNames
         End Function
 
         ''' <summary>
@@ -244,17 +243,13 @@ Namespace Layers
         End Function
 
         ''' <summary>
-        ''' The arcFactory parameter is a workspace factory and hides the ArcFactory property inside
-        ''' this method. Open errors are not caught.
+        ''' Open errors are not caught.
         ''' </summary>
-        Public Function GetDirectoryWorkspace(ByVal directory As DirectoryInfo, ByVal arcFactory As IWorkspaceFactory) As IWorkspace
+        Public Function GetDirectoryWorkspace(ByVal directory As DirectoryInfo, ByVal workspaceFactory As IWorkspaceFactory) As IWorkspace
             Dim propertySet As IPropertySet = New PropertySet
-            Dim workspace As IWorkspace = Nothing
 
             propertySet.SetProperty("DATABASE", directory.FullName)
-            workspace = arcFactory.Open(propertySet, 0)
-
-            Return workspace
+            Return workspaceFactory.Open(propertySet, 0)
         End Function
 
         ''' <summary>

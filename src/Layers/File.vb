@@ -46,9 +46,7 @@ Namespace Layers
         ''' </summary>
         Public Function GetCadFeatureClassLayer(ByVal featureClassName As String, ByVal file As FileInfo) As IFeatureLayer
 
-            Dim groupLayer As IGroupLayer = Nothing
             Dim featureLayer As IFeatureLayer = Nothing
-            Dim featureClass As IFeatureClass = Nothing
 
             Dim workspace As IWorkspace
             Dim featureWorkspace As IFeatureWorkspace
@@ -65,9 +63,6 @@ Namespace Layers
             If workspace IsNot Nothing Then
                 featureWorkspace = DirectCast(workspace, IFeatureWorkspace)
                 featureDataset = featureWorkspace.OpenFeatureDataset(file.Name)
-
-                groupLayer = New GroupLayer
-                groupLayer.Name = groupLayer.Name
 
                 enumDataset = featureDataset.Subsets
                 enumDataset.Reset()
@@ -116,7 +111,6 @@ Namespace Layers
                 featureDataset = featureWorkspace.OpenFeatureDataset(file.Name)
 
                 groupLayer = New GroupLayer
-                groupLayer.Name = groupLayer.Name
 
                 enumDataset = featureDataset.Subsets
                 ' Resets so enumeration starts at the first subset.
@@ -332,9 +326,7 @@ Namespace Layers
         ''' Shared so callers can load by workspace factory without creating an instance.
         ''' </summary>
         Public Shared Function LoadFile(ByVal workspaceFactory As IWorkspaceFactory, ByVal path As String, ByVal name As String) As ILayer
-            Dim result As ILayer
-            result = DatasetLayer(workspaceFactory, path, name)
-            Return result
+            Return DatasetLayer(workspaceFactory, path, name)
         End Function
 
         ''' <summary>

@@ -56,7 +56,6 @@ Public Class Geodatabase
 
         Dim groupLayer As ESRI.ArcGIS.Carto.IGroupLayer = Nothing
         Try
-            Dim featureclass As IFeatureClass
             If Not workspace Is Nothing Then
 
                 Dim featureWorkspace As IFeatureWorkspace
@@ -117,8 +116,7 @@ Public Class Geodatabase
     ''' </summary>
     Public Function GetRasterLayer(ByVal workspace As ESRI.ArcGIS.Geodatabase.IWorkspace, ByVal layerName As String) As ILayer
         Dim rasterWorkspace As IWorkspaceFactory2 = workspace.WorkspaceFactory
-        Dim layer As ILayer = CreateRasterLayer(workspace, layerName)
-        Return layer
+        Return CreateRasterLayer(workspace, layerName)
     End Function
 
 
@@ -142,7 +140,6 @@ Public Class Geodatabase
 
         Dim groupLayer As IGroupLayer = Nothing
         Try
-            Dim featureclass As IFeatureClass
             If Not workspace Is Nothing Then
 
                 Dim featureWorkspace As IFeatureWorkspace

@@ -12,15 +12,12 @@ Public MustInherit Class LoadArcMapDataset
     Protected MustOverride ReadOnly Property ArcObjectsFactory() As IArcObjectsFactory
     Protected MustOverride ReadOnly Property CurrentMap() As ESRI.ArcGIS.Carto.IMap
 
-    Public Function GetFeatureClassLayer(ByVal factory As IWorkspaceFactory, ByVal propertySEt As ESRI.ArcGIS.esriSystem.IPropertySet, ByVal featureClassName As String, ByVal graphicsLayerName As String) As ESRI.ArcGIS.Carto.ILayer
+    Public Function GetFeatureClassLayer(ByVal factory As IWorkspaceFactory, ByVal propertySet As ESRI.ArcGIS.esriSystem.IPropertySet, ByVal featureClassName As String, ByVal graphicsLayerName As String) As ESRI.ArcGIS.Carto.ILayer
 
         ' Passing 0 as the window handle gives any connection prompt no parent window. If opening
         ' fails, the exception goes to the caller.
-        Dim workspace As IWorkspace = factory.Open(propertySEt, 0)
-        Dim layer As ILayer = Nothing
-        layer = GetFeatureLayer(factory, workspace, featureClassName, graphicsLayerName)
-
-        Return layer
+        Dim workspace As IWorkspace = factory.Open(propertySet, 0)
+        Return GetFeatureLayer(factory, workspace, featureClassName, graphicsLayerName)
     End Function
 
     ''' <summary>

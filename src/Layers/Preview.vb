@@ -45,7 +45,6 @@ Public Class Preview
 
     Protected Sub Addlayer(ByVal map As ESRI.ArcGIS.Carto.IMap, ByVal layer As ESRI.ArcGIS.Carto.ILayer)
 
-        Dim tempView As ESRI.ArcGIS.Carto.IActiveView = Nothing
         map.AddLayer(layer)
         ' Moving to index 0 puts the layer on top, wherever AddLayer placed it.
         map.MoveLayer(layer, 0)

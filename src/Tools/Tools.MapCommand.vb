@@ -126,9 +126,9 @@ Namespace Tools
         ''' </summary>
         Public Sub New(ByVal iconBaseName As String)
             MyClass.New()
-            Dim arcassemblies As String()
-            arcassemblies = Me.GetType.Assembly.GetManifestResourceNames()
-            If arcassemblies.GetLength(0) > 0 Then
+            Dim resourceNames As String()
+            resourceNames = Me.GetType.Assembly.GetManifestResourceNames()
+            If resourceNames.GetLength(0) > 0 Then
                 ' Both cursors load from the same resource; for example, a prefix "Tools." and
                 ' base "Zoom" give "Tools.Zoom.cur".
                 Using actionStream As IO.Stream = MyClass.GetType().Assembly.GetManifestResourceStream(ArcAssemblyName & iconBaseName & ".cur"),
@@ -160,9 +160,9 @@ Namespace Tools
         End Sub
 
         Public Overridable Sub OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer) Implements ITool.OnKeyDown
-            ' Key code 27 is Escape. It cancels a drag in progress and redraws the foreground to
+            ' Escape cancels a drag in progress and redraws the foreground to
             ' clear the rubber-band feedback.
-            If IsMouseDown AndAlso keyCode = 27 Then
+            If IsMouseDown AndAlso keyCode = Keys.Escape Then
                 IsMouseDown = False
                 MapFeedBack = Nothing
                 'do Refresh
