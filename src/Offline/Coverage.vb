@@ -36,10 +36,10 @@ Namespace Offline
             Try
                 ' This holds the coverage's path under ToDirectory. Its Name is the coverage name,
                 ' and its parent is the target workspace folder.
-                Dim sourceDirectoryString As String = BusinessLayer.Common.IO.FileSystem.GetCombinedPath(sourceDirectory, Me.ToDirectory)
-                Dim fromDirectoryInfo As New DirectoryInfo(sourceDirectoryString)
+                Dim targetCoveragePath As String = BusinessLayer.Common.IO.FileSystem.GetCombinedPath(sourceDirectory, Me.ToDirectory)
+                Dim targetCoverageDirectoryInfo As New DirectoryInfo(targetCoveragePath)
 
-                toDirectoryInfo = New DirectoryInfo(fromDirectoryInfo.Parent.FullName)
+                toDirectoryInfo = New DirectoryInfo(targetCoverageDirectoryInfo.Parent.FullName)
                 If Not toDirectoryInfo.Exists Then toDirectoryInfo.Create()
 
                 Dim factory As IWorkspaceFactory = afwFactory.ArcInfoWorkspaceFactory
@@ -61,17 +61,17 @@ Namespace Offline
                 End If
 
                 ' Already exists, skip: the copy already there is reported.
-                If dw.Geodatabase.DatasetExists(toFeatureWorkspace, fromDirectoryInfo.Name, esriDatasetType.esriDTFeatureDataset) Then
+                If dw.Geodatabase.DatasetExists(toFeatureWorkspace, targetCoverageDirectoryInfo.Name, esriDatasetType.esriDTFeatureDataset) Then
                     offlinePath = CType(toFeatureWorkspace, IWorkspace).PathName
                     Return True
                 End If
 
-                Dim fromFeatureDataset As IDataset = fromFeatureWorkspace.OpenFeatureDataset(fromDirectoryInfo.Name)
+                Dim fromFeatureDataset As IDataset = fromFeatureWorkspace.OpenFeatureDataset(targetCoverageDirectoryInfo.Name)
 
                 If fromFeatureDataset Is Nothing Then Return Nothing
                 If Not fromFeatureDataset.CanCopy Then Return Nothing
 
-                Dim toFeatureDataset As IDataset = fromFeatureDataset.Copy(fromDirectoryInfo.Name, toFeatureWorkspace)
+                Dim toFeatureDataset As IDataset = fromFeatureDataset.Copy(targetCoverageDirectoryInfo.Name, toFeatureWorkspace)
 
                 success = Not toFeatureDataset Is Nothing
                 ' offlinePath is the target workspace folder, not the coverage folder.

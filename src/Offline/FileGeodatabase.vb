@@ -101,9 +101,6 @@ Namespace Offline
         End Property
 
 
-        Private m_Dataset As IDataset
-
-
         ''' <summary>
         ''' Builds the target path from the connection properties, lower-cased and with ':' turned
         ''' into '_'. For example, C:\Out with DATABASE "GIS", SERVER "Srv1" and INSTANCE "5151"
@@ -196,11 +193,7 @@ Namespace Offline
         End Function
 
         Private Function GetFileGeodatabaseName(ByVal fromConnectionPath As String, ByVal toDirectory As DirectoryInfo) As String
-            Dim fileGeodatabaseName As String = String.Empty
-
-            fileGeodatabaseName = GetCombinedPath(New DirectoryInfo(fromConnectionPath), toDirectory)
-
-            Return fileGeodatabaseName
+            Return GetCombinedPath(New DirectoryInfo(fromConnectionPath), toDirectory)
         End Function
 
 

@@ -98,8 +98,7 @@ Namespace Offline
 
                 ' Only reached if CopyFiles did not throw. The path is composed from names, so it
                 ' does not prove that the file exists.
-                Dim newFileString As String = newDirectoryString + "\" + fromFileName.Name
-                offlinePath = newFileString
+                offlinePath = newDirectoryString + "\" + fromFileName.Name
 
             Catch ex As Exception
                 result = False

@@ -171,22 +171,22 @@ Namespace Offline
         Public Function CopyFeatureClass() As Boolean Implements IGeodatabase.CopyFeatureClass
             ' True once the class is copied. Exceptions are caught and reported as False.
             Dim ifdToDataset As IFeatureDataset = Nothing
-            Dim ifcToClass As IFeatureClass = Nothing
+            Dim ifcFromClass As IFeatureClass = Nothing
             Dim result As Boolean = False
 
             Try
-                ifcToClass = FeatureClass.GetFeatureClass(FromWorkspace, DatasetNameString)
+                ifcFromClass = FeatureClass.GetFeatureClass(FromWorkspace, DatasetNameString)
                 ' A standalone class goes to the workspace root. A class inside a feature dataset
                 ' first gets a matching feature dataset, named with StripSDE, in the target.
-                If ifcToClass.FeatureDataset Is Nothing Then
-                    FeatureClass.CopyFeatureClass(ifcToClass, FromWorkspaceName, DatasetNameString, ToWorkspace, ToWorkspaceName, ToDatasetNameString, SearchGeometry)
+                If ifcFromClass.FeatureDataset Is Nothing Then
+                    FeatureClass.CopyFeatureClass(ifcFromClass, FromWorkspaceName, DatasetNameString, ToWorkspace, ToWorkspaceName, ToDatasetNameString, SearchGeometry)
                     result = True
                 Else
-                    ifdToDataset = FeatureDataSet.CreateFeatureDataSet(ifcToClass.FeatureDataset, StringFunctions.StripSDE(ifcToClass.FeatureDataset.BrowseName, "."c), ToWorkspace)
+                    ifdToDataset = FeatureDataSet.CreateFeatureDataSet(ifcFromClass.FeatureDataset, StringFunctions.StripSDE(ifcFromClass.FeatureDataset.BrowseName, "."c), ToWorkspace)
 
                     ' If the target feature dataset could not be created, the class is not copied.
                     If Not (ifdToDataset Is Nothing) Then
-                        FeatureClass.CopyFeatureClass(ifcToClass, FromWorkspaceName, DatasetNameString, ifdToDataset, ToWorkspace, ToWorkspaceName, ToDatasetNameString, SearchGeometry)
+                        FeatureClass.CopyFeatureClass(ifcFromClass, FromWorkspaceName, DatasetNameString, ifdToDataset, ToWorkspace, ToWorkspaceName, ToDatasetNameString, SearchGeometry)
                         result = True
                     End If
                 End If

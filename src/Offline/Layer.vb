@@ -298,7 +298,6 @@ Namespace Offline
 			' A TIN is a folder at Workspace.PathName\Name. Nothing is copied unless that folder
 			' exists, has a parent, and the parent's ArcInfo TIN list contains the name. Otherwise
 			' the layer is untouched.
-			Dim toPath As String = Nothing
 			Dim factory As New Galrono.Compass.Map.Arccommon.Workspace.ArcObjectsFactory()
 			Dim dataset As IDataset = tinLayer.Dataset
 			Dim source As New DirectoryInfo(dataset.Workspace.PathName & "\" & dataset.Name)

@@ -52,19 +52,12 @@ Namespace Offline
 		End Sub
 
 		Private Function CreateDestinationGeodatabase(ByVal sourceFile As FileInfo, ByVal targetDirectory As DirectoryInfo) As String
-			Dim fileName As String = String.Empty
-			Dim geodatabasePath As String = String.Empty
-
-			fileName = Me.GetPersonalDatabaseFileName(sourceFile)
-			geodatabasePath = Me.CreateMDB(fileName)
-
-			Return geodatabasePath
+			Return Me.CreateMDB(Me.GetPersonalDatabaseFileName(sourceFile))
 		End Function
 
 		Private Function GetPersonalDatabaseFileName(ByVal sourceFile As FileInfo) As String
 			Dim lDirectoryInfo As New DirectoryInfo(sourceFile.DirectoryName)
-			Dim fileName As String = Common.IO.FileSystem.GetCombinedPath(lDirectoryInfo, Me.ToDirectory) & "\" & sourceFile.Name
-			Return fileName
+			Return Common.IO.FileSystem.GetCombinedPath(lDirectoryInfo, Me.ToDirectory) & "\" & sourceFile.Name
 		End Function
 
 
