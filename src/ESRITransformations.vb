@@ -138,7 +138,7 @@ Public Class ESRITransformations
     ''' <returns>Returns OK if Transformations exist, NO transformation is OK as the default method will be used error returned if GCS incorrect on the tables</returns>
     ''' <remarks>Populates the transformations collection class with the correct transformations if possible</remarks>
     Private Function GetTransformations() As Boolean
-        Dim Query As Integer
+        Dim Initial As Integer
         Dim Target As Integer
         Dim GeoTransformation As IGeoTransformation
         Dim ProjectedCoordinateSystem As IProjectedCoordinateSystem
@@ -149,9 +149,9 @@ Public Class ESRITransformations
 
                 If TypeOf InitialSpatialRef Is IProjectedCoordinateSystem Then
                     ProjectedCoordinateSystem = InitialSpatialRef
-                    Query = ProjectedCoordinateSystem.GeographicCoordinateSystem.FactoryCode
+                    Initial = ProjectedCoordinateSystem.GeographicCoordinateSystem.FactoryCode
                 Else
-                    Query = InitialSpatialRef.FactoryCode
+                    Initial = InitialSpatialRef.FactoryCode
                 End If
                 If TypeOf TargetSpatialRef Is IProjectedCoordinateSystem Then
                     ProjectedCoordinateSystem = TargetSpatialRef
@@ -164,18 +164,18 @@ Public Class ESRITransformations
                 TransformationCollection = New Transformations
                 ' The codes are joined without a separator, e.g. 4277 and 4326 give "42774326",
                 ' the same form of key the singleton builds.
-                Dim strCode As String = Query.ToString + Target.ToString
+                Dim strCode As String = Initial.ToString + Target.ToString
                 ' When both codes are equal and no entry exists, the Hashtable lookup yields
                 ' Nothing. A Transformation with a Nothing GeoTransformation is then added, and
                 ' callers must allow for that.
-                If AllTransformations.Contains(strCode) Or Query.ToString = Target.ToString Then
+                If AllTransformations.Contains(strCode) Or Initial.ToString = Target.ToString Then
                     GeoTransformation = AllTransformations.Item(strCode)
                     Dim Transformation As New Transformation(GeoTransformation, InitialSpatialRef, TargetSpatialRef)
                     Me.Transformations.Add(Transformation)
                 End If
             End If
             ' Sort the collection into increasing accuracy
-            If Not Me.Transformations Is Nothing AndAlso CType(Me.Transformations.Count, Integer) > 0 Then
+            If Not Me.Transformations Is Nothing AndAlso Me.Transformations.Count > 0 Then
                 ' The sort orders by transformation name; at most one entry is added here.
                 Me.Transformations.Sort()
                 FirstTransformation = Me.Transformations.Item(0)
@@ -188,7 +188,7 @@ Public Class ESRITransformations
             Return False
         Finally
             ProjectedCoordinateSystem = Nothing
-            Query = Nothing
+            Initial = Nothing
             Target = Nothing
         End Try
     End Function
@@ -198,7 +198,7 @@ End Class
 ''' Builds the shared table lazily on first access and reuses it for the life of the process.
 ''' </summary>
 Public Class TransformationsSingleton
-    ' TransformationsSingleton to populate the following Hashtable of Geo Transmornations. Keyed on Source and Target SR name
+    ' TransformationsSingleton to populate the following Hashtable of Geo Transformations. Keyed on Source and Target SR name
     Private Shared AllTransformations As Hashtable
 
     Public Sub New()
@@ -209,28 +209,28 @@ Public Class TransformationsSingleton
         Get
             LicenseSingleton.LicenseApplication()
             If AllTransformations Is Nothing Then
-                GeoTransmornationListSetup()
+                GeoTransformationListSetup()
             End If
             Return AllTransformations
         End Get
     End Property
 
-    Private Shared Sub GeoTransmornationListSetup()
+    Private Shared Sub GeoTransformationListSetup()
         ' Populates a hashtable with all geotransforms from the SRs
         Dim Source As ISpatialReference = Nothing, Target As ISpatialReference = Nothing
-        Dim SRProperties As ISpatialReferenceFactory2
-        Dim SRProjections As ISet
+        Dim SRFactory As ISpatialReferenceFactory2
+        Dim SRTransformations As ISet
         Dim Count As Integer
         Dim Key As String
         Dim GeoTransformation As IGeoTransformation
         ' Loop through all transformations and add to hashtable if they do not exist
-        SRProperties = New SpatialReferenceEnvironment
-        SRProjections = SRProperties.CreatePredefinedGeographicTransformations
-        SRProjections.Reset()
+        SRFactory = New SpatialReferenceEnvironment
+        SRTransformations = SRFactory.CreatePredefinedGeographicTransformations
+        SRTransformations.Reset()
         AllTransformations = New Hashtable
         ' Iterates by count, calling Next once per element after Reset.
-        For Count = 0 To SRProjections.Count - 1
-            GeoTransformation = SRProjections.Next
+        For Count = 0 To SRTransformations.Count - 1
+            GeoTransformation = SRTransformations.Next
             GeoTransformation.GetSpatialReferences(Source, Target)
             ' The key is directional, source code then target code, so the reverse pair has its
             ' own key.

@@ -85,11 +85,11 @@ Public Class ExportActiveView
         End Select
 
         ' Ensure desired export settings are recorded for later reset (stretching output)
-        Dim iOriginalResolution As Long
+        Dim iOriginalResampleRatio As Long
         Dim OutputRasterSettings As IOutputRasterSettings
         OutputRasterSettings = mapView.ScreenDisplay.DisplayTransformation
         ' The current ratio is saved so it can be reapplied after the export.
-        iOriginalResolution = OutputRasterSettings.ResampleRatio
+        iOriginalResampleRatio = OutputRasterSettings.ResampleRatio
 
         'Set the export parameters for image based export types
         ' exporter.Resolution is only settable when export was EMF or BMP 
@@ -197,7 +197,7 @@ Public Class ExportActiveView
             ' Cleanup comes after the read, once the file is complete on disk.
             exporter.Cleanup()
 
-            SetOutputQuality(mapView, iOriginalResolution)
+            SetOutputQuality(mapView, iOriginalResampleRatio)
 
             If bAntiAliasingEnabled Then
                 ' We could only have enabled anti-aliasing here if we disabled it earlier to speed up the screen draws.  Therefore we need to enable it here again.
@@ -234,7 +234,7 @@ Public Class ExportActiveView
             myOutputRasterSettings = docActiveView.ScreenDisplay.DisplayTransformation
             myOutputRasterSettings.ResampleRatio = CInt(iResampleRatio)
         ElseIf TypeOf docActiveView Is IPageLayout Then
-            Dim ogc As IGraphicsContainer, elt As IElement, mf As IMapFrame, m As IMap, av As IActiveView
+            Dim ogc As IGraphicsContainer, elt As IElement, mf As IMapFrame, av As IActiveView
             myOutputRasterSettings = docActiveView.ScreenDisplay.DisplayTransformation
             myOutputRasterSettings.ResampleRatio = CInt(iResampleRatio)
             ogc = CType(docActiveView, IGraphicsContainer)
@@ -249,7 +249,6 @@ Public Class ExportActiveView
                 End If
                 elt = ogc.Next()
             Loop
-            m = Nothing
             mf = Nothing
             ogc = Nothing
             av = Nothing
@@ -263,8 +262,8 @@ Public Class ExportActiveView
     ''' </summary>
     Private Function GetGraphicsExtent(ByVal docActiveView As IActiveView) As IEnvelope
         ' Get extent of both feature and graphics layers
-        Dim featLayer As IEnvelope
-        featLayer = New EnvelopeClass()
+        Dim graphicsExtent As IEnvelope
+        graphicsExtent = New EnvelopeClass()
 
         Dim elemEnvTmp As IEnvelope
         elemEnvTmp = New EnvelopeClass()
@@ -282,11 +281,11 @@ Public Class ExportActiveView
         Do Until elt Is Nothing
             ' elemEnvTmp is reused as the output buffer and overwritten on each pass.
             elt.QueryBounds(display, elemEnvTmp)
-            featLayer.Union(elemEnvTmp)
+            graphicsExtent.Union(elemEnvTmp)
             elt = ogc.Next()
         Loop
-        GetGraphicsExtent = featLayer
-        featLayer = Nothing
+        GetGraphicsExtent = graphicsExtent
+        graphicsExtent = Nothing
         elemEnvTmp = Nothing
         ogc = Nothing
         docPageLayout = Nothing

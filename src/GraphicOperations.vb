@@ -21,7 +21,6 @@ Public Class GraphicOperations
         ''//* Return all graphic elements which contain tag in their name and are geometry graphic elements as opposed to control graphic elements      
         Dim element As IElement
         Dim elementProps As IElementProperties
-        Dim pGraphicElement As IGraphicElement
         Dim graphicsContainer As IGraphicsContainer
         Dim graphicContainerSelect As IGraphicsContainerSelect
         Dim pElementCollection As IElementCollection
@@ -37,7 +36,6 @@ Public Class GraphicOperations
                 ''//Check the name of the element for tag, and that the element is a geometry graphic element and not a control graphic element.
                 If elementProps.Name.IndexOf(tag) >= 0 And (TypeOf element Is IMarkerElement Or TypeOf element Is ILineElement Or TypeOf element Is IPolygonElement) And TypeOf element Is IGraphicElement Then
 
-                    pGraphicElement = CType(element, IGraphicElement)
                     graphicContainerSelect.UnselectElement(element)
                     ' -1 appends, so the collection keeps container order.
                     pElementCollection.Add(element, -1)
@@ -65,14 +63,12 @@ Public Class GraphicOperations
     Public Shared Sub DeleteGraphics2(ByVal tag As String, ByVal activeView As ESRI.ArcGIS.Carto.IActiveView)
         ''//* Delete any Map Control's Graphics which have tag in their names
 
-        Dim geometry As IGeometry = Nothing
         Dim affectedArea As IEnvelope
         Dim affectedAreaClone As IClone
         Dim element As IElement
         Dim elementProps As IElementProperties
         Dim graphicsContainer As IGraphicsContainer
         Dim graphicContainerSelect As IGraphicsContainerSelect
-        Dim topolOp As ITopologicalOperator = Nothing
 
         Dim lstElements As New List(Of IElement)
 
@@ -126,12 +122,10 @@ Public Class GraphicOperations
         ''//* Delete any Map Control's Graphics which have tag in their names
         Dim affectedArea As IEnvelope
         Dim affectedAreaClone As IClone
-        Dim geometry As IGeometry = Nothing
         Dim element As IElement
         Dim elementProps As IElementProperties
         Dim graphicsContainer As IGraphicsContainer
         Dim graphicContainerSelect As IGraphicsContainerSelect
-        Dim topolOp As ITopologicalOperator = Nothing
 
         Try
             graphicsContainer = CType(activeView, IGraphicsContainer)

@@ -189,7 +189,7 @@ Namespace SpatialReference
             With geometry
                 ' An empty point yields a Nothing coordinate, and that Nothing is still added to
                 ' the list.
-                .CoordinateCollection.Add(ExplodeShape(CType(fullShape, ESRI.ArcGIS.Geometry.IPoint), BusinessLayer.Spatial.SpatialReferenceType.Point))
+                .CoordinateCollection.Add(ExplodeShape(fullShape, BusinessLayer.Spatial.SpatialReferenceType.Point))
             End With
 
             Geometries.Add(geometry)
@@ -209,11 +209,11 @@ Namespace SpatialReference
 
                     For branches = 0 To geometryCollection.GeometryCount - 1
 
-                        Dim polygonSinglePartClass As ESRI.ArcGIS.Geometry.IGeometryCollection = New ESRI.ArcGIS.Geometry.PolylineClass
+                        Dim singlePathPolyline As ESRI.ArcGIS.Geometry.IGeometryCollection = New ESRI.ArcGIS.Geometry.PolylineClass
 
                         'the paths are split into polylines as polylines are handled individually.
-                        polygonSinglePartClass.AddGeometry(geometryCollection.Geometry(branches))
-                        PolylineSpatialReference(CType(polygonSinglePartClass, ESRI.ArcGIS.Geometry.IPolyline))
+                        singlePathPolyline.AddGeometry(geometryCollection.Geometry(branches))
+                        PolylineSpatialReference(CType(singlePathPolyline, ESRI.ArcGIS.Geometry.IPolyline))
 
                     Next
 

@@ -34,7 +34,7 @@ Public Class Elements
     Public Function SpatialReferences(ByVal tag As String, ByVal map As IMap, ByVal type As Elements.Graphics, ByVal selected As Boolean) As IElementCollection
         Dim graphicsCollection As IElementCollection
         Dim element As IElement = Nothing
-        Dim feature As IElementCollection
+        Dim featureElements As IElementCollection
         Dim selectedElementCollection As IElementCollection = New ElementCollection()
         Dim graphicsZOrder As Integer
         Dim featuresZOrder As Integer
@@ -54,9 +54,9 @@ Public Class Elements
         ' And binds tighter than Or, so the empty-collection test applies only to GraphicsFirst;
         ' All and Features always add the selected features.
         If type = Elements.Graphics.All Or type = Elements.Graphics.Features Or type = Elements.Graphics.GraphicsFirst And selectedElementCollection.Count = 0 Then
-            feature = GetSelectedElements(map)
-            For featuresI = 0 To feature.Count - 1
-                feature.QueryItem(featuresI, element, featuresZOrder)
+            featureElements = GetSelectedElements(map)
+            For featuresI = 0 To featureElements.Count - 1
+                featureElements.QueryItem(featuresI, element, featuresZOrder)
                 selectedElementCollection.Add(element)
             Next
         End If
@@ -127,8 +127,7 @@ Public Class Elements
             End While
             Return selectedElementCollection
         Catch ex As Exception
-            Dim selectedElementCollectionError As IElementCollection = New ElementCollection()
-            Return selectedElementCollectionError
+            Return New ElementCollection()
         Finally
             pGraphicsContainer = Nothing
             element = Nothing
@@ -182,8 +181,7 @@ Public Class Elements
             End While
             Return showElementCollection
         Catch ex As Exception
-            Dim showElementCollectionError As IElementCollection = New ElementCollection()
-            Return showElementCollectionError
+            Return New ElementCollection()
         Finally
             pGraphicsContainer = Nothing
             element = Nothing
@@ -223,8 +221,8 @@ Public Class Elements
                         ' No query filter, so every selected row is returned. The cursor does not
                         ' recycle, so each feature is a separate object.
                         featureSelection.SelectionSet.Search(Nothing, False, pCursor)
-                        Dim listOfGeoms As IFeatureCursor = pCursor
-                        pFeature = listOfGeoms.NextFeature
+                        Dim featureCursor As IFeatureCursor = pCursor
+                        pFeature = featureCursor.NextFeature
                         While Not pFeature Is Nothing
                             spatialReferenceElement = NewElement(pFeature.Shape)
                             pGeometry = pFeature.Shape
@@ -236,7 +234,7 @@ Public Class Elements
                                 selectedFeaturesCollection.Add(spatialReferenceElement)
                             End If
                             spatialReferenceElement = Nothing
-                            pFeature = listOfGeoms.NextFeature
+                            pFeature = featureCursor.NextFeature
                         End While
                     End If
                 End If

@@ -17,11 +17,9 @@ Public Class GeometryToGraphicElement
     Public Function GetGraphicElements(ByVal featureCursor As IFeatureCursor, ByVal tag As String, ByVal rgbcolour As IRgbColor) As IElementCollection
         Dim newElement As IElement = Nothing
         Dim collection As IElementCollection = New ElementCollection
-        Dim returnVal As IElementCollection
         ' Missing inputs give an empty collection rather than an exception.
         If featureCursor Is Nothing OrElse tag Is Nothing OrElse rgbcolour Is Nothing Then
-            returnVal = collection
-            Return returnVal
+            Return collection
         End If
 
         Dim feature As IFeature

@@ -13,9 +13,7 @@ Public Class SpatialReferenceClass
     Public Shared Function WGS84SpatialReference() As ISpatialReference
         Dim spatialReferenceFactory As ISpatialReferenceFactory2
         spatialReferenceFactory = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironment()
-        Dim geographicCoordinateSystem As IGeographicCoordinateSystem = Nothing
-        geographicCoordinateSystem = spatialReferenceFactory.CreateGeographicCoordinateSystem(4326)
-        Return geographicCoordinateSystem
+        Return spatialReferenceFactory.CreateGeographicCoordinateSystem(4326)
     End Function
 
     ''' <summary>
@@ -77,7 +75,6 @@ Public Class SpatialReferenceClass
             Dim pESRITransformations As New ESRITransformations(searchgeometry.SpatialReference, targetSpatialReference)
             Dim et As Transformation = pESRITransformations.DefaultTransformation
             If Not et Is Nothing Then
-                projectGeometry = searchgeometry
                 ' Unlike the element gathering, angular densification is on here, so long
                 ' geographic segments follow the projected curve.
                 projectGeometry.ProjectEx(et.TargetSpatialReference, esriTransformDirection.esriTransformForward, et.GeoTransformation, True, 0, 0)

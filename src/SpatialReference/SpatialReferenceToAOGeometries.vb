@@ -44,8 +44,8 @@ Public Class SpatialReferenceToAOGeometries
         End If
 
         ' Set the spatial reference property for all the created geometries
-        For geomq As Integer = 0 To GeomCollection.Count - 1
-            Dim geom As esriGeometry.IGeometry = GeomCollection.Item(geomq)
+        For geometryIndex As Integer = 0 To GeomCollection.Count - 1
+            Dim geom As esriGeometry.IGeometry = GeomCollection.Item(geometryIndex)
             geom.SpatialReference = spatRef
         Next
 
@@ -119,7 +119,7 @@ Public Class SpatialReferenceToAOGeometries
                 esriPointCollection.AddPoint(esriPoint)
             Next
 
-            ' Add the last point again to close the polygon
+            ' Add the first point again to close the polygon
             If geometry.Type = Spatial.SpatialReferenceType.Polygon Then esriPointCollection.AddPoint(esriPointCollection.Point(0))
             GeomCollection.Add(esriPointCollection)
         End If
