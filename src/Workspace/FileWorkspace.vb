@@ -37,7 +37,7 @@ Namespace Workspace
         ''' </summary>
         Public Overrides Function CreateWorkspace(ByVal propertySet As IPropertySet) As IWorkspace
             Dim arcFactory As ArcObjectsFactory = New ArcObjectsFactory()
-            Dim sdeWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace = Nothing
+            Dim workspace As ESRI.ArcGIS.Geodatabase.IWorkspace = Nothing
             Try
 
                 Dim directory As DirectoryInfo = New DirectoryInfo(propertySet.GetProperty("DATABASE").ToString)
@@ -56,15 +56,15 @@ Namespace Workspace
                     factory.Create(directory.Parent.FullName, directory.Name, Nothing, 0)
 
                 End If
-                sdeWorkspace = factory.OpenFromFile(directory.FullName, 0)
+                workspace = factory.OpenFromFile(directory.FullName, 0)
                 arcFactory = Nothing
             Catch ex As Exception
-                sdeWorkspace = Nothing
+                workspace = Nothing
 
             Finally
                 arcFactory = Nothing
             End Try
-            Return sdeWorkspace
+            Return workspace
         End Function
 
         Public Overloads Function CreateWorkspace(ByVal destinationPath As String) As IWorkspace
@@ -84,14 +84,12 @@ Namespace Workspace
 
         Public Overrides Function GetRasterWorkspaceEx(ByVal workspace As IWorkspace) As IRasterWorkspaceEx
             Dim arcFactory As ArcObjectsFactory = New ArcObjectsFactory()
-            Dim rwsEx As IRasterWorkspaceEx
-            Dim sdeFactory As IWorkspaceFactory = Nothing
-            rwsEx = Nothing
-            sdeFactory = arcFactory.FileFactory
+            Dim factory As IWorkspaceFactory = Nothing
+            factory = arcFactory.FileFactory
 
             ' The opened workspace is cast implicitly to IRasterWorkspaceEx. A workspace without
             ' that interface raises InvalidCastException.
-            Return sdeFactory.Open(workspace.ConnectionProperties, 0)
+            Return factory.Open(workspace.ConnectionProperties, 0)
         End Function
 
         Public Function GetDataSetNamesInWorkspace(ByVal WorkspaceFactory As IWorkspaceFactory, ByVal directory As DirectoryInfo, ByVal datasettype As esriDatasetType) As Hashtable

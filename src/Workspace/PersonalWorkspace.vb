@@ -101,14 +101,12 @@ Namespace Workspace
 
         Public Overrides Function GetRasterWorkspaceEx(ByVal workspace As IWorkspace) As IRasterWorkspaceEx
             Dim arcFactory As ArcObjectsFactory = New ArcObjectsFactory()
-            Dim rwsEx As IRasterWorkspaceEx
-            Dim sdeFactory As IWorkspaceFactory = Nothing
-            rwsEx = Nothing
-            sdeFactory = arcFactory.AccessFactory
+            Dim factory As IWorkspaceFactory = Nothing
+            factory = arcFactory.AccessFactory
 
             ' The result is cast implicitly to IRasterWorkspaceEx. A workspace without that
             ' interface raises InvalidCastException.
-            Return sdeFactory.Open(workspace.ConnectionProperties, 0)
+            Return factory.Open(workspace.ConnectionProperties, 0)
         End Function
 
 

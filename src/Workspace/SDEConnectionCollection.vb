@@ -71,7 +71,7 @@ Namespace Workspace
             workspace = GetWorkspace(propertySet)
 
             If Not workspace Is Nothing Then
-                workspaceKey = GetWorkspace(workspace)
+                workspaceKey = GetConnectionKey(workspace)
 
                 ' If this workspace was not in the collection of workspaces
                 ' then add it
@@ -121,7 +121,7 @@ Namespace Workspace
 
                 If Not newWorkspaceConn.Workspace Is Nothing Then
                     workSpace = newWorkspaceConn.Workspace
-                    workspaceKey = GetWorkspace(workSpace)
+                    workspaceKey = GetConnectionKey(workSpace)
                     If Not Connections.Contains(workspaceKey) Then
                         Connections.Add(workspaceKey, workSpace)
                     End If
@@ -137,7 +137,7 @@ Namespace Workspace
         ''' <summary>
         ''' Takes an instance of a workspace and returns a connection object
         ''' </summary>
-        Private Function GetWorkspace(ByVal workspace As IWorkspace) As Connection.EsriGeodatabaseConnection
+        Private Function GetConnectionKey(ByVal workspace As IWorkspace) As Connection.EsriGeodatabaseConnection
             Dim keys As Object = Nothing
             Dim values As Object = Nothing
 
@@ -213,12 +213,12 @@ Namespace Workspace
         ''' already known keeps its existing entry.
         ''' </summary>
         Public Function GetWorkspaceKey(ByVal workspace As IWorkspace) As Connection.EsriGeodatabaseConnection
-            Dim worksapceKey As Connection.EsriGeodatabaseConnection
-            worksapceKey = GetWorkspace(workspace)
-            If Not Connections.Contains(worksapceKey) Then
-                Connections.Add(worksapceKey, workspace)
+            Dim workspaceKey As Connection.EsriGeodatabaseConnection
+            workspaceKey = GetConnectionKey(workspace)
+            If Not Connections.Contains(workspaceKey) Then
+                Connections.Add(workspaceKey, workspace)
             End If
-            Return worksapceKey
+            Return workspaceKey
         End Function
 
         Public Function GetWorkspace(ByVal sdeFileLocation As String) As ESRI.ArcGIS.Geodatabase.IWorkspace

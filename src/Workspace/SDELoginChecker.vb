@@ -128,8 +128,7 @@ Public Class SDELoginChecker
         Dim sdeworkspace As SDEWorkspace = New SDEWorkspace()
         ' Reads the connection from the file, then fills the fields the same way as the
         ' property-set constructor.
-        Dim m_connection As IPropertySet = sdeworkspace.GetPropertySet(sdeFile)
-        SetConnectionDetails(m_connection)
+        SetConnectionDetails(sdeworkspace.GetPropertySet(sdeFile))
     End Sub
 
     Public ReadOnly Property DomainName() As String
@@ -321,7 +320,7 @@ Public Class SDELoginChecker
     ''' those three, the user name or the password is non-empty. The user name and password are only
     ''' checked when one of the three changes.
     ''' </summary>
-    Private Sub TextBoxPassword_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxDatabase.TextChanged, TextBoxInstance.TextChanged, TextBoxServer.TextChanged
+    Private Sub ConnectionTextBox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxDatabase.TextChanged, TextBoxInstance.TextChanged, TextBoxServer.TextChanged
         If Not String.IsNullOrEmpty(TextBoxDatabase.Text) OrElse Not String.IsNullOrEmpty(TextBoxInstance.Text) Then
             Me.ButtonOK.Enabled = True
         ElseIf Not String.IsNullOrEmpty(TextBoxServer.Text) OrElse Not String.IsNullOrEmpty(TextBoxUsername.Text) Then

@@ -128,14 +128,14 @@ Namespace Workspace
 
             Try
 
-                Dim skinnyStatus As IWorkspaceFactoryStatus = Workspace.WorkspaceFactory
+                Dim factoryStatus As IWorkspaceFactoryStatus = Workspace.WorkspaceFactory
 
-                Dim workspaceStatus As IWorkspaceStatus = skinnyStatus.PingWorkspaceStatus(Workspace)
+                Dim workspaceStatus As IWorkspaceStatus = factoryStatus.PingWorkspaceStatus(Workspace)
 
                 ' A lost connection gets one reconnect attempt, and is pinged again before the Up check.
                 If workspaceStatus.ConnectionStatus = esriWorkspaceConnectionStatus.esriWCSLost Then
-                    skinnyStatus.OpenAvailableWorkspace(workspaceStatus)
-                    workspaceStatus = skinnyStatus.PingWorkspaceStatus(Workspace)
+                    factoryStatus.OpenAvailableWorkspace(workspaceStatus)
+                    workspaceStatus = factoryStatus.PingWorkspaceStatus(Workspace)
                 End If
 
                 If workspaceStatus.ConnectionStatus = esriWorkspaceConnectionStatus.esriWCSUp Then
@@ -168,9 +168,9 @@ Namespace Workspace
                 If TypeOf workspace Is ESRI.ArcGIS.DataSourcesGDB.Sde3Workspace Then
 
                     PropValue = WorkspaceProperties(workspace.ConnectionProperties, property_Renamed)
-                    Dim Instance As Integer = If(PropValue, String.Empty).IndexOf(":")
-                    If Instance >= 0 Then
-                        PropValue = PropValue.Substring(0, Instance)
+                    Dim colonIndex As Integer = If(PropValue, String.Empty).IndexOf(":")
+                    If colonIndex >= 0 Then
+                        PropValue = PropValue.Substring(0, colonIndex)
                     End If
 
                 End If

@@ -15,7 +15,6 @@ Public Class Activator
 
         Dim result As T
         Dim obj As Object
-        Dim bOK As Boolean = False
         Try
 
             obj = CreateObject(prog_id)
@@ -23,8 +22,7 @@ Public Class Activator
                 result = CType(obj, T)
             End If
         Catch ex As Exception
-            Dim value As T = Nothing
-            result = value
+            result = Nothing
         End Try
 
         Return result
