@@ -203,7 +203,7 @@ Namespace SpatialSearch
                     ' Next returns Nothing once all subsets have been read.
                     datasetname = localEnumDataset.Next()
                     While Not datasetname Is Nothing
-                        ProcecessFeatureDataset(datasetname)
+                        ProcessFeatureDataset(datasetname)
                         datasetname = localEnumDataset.Next()
                     End While
 
@@ -218,7 +218,7 @@ Namespace SpatialSearch
         ''' Walks nested feature datasets recursively. Feature classes found here use their dataset
         ''' name as both table name and display name.
         ''' </summary>
-        Private Sub ProcecessFeatureDataset(ByVal dataset As IDataset)
+        Private Sub ProcessFeatureDataset(ByVal dataset As IDataset)
 
             If TypeOf dataset Is IFeatureClass Then
 
@@ -230,14 +230,14 @@ Namespace SpatialSearch
 
             ElseIf TypeOf dataset Is IFeatureDataset Then
 
-                Dim datasetName As IEnumDataset
-                datasetName = dataset.Subsets()
+                Dim subsets As IEnumDataset
+                subsets = dataset.Subsets()
 
-                dataset = datasetName.Next
+                dataset = subsets.Next
 
                 While Not dataset Is Nothing
-                    ProcecessFeatureDataset(dataset)
-                    dataset = datasetName.Next()
+                    ProcessFeatureDataset(dataset)
+                    dataset = subsets.Next()
                 End While
 
             End If
@@ -341,9 +341,9 @@ Namespace SpatialSearch
                 'First get a transformation class so we can transform the extents
                 'The fact that the rasters are in the map is not important here.
 
-                Dim transormJunk As New ESRITransformations(rasterExtents.SpatialReference, SearchGeometry.SpatialReference)
+                Dim rasterTransformations As New ESRITransformations(rasterExtents.SpatialReference, SearchGeometry.SpatialReference)
 
-                compasstransformation = transormJunk.DefaultTransformation
+                compasstransformation = rasterTransformations.DefaultTransformation
 
                 rasterExtentsPolygon = DirectCast(rasterExtents, IGeometry2)
 
@@ -387,7 +387,6 @@ Namespace SpatialSearch
 
             Dim localCloneable As ESRI.ArcGIS.esriSystem.IClone
             Dim selectGeometry As ESRI.ArcGIS.Geometry.IGeometry
-            Dim currentFeatureClass As IFeatureClass
             Dim selectTable As String = String.Empty
             Dim geometryType As Integer = -1
             Dim layerSpatialReference As ISpatialReference
@@ -430,7 +429,6 @@ Namespace SpatialSearch
          ByVal featureClassName As String, ByVal tableName As String, ByVal displayName As String, ByVal geometry_type As Integer)
 
             Dim quickCheck As Boolean = True
-            Dim filterType As String = ""
 
             Try
                 If (TypeOf GeoDatabaseSearch Is SDEDatabaseSearch And (geometry_type = 2 Or geometry_type = 7)) _

@@ -62,7 +62,7 @@ Namespace SpatialSearch
         ''' </summary>
         Protected Function QuickSearch(ByVal selectGeometry As IGeometry, ByVal tableName As String, ByVal displayName As String, ByVal searchMethod As SearchOperator) As Boolean
 
-            Dim busyWithQuick As Boolean = False
+            Dim found As Boolean = False
 
             Try
 
@@ -82,16 +82,16 @@ Namespace SpatialSearch
                     Using reader As OleDbDataReader = command.ExecuteReader
 
                         If reader.HasRows = True Then
-                            busyWithQuick = True
+                            found = True
                         End If
                     End Using
                 End Using
 
             Catch ex As Exception
-                busyWithQuick = False
+                found = False
             End Try
 
-            Return busyWithQuick
+            Return found
 
         End Function
 

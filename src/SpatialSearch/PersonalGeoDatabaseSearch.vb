@@ -18,8 +18,8 @@ Namespace SpatialSearch
             ' Jet opens the same .mdb file that the workspace points at, so attribute queries and
             ' ArcObjects calls read one geodatabase. The connection stays open for the object's
             ' lifetime.
-            Dim connaction As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & workspace.PathName & ";User Id=;Password=;"
-            Connection = New OleDbConnection(connaction)
+            Dim connectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & workspace.PathName & ";User Id=;Password=;"
+            Connection = New OleDbConnection(connectionString)
             Connection.Open()
             FeatureWorkspaceValue = CType(workspace, IFeatureWorkspace)
         End Sub
@@ -35,8 +35,8 @@ Namespace SpatialSearch
             workspacefactory = objfactory.AccessFactory
             workspace = workspacefactory.OpenFromFile(path, 0)
 
-            Dim connaction As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & path & ";User Id=;Password=;"
-            Connection = New OleDbConnection(connaction)
+            Dim connectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & path & ";User Id=;Password=;"
+            Connection = New OleDbConnection(connectionString)
             Connection.Open()
             FeatureWorkspaceValue = CType(workspace, IFeatureWorkspace)
 
@@ -121,7 +121,6 @@ Namespace SpatialSearch
 
             Dim oleDbCommand As OleDbCommand
             Dim oleDbDataReader As OleDbDataReader
-            Dim spatialReferenceFactory As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory
             Dim spatialreferencetext As String = Nothing
 
             oleDbCommand = Connection.CreateCommand
@@ -129,7 +128,6 @@ Namespace SpatialSearch
             oleDbCommand.Parameters.AddWithValue("@tablename", layername)
             oleDbDataReader = oleDbCommand.ExecuteReader
 
-            spatialReferenceFactory = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
 
             If oleDbDataReader.HasRows Then
                 oleDbDataReader.Read()
@@ -178,7 +176,6 @@ Namespace SpatialSearch
         Private Function GetValues(ByVal TableName As String, ByVal searchgeometry As IGeometry) As Boolean
 
 
-            Dim s As New System.Text.StringBuilder
             Dim foundNodes As Boolean = False
             Dim sqlstmnt As String = "Select idxgridsize from GDB_GeomColumns where  tablename = ?"
             Dim oleDbCommand As OleDbCommand
@@ -187,8 +184,6 @@ Namespace SpatialSearch
             oleDbCommand.Parameters.AddWithValue("@tablename", TableName)
             Dim oleDbDataReader As OleDbDataReader = oleDbCommand.ExecuteReader
 
-            Dim spatialReferenceFactory As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory
-            spatialReferenceFactory = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
 
             Dim idxgridsize As Double
             ' With no GDB_GeomColumns row, idxgridsize stays 0 and the method returns False

@@ -75,7 +75,6 @@ Namespace SpatialSearch
 
             Dim selectCommand As SqlCommand
             Dim sqlDataReader As SqlDataReader
-            Dim spatialReferenceFactory As ESRI.ArcGIS.Geometry.ISpatialReferenceFactory
             Dim spatialreferencetext As String = Nothing
 
             selectCommand = Connection.CreateCommand
@@ -86,7 +85,6 @@ Namespace SpatialSearch
             selectCommand.Parameters.AddWithValue("@layername", layername)
             sqlDataReader = selectCommand.ExecuteReader
 
-            spatialReferenceFactory = New ESRI.ArcGIS.Geometry.SpatialReferenceEnvironmentClass
 
             If sqlDataReader.HasRows Then
                 sqlDataReader.Read()

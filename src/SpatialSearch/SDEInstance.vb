@@ -65,7 +65,6 @@ Public Class SDEInstance
         Try
             Dim esriWorkspace As IWorkspace
             Dim key As New EsriGeodatabaseConnection
-            Dim strKey As String = server + service + database
             key.ServerName = server
             key.InstanceName = service
             key.DatabaseName = database
@@ -166,11 +165,7 @@ Public Class SDEInstance
     ''' <remarks>Opens a connection to the underlying Adodb object, then 
     ''' uses an SQL command to get the type from the version table.</remarks>
     Public Function DatabaseType(ByVal Workspace As IWorkspace) As SDEDatabaseType
-        Dim t As SDEProcess
         Dim connection As ADODB.Connection = Nothing
-        Dim strSqlCommand As String = Nothing
-        Dim strVersionName As String = Nothing
-        Dim adoConVersion As String = Nothing
         Dim db As SDEDatabaseType
         db = SDEDatabaseType.Unknown
         Try
@@ -268,11 +263,9 @@ Public Class SDEInstance
     ''' <returns></returns>
     ''' <remarks>Run an Adodb command on the connection to get the Machine name and SPID</remarks>
     Private Function GetInstanceName(ByVal Workspace As IWorkspace) As String
-        Dim t As SDEProcess
+        Dim latestProcess As SDEProcess
         Dim connection As ADODB.Connection = Nothing
-        Dim strSqlCommand As String = Nothing
-        Dim strVersionName As String = Nothing
-        Dim adoConVersion As String = Nothing
+        Dim strInstanceName As String = Nothing
         Dim adoConDatabase As String = Nothing
         Dim adoConServer As String = Nothing
 
@@ -297,14 +290,14 @@ Public Class SDEInstance
                     rs.MoveFirst()
                     While (Not rs.EOF)
                         ' Starting from Date.MinValue, this keeps the row with the latest
-                        ' start_time; on equal times the first row read wins. With no rows, t
-                        ' keeps its defaults and MachineName stays Nothing.
-                        If CDate(rs.Fields("start_time").Value) > t.START_TIME Then
-                            t.SDE_ID = Double.Parse(rs.Fields("sde_id").Value.ToString())
-                            t.SERVER_ID = Double.Parse(rs.Fields("server_id").Value.ToString())
-                            t.SPID = Double.Parse(rs.Fields("spid").Value.ToString())
-                            t.START_TIME = CDate(rs.Fields("start_time").Value)
-                            t.MachineName = System.Environment.MachineName
+                        ' start_time; on equal times the first row read wins. With no rows,
+                        ' latestProcess keeps its defaults and MachineName stays Nothing.
+                        If CDate(rs.Fields("start_time").Value) > latestProcess.START_TIME Then
+                            latestProcess.SDE_ID = Double.Parse(rs.Fields("sde_id").Value.ToString())
+                            latestProcess.SERVER_ID = Double.Parse(rs.Fields("server_id").Value.ToString())
+                            latestProcess.SPID = Double.Parse(rs.Fields("spid").Value.ToString())
+                            latestProcess.START_TIME = CDate(rs.Fields("start_time").Value)
+                            latestProcess.MachineName = System.Environment.MachineName
 
                         End If
                         rs.MoveNext()
@@ -315,17 +308,17 @@ Public Class SDEInstance
                 adoConDatabase = Workspace.ConnectionProperties.GetProperty("DATABASE").ToString()
 
                 ' find the associated Machine name and process ID
-                strVersionName = GetInstanceName(adoConServer, adoConDatabase, t)
+                strInstanceName = GetInstanceName(adoConServer, adoConDatabase, latestProcess)
             End If
         Catch ex As Exception
-            strVersionName = Nothing
+            strInstanceName = Nothing
         Finally
             ' Closing the connection also closes its recordset.
             If connection IsNot Nothing AndAlso connection.State = ADODB.ObjectStateEnum.adStateOpen Then
                 connection.Close()
             End If
         End Try
-        Return strVersionName
+        Return strInstanceName
     End Function
     ''' <summary>
     ''' Uses the Microsoft SqlDataSourceEnumerator to discover SQL Server instances on the network.
@@ -334,7 +327,7 @@ Public Class SDEInstance
     ''' <returns></returns>
     ''' <remarks>Opens a command against the connection to find the SPID</remarks>
     Private Function GetInstanceName(ByVal serverName As String, ByVal databaseName As String, ByVal SDEProcess As SDEProcess) As String
-        Dim connection As String
+        Dim connectionString As String
 
         Dim SQL_CONNECT_SUCCESSFUL As Boolean = False
         Dim str_InstanceName As String = Nothing
@@ -355,8 +348,8 @@ Public Class SDEInstance
                 End If
 
                 ' database connection
-                connection = "Data Source=" + str_InstanceName + ";Initial Catalog=" + databaseName + ";Integrated Security=SSPI;"
-                Dim myConnection As New SqlClient.SqlConnection(connection)
+                connectionString = "Data Source=" + str_InstanceName + ";Initial Catalog=" + databaseName + ";Integrated Security=SSPI;"
+                Dim myConnection As New SqlClient.SqlConnection(connectionString)
                 Dim myCommand As SqlClient.SqlCommand
                 Try
                     myConnection.Open()
@@ -507,7 +500,7 @@ Friend Class SDEInstances
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function ParseString(ByVal settingValue As String) As Boolean
-        Dim settaing() As String
+        Dim parts() As String
         Dim keyvalue() As String
         ' An empty setting gives one empty piece, which the Length check skips.
         keyvalue = settingValue.Split(","c)
@@ -516,11 +509,11 @@ Friend Class SDEInstances
         Dictionary.Clear()
         For Each key As String In keyvalue
             ' parse the string to get key/value
-            settaing = key.Split(":"c)
+            parts = key.Split(":"c)
             ' The first occurrence of a duplicate key wins. Every non-empty piece must contain
-            ' ':', or settaing(1) throws. Text after a second ':' is dropped.
-            If settaing(0).Length > 0 AndAlso (Not Dictionary.Contains(settaing(0))) Then
-                Dictionary.Add(settaing(0), settaing(1))
+            ' ':', or parts(1) throws. Text after a second ':' is dropped.
+            If parts(0).Length > 0 AndAlso (Not Dictionary.Contains(parts(0))) Then
+                Dictionary.Add(parts(0), parts(1))
             End If
         Next
 
@@ -536,7 +529,6 @@ Friend Class SDEInstances
     Private Function DelimitedValue() As String
 
         Dim settingValue As String = String.Empty
-        Dim cleanvalue As String = String.Empty
         For Each key As String In Dictionary.Keys
             ' For example, {a:x, b:y} gives "a:x,b:y,". The order follows hashtable enumeration,
             ' not insertion order.
