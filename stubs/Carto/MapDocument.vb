@@ -71,14 +71,9 @@ Public Class MapDocument
 End Class
 
 ''' <summary>Reads and writes the stand-in's layer files and map documents (format at the top of this file).
-''' The map control's AddLayerFromFile and LoadMxFile use ReadLayers and ReadMaps.</summary>
+''' MapDocument.Open, and through it the map control's AddLayerFromFile and LoadMxFile, uses ReadMaps.</summary>
 Friend Module LayerFiles
     Private Const Tab As Char = ControlChars.Tab
-
-    ''' <summary>The layers of a layer file (or of every map of a document), top first.</summary>
-    Friend Function ReadLayers(ByVal fileName As String) As List(Of ILayer)
-        Return ReadMaps(fileName).SelectMany(Function(m) m.Value).ToList()
-    End Function
 
     ''' <summary>Each map's name and layers, top first. A layer file gives one map named "Layers".</summary>
     Friend Function ReadMaps(ByVal fileName As String) As List(Of KeyValuePair(Of String, List(Of ILayer)))

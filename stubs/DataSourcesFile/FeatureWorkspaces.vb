@@ -65,7 +65,7 @@ Friend Class FileFeatureWorkspace
     Friend Shared Function CopyFiles(ByVal source As String, ByVal copyName As String, ByVal copyWorkspace As IWorkspace, ByVal featureClass As Boolean) As IDataset
         FileRules.CopyDataset(source, copyWorkspace.PathName, copyName)
         Dim reopened As IFeatureWorkspace = copyWorkspace.WorkspaceFactory.OpenFromFile(copyWorkspace.PathName, 0)
-        Return CType(If(featureClass, CType(reopened.OpenFeatureClass(copyName), IDataset), reopened.OpenFeatureDataset(copyName)), IDataset)
+        Return If(featureClass, CType(reopened.OpenFeatureClass(copyName), IDataset), reopened.OpenFeatureDataset(copyName))
     End Function
 End Class
 

@@ -3,7 +3,6 @@
 ' Internal API for other stand-in factories (Friend):
 '   GdbWorkspace.ForPath(path, type, factory)  the one store of that full path (made on first call, kept for the process;
 '                                              GdbWorkspace.Normal(path) is its key and PathName)
-'   GdbWorkspace.Find(path)                    the store of that path or Nothing
 '   ws.AddClass(name, fields, shapeFieldName, featureDataset)   a new GdbTable (feature class when fields hold a geometry field)
 '   ws.AddFeatureDataset(name, spatialReference), ws.Item(name)  datasets by name (case ignored), ws.All
 '   GdbFields.Make(shapeType or Nothing, spatialReference, ParamArray name, esriFieldType, ...)  OBJECTID (+ SHAPE) + the given fields
@@ -29,14 +28,6 @@ Public Class GdbWorkspace
     ' The full path, "\" read as the folder separator, without a trailing separator: the key of a store.
     Friend Shared Function Normal(path As String) As String
         Return System.IO.Path.GetFullPath(path.Replace("\"c, System.IO.Path.DirectorySeparatorChar)).TrimEnd(System.IO.Path.DirectorySeparatorChar)
-    End Function
-
-    Friend Shared Function Find(path As String) As GdbWorkspace
-        Dim ws As GdbWorkspace = Nothing
-        SyncLock Stores
-            Stores.TryGetValue(Normal(path), ws)
-        End SyncLock
-        Return ws
     End Function
 
     Friend Shared Function ForPath(path As String, kind As esriWorkspaceType, factory As IWorkspaceFactory) As GdbWorkspace
@@ -311,7 +302,7 @@ Public MustInherit Class GdbDataset
         Dim target As GdbWorkspace = TryCast(copyWorkspace, GdbWorkspace)
         If target Is Nothing OrElse Not CanCopy() Then Throw GdbWorkspace.Fail("The dataset cannot be copied there.")
         CopyInto(target, copyName, Nothing)
-        Return CType(target.Item(copyName), IDataset)
+        Return target.Item(copyName)
     End Function
     Friend MustOverride Sub CopyInto(target As GdbWorkspace, name As String, fd As GdbFeatureDataset)
     Public ReadOnly Property FullName As IName Implements IDataset.FullName
@@ -510,7 +501,7 @@ Public Class GdbTable
     End Property
     Public ReadOnly Property ShapeType As esriGeometryType Implements IFeatureClass.ShapeType
         Get
-            Return If(ShapeIndex >= 0, FieldList.Field(ShapeIndex).GeometryDef.GeometryType, CType(0, esriGeometryType))
+            Return If(ShapeIndex >= 0, FieldList.Field(ShapeIndex).GeometryDef.GeometryType, esriGeometryType.esriGeometryNull)
         End Get
     End Property
     Public ReadOnly Property RasterFieldName As String Implements IRasterCatalog.RasterFieldName
