@@ -46,7 +46,7 @@ Public Class GdbWorkspace
     ' The category of a dataset, e.g. "File Geodatabase Feature Class", "SDE Feature Class".
     Friend Overridable Function CategoryOf(d As GdbDataset) As String
         Dim prefix As String = If(Kind = esriWorkspaceType.esriRemoteDatabaseWorkspace OrElse Factory Is Nothing, "SDE", Factory.WorkspaceDescription(False))
-        Return prefix & " " & Regex.Replace(d.Kind.ToString().Substring(5), "(?<=[a-z])(?=[A-Z])", " ")
+        Return prefix & " " & Regex.Replace(d.Kind.ToString().Substring("esriDT".Length), "(?<=[a-z])(?=[A-Z])", " ")
     End Function
 
     Friend Shared Function Fail(message As String) As Exception
