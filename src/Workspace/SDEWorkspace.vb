@@ -155,9 +155,9 @@ Namespace Workspace
         ''' Returns Nothing unless the workspace is an SDE 3 workspace. Only the text before the
         ''' first colon is kept, so "a:b" becomes "a".
         ''' </summary>
-        Public Function WorkspaceProperties(ByVal workspace As ESRI.ArcGIS.Geodatabase.IWorkspace, ByVal property_Renamed As WorkspacePropertyEnum) As String
+        Public Function WorkspaceProperties(ByVal workspace As ESRI.ArcGIS.Geodatabase.IWorkspace, ByVal workspaceProperty As WorkspacePropertyEnum) As String
             Dim PropName As String
-            PropName = System.Enum.GetName(GetType(WorkspacePropertyEnum), property_Renamed)
+            PropName = System.Enum.GetName(GetType(WorkspacePropertyEnum), workspaceProperty)
 
             'Empty the PropValue
             Dim PropValue As String = Nothing
@@ -167,7 +167,7 @@ Namespace Workspace
 
                 If TypeOf workspace Is ESRI.ArcGIS.DataSourcesGDB.Sde3Workspace Then
 
-                    PropValue = WorkspaceProperties(workspace.ConnectionProperties, property_Renamed)
+                    PropValue = WorkspaceProperties(workspace.ConnectionProperties, workspaceProperty)
                     Dim colonIndex As Integer = If(PropValue, String.Empty).IndexOf(":")
                     If colonIndex >= 0 Then
                         PropValue = PropValue.Substring(0, colonIndex)
@@ -184,9 +184,9 @@ Namespace Workspace
         ''' Returns Nothing when the property set is Nothing or holds no property with the enum's
         ''' name. The first case-insensitive match wins, and its value is cast to String.
         ''' </summary>
-        Public Function WorkspaceProperties(ByVal propertyset As ESRI.ArcGIS.esriSystem.IPropertySet, ByVal property_Renamed As WorkspacePropertyEnum) As String
+        Public Function WorkspaceProperties(ByVal propertyset As ESRI.ArcGIS.esriSystem.IPropertySet, ByVal workspaceProperty As WorkspacePropertyEnum) As String
             Dim propname As String
-            propname = System.Enum.GetName(GetType(WorkspacePropertyEnum), property_Renamed)
+            propname = System.Enum.GetName(GetType(WorkspacePropertyEnum), workspaceProperty)
 
             Dim propvalue As String = Nothing
 
